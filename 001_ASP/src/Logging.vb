@@ -17,7 +17,7 @@ Friend Class Logging
         Dim logType As LogFileType = LogFileType.NotSet : [Enum].TryParse(request.QueryString("log_type"), logType)
         If logType > 0 Then
             Dim logDate As Date = Today : If Not Date.TryParse(request.QueryString("log_date"), logDate) Then logDate = Today
-            Dim diLogDir As New DirectoryInfo(Path.Combine("C:\NinjaAutoprovAppData\", "logs"))
+            Dim diLogDir As New DirectoryInfo(Path.Combine("C:/NinjaAutoprovAppData/", "logs"))
 
             Dim str As String, strhtml As String
             Dim ctrlFile As HtmlGenericControl

@@ -360,7 +360,7 @@ Partial Public Class services
         '/ RECUPERA IL FILE XML DI ABILITAZIONE
         Dim strFolderCompleteName As String
 
-        strFolderCompleteName = System.IO.Path.Combine("C:\NinjaAutoprovAppData\", "MasterLicenseOnlineCheck.xml")
+        strFolderCompleteName = System.IO.Path.Combine("C:/NinjaAutoprovAppData/", "MasterLicenseOnlineCheck.xml")
         Dim xmlStr As String = InOut.ReadTextData(strFolderCompleteName, strError)
         Dim xMasterLicense As XMLMasterLicenseOnlineCheck = Data.XMLtoGeneric(Of XMLMasterLicenseOnlineCheck)(xmlStr, "NinjaAutoprov", strError)
 

@@ -26,13 +26,13 @@ Public Class AutoprovConsts
     ''' Directory paths here end in a backslash, so a file name can be appended directly.
     ''' autoprovTempFolder is relative and is appended to one of them.
     ''' </summary>
-    Public Const autoprovAppDataPath As String = "C:\NinjaAutoprovAppData\"
+    Public Const autoprovAppDataPath As String = "C:/NinjaAutoprovAppData/"
     ''' <summary>
     ''' These repeat the literal text of autoprovAppDataPath instead of building on it, so they do
     ''' not follow a change to it.
     ''' </summary>
-    Public Const autoprovSetupsPath As String = "C:\NinjaAutoprovAppData\Setups\"
-    Public Const autoprovTemplatesPath As String = "C:\NinjaAutoprovAppData\Templates\"
+    Public Const autoprovSetupsPath As String = "C:/NinjaAutoprovAppData/Setups/"
+    Public Const autoprovTemplatesPath As String = "C:/NinjaAutoprovAppData/Templates/"
     Public Const autoprovTempFolder As String = "Temp\"
 
     Public Const autoprovLicenseFileName As String = "licence.lic"

@@ -108,9 +108,9 @@ Namespace HelpersAutoprov
             ' This also runs when reading failed, so the caller always gets a folder, and it
             ' writes that folder back into system.config.
             If softwareFolderPath = "" Then
-                softwareFolderPath = "C:\NinjaAutoprovAppData\Setups\"
+                softwareFolderPath = "C:/NinjaAutoprovAppData/Setups/"
 
-                Dim file As String = IO.Path.Combine("C:\NinjaAutoprovAppData\", "system.config")
+                Dim file As String = IO.Path.Combine("C:/NinjaAutoprovAppData/", "system.config")
                 HelpersObnorelPublic.XML.SetNodeValue(file, "field[id=""software_folder_path""]", softwareFolderPath)
             End If
 
@@ -128,7 +128,7 @@ Namespace HelpersAutoprov
 
             ds = New DataSet("NinjaAutoprov")
 
-            Dim file As String = IO.Path.Combine("C:\NinjaAutoprovAppData\", "system.config")
+            Dim file As String = IO.Path.Combine("C:/NinjaAutoprovAppData/", "system.config")
             Dim fi As New IO.FileInfo(file)
 
 

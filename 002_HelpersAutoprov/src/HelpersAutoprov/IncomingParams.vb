@@ -4,7 +4,7 @@ Imports AutoprovLibs.v2
 Imports AutoprovLibs.v2017.Cloud
 Imports AutoprovLibs.v2017.Cloud.Enums
 
-Imports HelpersNinjaTools
+Imports HelpersAutoprov.HelpersNinjaTools
 Imports HelpersObnorelPublic
 Imports AutoprovLibs
 
@@ -80,7 +80,7 @@ Public Class IncomingParams
 				Dim qsData As String = queryString("data")
 				Try
 					qsData = AESCrypto.Decryption.String2String(Replace(qsData, " ", "+"), AES_Encryption_SDK_INTERN_KEY)
-				Catch ex As Exception
+				Catch ex As System.Exception
 					qsData = String.Empty
 
 				End Try
@@ -134,11 +134,11 @@ Public Class IncomingParams
 				If payload IsNot Nothing Then SaltKey = payload.SaltKey
 
 				If LICID > "" Then
-					If Not Common.CheckInput(LICID, HelpersObnorelPublic.Enums.CheckInputType.MD5) Then
+					If Not HelpersObnorelPublic.Common.CheckInput(LICID, HelpersObnorelPublic.Enums.CheckInputType.MD5) Then
 						LICID = DecryptString(Replace(LICID, " ", "+"), SaltKey)
-						If Not Common.CheckInput(LICID, HelpersObnorelPublic.Enums.CheckInputType.MD5) Then LICID = ""
+						If Not HelpersObnorelPublic.Common.CheckInput(LICID, HelpersObnorelPublic.Enums.CheckInputType.MD5) Then LICID = ""
 					End If
-					ParseLICID(LICID, LICID_Left)
+					HelpersAutoprov.LICID.ParseLICID(LICID, LICID_Left)
 				End If
 
 				Profile = Profiles.GetProfile(SchemeGUID)
@@ -225,7 +225,7 @@ Public Class IncomingParams
 				Dim qsData As String = queryString("data")
 				Try
 					qsData = AESCrypto.Decryption.String2String(Replace(qsData, " ", "+"), AES_Encryption_SDK_INTERN_KEY)
-				Catch ex As Exception
+				Catch ex As System.Exception
 					qsData = String.Empty
 
 				End Try

@@ -21,7 +21,7 @@ Public Class Log
         Try
             ' Current.Request is read here, so outside an HTTP request this throws and nothing is
             ' logged.
-            Dim LogPath As String = String.Format("C:\NinjaAutoprovAppData\NinjaAutoprovEditor.log", Current.Request.PhysicalApplicationPath)
+            Dim LogPath As String = String.Format("C:/NinjaAutoprovAppData/NinjaAutoprovEditor.log", Current.Request.PhysicalApplicationPath)
             ' 2097152 bytes is 2 × 1024 × 1024, i.e. 2 MiB.
             DeleteFileIfTooBig(LogPath, 2097152)
             Dim length As Integer = 0
@@ -34,7 +34,7 @@ Public Class Log
 
     Public Shared Sub WritePollLog(ByVal pollError As String, ByVal URI As String, ByVal respPoll As String)
         Try
-            Dim LogPath As String = String.Format("C:\NinjaAutoprovAppData\NinjaAutoprovPolls.log", Current.Request.PhysicalApplicationPath)
+            Dim LogPath As String = String.Format("C:/NinjaAutoprovAppData/NinjaAutoprovPolls.log", Current.Request.PhysicalApplicationPath)
             DeleteFileIfTooBig(LogPath, 2097152)
             Dim length As Integer = 0
             ' The URI goes on the first line and the response on the second with its line breaks
@@ -49,7 +49,7 @@ Public Class Log
 #Region "Autoprov Editor Net Viewmodel Only"
     Public Shared Sub [Global](ByVal ex As Exception, ByVal functionPointer As String)
         Try
-            Dim LogPath As String = String.Format("C:\NinjaAutoprovAppData\logs\Global\global_{0:yyyy-MM-dd}.log", Today)
+            Dim LogPath As String = String.Format("C:/NinjaAutoprovAppData/logs/Global/global_{0:yyyy-MM-dd}.log", Today)
             Dim message As String = Current.Request.Path
             ' Walks the InnerException chain from the outermost exception inwards, one message per
             ' line after the request path.
@@ -65,7 +65,7 @@ Public Class Log
 
     Public Shared Sub SoftwareSign(ByVal message As String)
         Try
-            Dim LogPath As String = String.Format("C:\NinjaAutoprovAppData\logs\SoftwareSign\sw_sign_{0:yyyy-MM-dd}.log", Today)
+            Dim LogPath As String = String.Format("C:/NinjaAutoprovAppData/logs/SoftwareSign/sw_sign_{0:yyyy-MM-dd}.log", Today)
             ' Creates logs\SoftwareSign on first use; the file name changes daily.
             CreateParentDirectory(LogPath)
             HelpersObnorelPublic.Log.WriteLine(LogPath, "Software sign", message)
@@ -75,7 +75,7 @@ Public Class Log
 
     Public Shared Sub SoftwarePatchVersion(ByVal message As String)
         Try
-            Dim LogPath As String = String.Format("C:\NinjaAutoprovAppData\logs\SoftwarePatchVersion\sw_path_ver_{0:yyyy-MM-dd}.log", Today)
+            Dim LogPath As String = String.Format("C:/NinjaAutoprovAppData/logs/SoftwarePatchVersion/sw_path_ver_{0:yyyy-MM-dd}.log", Today)
             CreateParentDirectory(LogPath)
             HelpersObnorelPublic.Log.WriteLine(LogPath, "Software patch version", message)
         Catch ex As Exception
@@ -88,11 +88,11 @@ Public Class Log
     ''' </summary>
     Public Shared Sub Licensing(ByVal message As String, Optional ByVal sessionID As String = "")
         Try
-            Dim LogPath As String = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\licensing_{0:yyyy-MM-dd}.log", Today)
+            Dim LogPath As String = String.Format("C:/NinjaAutoprovAppData/logs/Licensing/licensing_{0:yyyy-MM-dd}.log", Today)
             ' sessionID goes into the file name as given, so characters not allowed in file names
             ' make the write fail silently.
             If sessionID > "" Then
-                LogPath = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\licensing_{0:yyyy-MM-dd}_{1}.log", Today, sessionID)
+                LogPath = String.Format("C:/NinjaAutoprovAppData/logs/Licensing/licensing_{0:yyyy-MM-dd}_{1}.log", Today, sessionID)
             End If
             CreateParentDirectory(LogPath)
             HelpersObnorelPublic.Log.WriteLine(LogPath, "Licensing", message)
@@ -106,7 +106,7 @@ Public Class Log
     ''' </summary>
     Public Shared Sub LicenseCheck(ByVal message As String)
         Try
-            Dim LogPath As String = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\license_check_{0:yyyy-MM-dd}.log", Today)
+            Dim LogPath As String = String.Format("C:/NinjaAutoprovAppData/logs/Licensing/license_check_{0:yyyy-MM-dd}.log", Today)
             CreateParentDirectory(LogPath)
             HelpersObnorelPublic.Log.WriteLine(LogPath, "Licensing", message)
         Catch ex As Exception
@@ -115,7 +115,7 @@ Public Class Log
 
     Public Shared Sub LicenseCheckPoll(ByVal message As String)
         Try
-            Dim LogPath As String = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\license_check_poll_{0:yyyy-MM-dd}.log", Today)
+            Dim LogPath As String = String.Format("C:/NinjaAutoprovAppData/logs/Licensing/license_check_poll_{0:yyyy-MM-dd}.log", Today)
             CreateParentDirectory(LogPath)
             HelpersObnorelPublic.Log.WriteLine(LogPath, "Poll", message)
         Catch ex As Exception
@@ -124,7 +124,7 @@ Public Class Log
 
     Public Shared Sub LicenseCheckYoda(ByVal message As String)
         Try
-            Dim LogPath As String = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\license_check_yoda_{0:yyyy-MM-dd}.log", Today)
+            Dim LogPath As String = String.Format("C:/NinjaAutoprovAppData/logs/Licensing/license_check_yoda_{0:yyyy-MM-dd}.log", Today)
             CreateParentDirectory(LogPath)
             HelpersObnorelPublic.Log.WriteLine(LogPath, "Yoda", message)
         Catch ex As Exception
@@ -133,7 +133,7 @@ Public Class Log
 
     Public Shared Sub LicenseSDK(ByVal message As String)
         Try
-            Dim LogPath As String = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\license_sdk_{0:yyyy-MM-dd}.log", Today)
+            Dim LogPath As String = String.Format("C:/NinjaAutoprovAppData/logs/Licensing/license_sdk_{0:yyyy-MM-dd}.log", Today)
             CreateParentDirectory(LogPath)
             HelpersObnorelPublic.Log.WriteLine(LogPath, "SDK", message)
         Catch ex As Exception
@@ -142,7 +142,7 @@ Public Class Log
 
     Public Shared Sub LicenseValidation(ByVal ComputerID As String, ByVal LicenseKey As String, ByVal SchemeGUID As String, ByVal RegUnregReason As Enums.RegUnregReason)
         Try
-            Dim LogPath As String = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\validation_{0:yyyy-MM-dd}.log", Now)
+            Dim LogPath As String = String.Format("C:/NinjaAutoprovAppData/logs/Licensing/validation_{0:yyyy-MM-dd}.log", Now)
             CreateParentDirectory(LogPath)
             Dim sb As New StringBuilder()
             sb.AppendFormat("{0}ComputerID: {1}", System.Environment.NewLine, ComputerID)
@@ -161,7 +161,7 @@ Public Class Log
     ''' </summary>
     Public Shared Sub Yoda(ByVal arrLogs As ArrayList)
         Try
-            Dim LogPath As String = String.Format("C:\NinjaAutoprovAppData\logs\Licensing\yoda_{0:yyyy-MM-dd}.log", Now)
+            Dim LogPath As String = String.Format("C:/NinjaAutoprovAppData/logs/Licensing/yoda_{0:yyyy-MM-dd}.log", Now)
             CreateParentDirectory(LogPath)
             Dim sb As New StringBuilder()
             sb.AppendFormat("{0:yyyy-MM-dd HH:mm:ss}", Now)
@@ -181,7 +181,7 @@ Public Class Log
 #Region "Neutral"
     Public Shared Sub WriteLog(ByVal ex As Exception)
         Try
-            Dim LogPath As String = String.Format("C:\NinjaAutoprovAppData\NinjaAutoprovEditor.log", Current.Request.PhysicalApplicationPath)
+            Dim LogPath As String = String.Format("C:/NinjaAutoprovAppData/NinjaAutoprovEditor.log", Current.Request.PhysicalApplicationPath)
             DeleteFileIfTooBig(LogPath, 2097152)
             Dim message As String = Current.Request.Path
             While (ex IsNot Nothing)
@@ -196,7 +196,7 @@ Public Class Log
 
     Public Shared Sub WriteLog(ByVal functionName As String, ByVal err As String)
         Try
-            Dim LogPath As String = String.Format("C:\NinjaAutoprovAppData\NinjaAutoprovEditor.log", Current.Request.PhysicalApplicationPath)
+            Dim LogPath As String = String.Format("C:/NinjaAutoprovAppData/NinjaAutoprovEditor.log", Current.Request.PhysicalApplicationPath)
             DeleteFileIfTooBig(LogPath, 2097152)
             HelpersObnorelPublic.Log.WriteLine(LogPath, String.Format("Error in {0}()", functionName), err)
         Catch
@@ -221,7 +221,7 @@ Public Class Log
     Public Shared Sub WriteRequestUrl(ByVal url As String)
         Try
             ' HH00 gives one file per hour: any request at 14:37 goes to the file ending -1400.
-            Dim logPath As String = String.Format("C:\NinjaAutoprovAppData\logs\RequestURLs\request_urls_{0:yyyy-MM-dd-HH00}.log", Now)
+            Dim logPath As String = String.Format("C:/NinjaAutoprovAppData/logs/RequestURLs/request_urls_{0:yyyy-MM-dd-HH00}.log", Now)
             Dim dirPath As String = logPath.Substring(0, logPath.LastIndexOf("\"))
             Dim di As New DirectoryInfo(dirPath)
             If Not di.Exists Then di.Create()

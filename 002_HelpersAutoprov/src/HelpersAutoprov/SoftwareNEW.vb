@@ -1,3 +1,4 @@
+Imports HelpersAutoprov.Params
 Namespace HelpersAutoprov
     Public Class SoftwareNEW
         ''' <param name="license">XLicense</param>
@@ -167,7 +168,7 @@ Namespace HelpersAutoprov
                 '    2 - latest by version and build number
                 'Plz note that Brand check executables does not contain Build Number in its names
 
-                Dim workingDir As New IO.DirectoryInfo("C:\NinjaAutoprovAppData\Templates\")
+                Dim workingDir As New IO.DirectoryInfo("C:/NinjaAutoprovAppData/Templates/")
                 ' Creating the folder first keeps GetFiles from throwing when it is missing. A new
                 ' folder just yields an empty list.
                 If Not IO.Directory.Exists(workingDir.FullName) Then

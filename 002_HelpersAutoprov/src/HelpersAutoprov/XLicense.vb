@@ -281,7 +281,7 @@ Public Class XLicense
             Err = LicError.NotSet
 
             If licenceFilePath = "" Then
-                licenceFilePath = IO.Path.Combine("C:\NinjaAutoprovAppData\", "licence.lic")
+                licenceFilePath = IO.Path.Combine("C:/NinjaAutoprovAppData/", "licence.lic")
             End If
 
             XLicense.ReadLicense(licenceFilePath, enableUpdateLic, forceIsDemo, enableBranding, enableSignSoftware, enableXWCGEchos, licenseDate, customerGUID, cpuID, _
@@ -732,7 +732,7 @@ Public Class XLicense
 
     Public Shared Sub RewriteLicense(ByVal license As XLicense.Lic)
         Dim licenseBlock As String = BuildLicenseStringBlock(license.forceIsDemo, license.enableBranding, license.enableSignSoftware, license.enableXWCGEchos, license.licenseDate, license.customerGUID, license.cpuID, license.holderCpuID, license.saltKey, license.serverType, license.serverGUID, license.enableFallback, license.seats, license.allowDisablePolling, license.activatePollTimer, license.pollTimer, license.autoprovURL, license.fallbackAutoprovURL, license.fallbackDescription, license.fallbackServerGUID, license.AppendIsDemoToPollFetchURL, license.MasterLicenseOnlineCheck, license.Brands, license.PrimaryServers, license.Params, license.Modules, license.Licensing, license.dalmeTro)
-        Dim licenceFilePath = IO.Path.Combine("C:\NinjaAutoprovAppData\", "licence.lic")
+        Dim licenceFilePath = IO.Path.Combine("C:/NinjaAutoprovAppData/", "licence.lic")
 
         Dim ex As Exception = Nothing
         HelpersObnorelPublic.InOut.WriteTextData(Common.System_GetFilePath(licenceFilePath), licenseBlock, ex)

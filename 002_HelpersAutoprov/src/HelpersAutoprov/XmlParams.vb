@@ -8,7 +8,7 @@ Friend Class XmlParamsReader
     ''' here, never cleared.
     ''' </summary>
     Friend Shared Function ReadTemplateXml(ByVal brandingIsEnabled As Boolean, ByVal createXmlIfNotFound As Boolean, ByRef err As String) As System.Data.DataSet
-        Dim fn As String = IO.Path.Combine("C:\NinjaAutoprovAppData\", "base_params.xml")
+        Dim fn As String = IO.Path.Combine("C:/NinjaAutoprovAppData/", "base_params.xml")
 
         ' The template in App_Data replaces the working copy only when that copy is missing or
         ' older, and never while branding is enabled, so a branded copy is kept.

@@ -10,7 +10,7 @@ Public Class dbSync
         ''' the default path. Errors logged within the same second share one file name.
         ''' </summary>
         Friend Shared Sub WriteSyncErrorLog(config As AutoprovLibs.v2.Structures.Config, exep As Exception)
-            Dim logsFolder As String = "C:\NinjaAutoprovAppData\logs\sync_phone_licenses"
+            Dim logsFolder As String = "C:/NinjaAutoprovAppData/logs/sync_phone_licenses"
             If config IsNot Nothing Then
                 Dim server As AutoprovLibs.v2.Structures.Config.ServerSync = config.ServerSyncs.Find(Function(x) x.Type = Enums.Sync.SyncType.PhoneLicenses)
                 If server IsNot Nothing Then logsFolder = server.XmlResultsFolder
@@ -42,7 +42,7 @@ Public Class dbSync
 
             ' A primary without fallback has no partner to sync with, so it gets an empty list and
             ' no request is sent.
-            If xLicense.serverType = XLicense.Enums.ServerType.Primary And xLicense.enableFallback = False Then
+            If xLicense.serverType = HelpersAutoprov.XLicense.Enums.ServerType.Primary And xLicense.enableFallback = False Then
                 Return mySyncResults
             End If
             ' This floor is sent when no PhoneLicenses sync entry exists or when a single licence
@@ -60,14 +60,14 @@ Public Class dbSync
 
             ' A primary syncs with its single fallback. A fallback syncs with every enabled
             ' primary and gets one result per primary. Disabled primaries get no entry.
-            If xLicense.serverType = XLicense.Enums.ServerType.Primary Then
+            If xLicense.serverType = HelpersAutoprov.XLicense.Enums.ServerType.Primary Then
                 Dim mySyncResult As AutoprovLibs.v2.Structures.Sync.SyncResult = SendSyncRequest(config, requestTimeout, xLicense.Licensing.UseInternRequest, xLicense.serverGUID, xLicense.fallbackServerGUID, requestType, lastSyncDate, licenseKey, xLicense.saltKey, xLicense.fallbackAutoprovURL)
                 ' Requester and target are filled in here because SendSyncRequest leaves them
                 ' unset.
                 mySyncResult.RequesterServer = New AutoprovLibs.v2.Structures.Sync.SyncResult.Server With {.GUID = xLicense.serverGUID, .URI = xLicense.autoprovURL}
                 mySyncResult.TargetServer = New AutoprovLibs.v2.Structures.Sync.SyncResult.Server With {.GUID = xLicense.fallbackServerGUID, .Description = xLicense.fallbackDescription, .URI = xLicense.fallbackAutoprovURL}
                 mySyncResults.Add(mySyncResult)
-            ElseIf xLicense.serverType = XLicense.Enums.ServerType.Fallback Then
+            ElseIf xLicense.serverType = HelpersAutoprov.XLicense.Enums.ServerType.Fallback Then
                 For Each primServer As XLicense.LicPrimaryServer In xLicense.PrimaryServers.FindAll(Function(x) x.Enabled)
                     Dim mySyncResult As AutoprovLibs.v2.Structures.Sync.SyncResult = SendSyncRequest(config, requestTimeout, xLicense.Licensing.UseInternRequest, xLicense.serverGUID, primServer.ServerGUID, requestType, lastSyncDate, licenseKey, xLicense.saltKey, primServer.AutoprovURL)
                     mySyncResult.RequesterServer = New AutoprovLibs.v2.Structures.Sync.SyncResult.Server With {.GUID = xLicense.serverGUID, .URI = xLicense.autoprovURL}
@@ -251,11 +251,11 @@ Public Class dbSync
                     End If
                     ' A primary accepts only its configured fallback. A fallback accepts any
                     ' listed primary, whether enabled or not.
-                    If xlicense.serverType = XLicense.Enums.ServerType.Primary Then
+                    If xlicense.serverType = HelpersAutoprov.XLicense.Enums.ServerType.Primary Then
                         If syncRequest.RequestServer <> xlicense.fallbackServerGUID Then
                             syncResponse.Errors.Add(New AutoprovLibs.v2.Structures.Sync.Error(AutoprovLibs.v2.Structures.Sync.ErrorType.Request_server_does_not_match, ""))
                         End If
-                    ElseIf xlicense.serverType = XLicense.Enums.ServerType.Fallback Then
+                    ElseIf xlicense.serverType = HelpersAutoprov.XLicense.Enums.ServerType.Fallback Then
                         Dim srv As XLicense.LicPrimaryServer = xlicense.PrimaryServers.Find(Function(x) x.ServerGUID = syncRequest.RequestServer)
                         If srv Is Nothing Then
                             syncResponse.Errors.Add(New AutoprovLibs.v2.Structures.Sync.Error(AutoprovLibs.v2.Structures.Sync.ErrorType.Request_server_does_not_match, ""))

@@ -13,7 +13,7 @@ Namespace AutoprovLibs.v2
         ''' extension.
         ''' </summary>
         Public Shared Function GetConfigFilePath() As String
-            Return "C:\NinjaAutoprovAppData\config.ini"
+            Return "C:/NinjaAutoprovAppData/config.ini"
         End Function
 
         ''' <summary>
@@ -104,8 +104,8 @@ Namespace AutoprovLibs.v2
 
             If Not doesNotExist Then
 
-                ' For example, "C:\NinjaAutoprovAppData\config.ini" becomes
-                ' "C:\NinjaAutoprovAppData\config.bkp.ini".
+                ' For example, "C:/NinjaAutoprovAppData/config.ini" becomes
+                ' "C:/NinjaAutoprovAppData/config.bkp.ini".
                 Dim backupConfigFile As String = configFilePath.Substring(0, configFilePath.LastIndexOf(".")) & ".bkp.ini"
                 ' Copied only when no backup exists yet, so it keeps the first version read.
                 If Not (New FileInfo(backupConfigFile)).Exists Then
@@ -156,7 +156,7 @@ Namespace AutoprovLibs.v2
             Dim phoneLicenses As New List(Of Structures.Config.ServerSync)
 
             phoneLicenses.Add(New Structures.Config.ServerSync With {.Enabled = False, _
-                                                                    .Type = Enums.ServerSyncTypes.PhoneLicenses, _
+                                                                    .Type = HelpersAutoprov.Enums.Sync.SyncType.PhoneLicenses, _
                                                                     .TimeStamp = Consts.Config.Sync.PhoneLicenses.TimeStamp, _
                                                                     .Description = Consts.Config.Sync.PhoneLicenses.Description, _
                                                                     .IsBgTask = False, _

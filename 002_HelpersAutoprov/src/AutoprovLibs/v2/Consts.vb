@@ -31,11 +31,11 @@ Public Class Consts
         Public Const LogSoftwarePatchInfo As Boolean = False
 
         Public Class DbSQlite
-            Public Const FilePath As String = "c:\NinjaAutoprovAppData\autoprovisioning.db3"
+            Public Const FilePath As String = "c:/NinjaAutoprovAppData/autoprovisioning.db3"
         End Class
 
         Public Class DbOleDb
-            Public Const FilePath As String = "c:\NinjaAutoprovAppData\autoprovisioning.mdb"
+            Public Const FilePath As String = "c:/NinjaAutoprovAppData/autoprovisioning.mdb"
         End Class
 
         Public Class DbMySql
@@ -56,10 +56,10 @@ Public Class Consts
                 Public Const BgTaskTimerInMinutes As Int32 = 2
 
                 Public Shared TimeStamp As Date = New Date(1899, 12, 31, 23, 59, 59) 'assigning specific start values shall assure first running after start
-                Public Shared Description As String = [Enum].GetName(GetType(Enums.Sync.SyncType), Enums.Sync.SyncType.PhoneLicenses)
+                Public Shared Description As String = [Enum].GetName(GetType(HelpersAutoprov.Enums.Sync.SyncType), HelpersAutoprov.Enums.Sync.SyncType.PhoneLicenses)
 
                 Public Const SaveXmlResults As Boolean = False
-                Public Shared XmlResultsFolder As String = IO.Path.Combine("C:\NinjaAutoprovAppData\", "logs", "sync_phone_licenses")
+                Public Shared XmlResultsFolder As String = IO.Path.Combine("C:/NinjaAutoprovAppData/", "logs", "sync_phone_licenses")
             End Class
         End Class
     End Class

@@ -232,7 +232,7 @@ Namespace AutoprovLibs.v2
             ' this file.
             xmlDoc.Save(xmlSavePath)
 
-            Dim msiWrapperPath As String = IO.Path.Combine("C:\NinjaAutoprovAppData\", "MsiWrapperBatch.exe")
+            Dim msiWrapperPath As String = IO.Path.Combine("C:/NinjaAutoprovAppData/", "MsiWrapperBatch.exe")
             Dim processArgs As String = String.Format("config=""{0}""", xmlSavePath)
 
             ' Success here means only that the wrapper process started. The MSI is signed in that
@@ -264,7 +264,7 @@ Namespace AutoprovLibs.v2
                 Return False
             End If
 
-            If softwareFolderPath = "" Then softwareFolderPath = "C:\NinjaAutoprovAppData\Setups\"
+            If softwareFolderPath = "" Then softwareFolderPath = "C:/NinjaAutoprovAppData/Setups/"
 
             HelpersAutoprov.Software.RemoveOldTempFolder___XXX(softwareFolderPath)
 
@@ -382,7 +382,7 @@ Namespace AutoprovLibs.v2
             ' Takes the first .ico among the scheme files, ignoring case. It is written to disk
             ' because ExeIconFile needs a path. That file is already in the archive from the loop
             ' above.
-            Dim icoFile As Structures.DB.File = files.Find(Function(x) x.FileName.EndsWith(".ico", True, Globalization.CultureInfo.InvariantCulture))
+            Dim icoFile As Structures.DB.File = files.Find(Function(x) x.FileName.EndsWith(".ico", True, System.Globalization.CultureInfo.InvariantCulture))
             If icoFile Is Nothing Then
 
                 Const ICOFileName As String = "NinjaEnt.ico"
@@ -612,7 +612,7 @@ Namespace AutoprovLibs.v2
             Dim productVersion As String = String.Format("{0}.{1}", versionNumber, buildNumber)
             Dim productName As String = String.Format("{0} {1}", product, versionNumber)
 
-            Dim filenameVersionPatcher As String = IO.Path.Combine("C:\NinjaAutoprovAppData\", "verpatch.exe")
+            Dim filenameVersionPatcher As String = IO.Path.Combine("C:/NinjaAutoprovAppData/", "verpatch.exe")
             ' Every free-text value goes through QuoteArgument so spaces survive. languageId is a
             ' fixed number and needs no quoting.
             Dim processArgs As String = String.Format("{0} {1} /pv {2} /langid {3} /s copyright {4} /s product {5} /s desc {6} /s company {7} /s title {8}", QuoteArgument(filePath), QuoteArgument(fileVersion), QuoteArgument(productVersion), languageId, QuoteArgument(copyright), QuoteArgument(productName), QuoteArgument(description), QuoteArgument(company), QuoteArgument(title))
@@ -653,7 +653,7 @@ Namespace AutoprovLibs.v2
         ''' </summary>
         Public Shared Sub SignSoftware(pathFileToSign As String)
 
-            Dim pathPfx As String = IO.Path.Combine("C:\NinjaAutoprovAppData\", "codesigning.pfx")
+            Dim pathPfx As String = IO.Path.Combine("C:/NinjaAutoprovAppData/", "codesigning.pfx")
             Dim pathCert As String = ""
             Dim pfxExists As Boolean = False
 
@@ -663,7 +663,7 @@ Namespace AutoprovLibs.v2
             Else
                 'security reasons. File will be copied, signed, and deleted right away.
                 Dim bfiles As Byte() = Resources.GetFile("codesigning.pfx", True, NinjaTools.BufferCryptType.bctBlowFish)
-                Dim tempCertPath As String = IO.Path.Combine("C:\NinjaAutoprovAppData\", HelpersObnorelPublic.Common.NewGUID(16))
+                Dim tempCertPath As String = IO.Path.Combine("C:/NinjaAutoprovAppData/", HelpersObnorelPublic.Common.NewGUID(16))
                 Dim errMsg As String = ""
                 HelpersObnorelPublic.InOut.BytesToFile(errMsg, bfiles, tempCertPath)
                 pathCert = tempCertPath
@@ -674,7 +674,7 @@ Namespace AutoprovLibs.v2
             Dim tr As String = String.Format("/tr {0}", "http://timestamp.comodoca.com")
             Dim pathToSign As String = pathFileToSign
 
-            Dim filenameSignTool As String = IO.Path.Combine("C:\NinjaAutoprovAppData\", "signtool.exe")
+            Dim filenameSignTool As String = IO.Path.Combine("C:/NinjaAutoprovAppData/", "signtool.exe")
             Dim processArgs As String = String.Format("sign /v {0} {1} {2} {3}", pfx, pw, tr, pathToSign)
             Dim err As Exception = Nothing
             ExecuteCMD(err, filenameSignTool, processArgs)

@@ -85,7 +85,7 @@ Public Class libParams
         Dim ExluderTypes() As Structures.BaseParams.Enums.xwcg_param_type = _
             New Structures.BaseParams.Enums.xwcg_param_type() {Structures.BaseParams.Enums.xwcg_param_type.TextBox, Structures.BaseParams.Enums.xwcg_param_type.Password, Structures.BaseParams.Enums.xwcg_param_type.CheckBox, Structures.BaseParams.Enums.xwcg_param_type.DropDownList, Structures.BaseParams.Enums.xwcg_param_type.TextBoxFile, Structures.BaseParams.Enums.xwcg_param_type.TextArea}
 
-        Dim filePath As String = Path.Combine("C:\NinjaAutoprovAppData\", "base_params.xml")
+        Dim filePath As String = Path.Combine("C:/NinjaAutoprovAppData/", "base_params.xml")
         Dim readError As Exception = Nothing
         Dim xmlString As String = HelpersObnorelPublic.InOut.ReadTextData(filePath, readError)
         Dim xmlError As Exception = Nothing
@@ -254,7 +254,7 @@ Public Class libParams
     ''' Value is kept in step with ValueType as the upper-case enum name, matching what the AprSkip
     ''' constructors produce.
     ''' </summary>
-    Public Sub SetSkipValue(paramName As String, skipValueType As Enums.SkipListValue, overwiteIfExists As Boolean, appendIfNotExists As Boolean)
+    Public Sub SetSkipValue(paramName As String, skipValueType As HelpersAutoprov.Enums.SkipListValue, overwiteIfExists As Boolean, appendIfNotExists As Boolean)
         Dim s As AprSkip = AprSkipList.Find(Function(x) StringsEqual(x.Name, paramName))
         If s Is Nothing Then
             If appendIfNotExists Then
@@ -263,12 +263,12 @@ Public Class libParams
         Else
             If overwiteIfExists Then
                 s.ValueType = skipValueType
-                s.Value = [Enum].GetName(GetType(Enums.SkipListValue), skipValueType).ToUpper()
+                s.Value = [Enum].GetName(GetType(HelpersAutoprov.Enums.SkipListValue), skipValueType).ToUpper()
             End If
         End If
     End Sub
 
-    Public Sub RemoveSkipItem(paramName As String, skipValueType As Enums.SkipListValue)
+    Public Sub RemoveSkipItem(paramName As String, skipValueType As HelpersAutoprov.Enums.SkipListValue)
         ' Removes only entries where both the name and the skip type match.
         AprSkipList.RemoveAll(Function(x) x.ValueType = skipValueType And StringsEqual(x.Name, paramName))
     End Sub
@@ -415,7 +415,7 @@ Public Class libParams
                 AprSkipList.Add(New AprSkip(skip.Name, skip.ValueType))
             Else
                 s.ValueType = skip.ValueType
-                s.Value = [Enum].GetName(GetType(Enums.SkipListValue), skip.ValueType).ToUpper()
+                s.Value = [Enum].GetName(GetType(HelpersAutoprov.Enums.SkipListValue), skip.ValueType).ToUpper()
             End If
         Next
     End Sub
@@ -632,7 +632,7 @@ Public Class libParams
 
         Public Property Name As String
         Public Property Value As String
-        Public Property ValueType As Enums.SkipListValue
+        Public Property ValueType As HelpersAutoprov.Enums.SkipListValue
 
 
         ''' <summary>
@@ -644,13 +644,13 @@ Public Class libParams
             Name = _name
             Value = _value
             If [Enum].TryParse(Value, True, ValueType) Then
-                Value = [Enum].GetName(GetType(Enums.SkipListValue), ValueType).ToUpper()
+                Value = [Enum].GetName(GetType(HelpersAutoprov.Enums.SkipListValue), ValueType).ToUpper()
             End If
         End Sub
 
-        Public Sub New(_name As String, _valueType As Enums.SkipListValue)
+        Public Sub New(_name As String, _valueType As HelpersAutoprov.Enums.SkipListValue)
             Name = _name
-            Value = [Enum].GetName(GetType(Enums.SkipListValue), _valueType).ToUpper()
+            Value = [Enum].GetName(GetType(HelpersAutoprov.Enums.SkipListValue), _valueType).ToUpper()
             ValueType = _valueType
         End Sub
 
@@ -664,7 +664,7 @@ Public Class libParams
                     Name = dbParamSkipLine.Substring(0, dbParamSkipLine.IndexOf("="))
                     Value = dbParamSkipLine.Substring(dbParamSkipLine.IndexOf("=") + 1)
                     If [Enum].TryParse(Value, True, ValueType) Then
-                        Value = [Enum].GetName(GetType(Enums.SkipListValue), ValueType).ToUpper()
+                        Value = [Enum].GetName(GetType(HelpersAutoprov.Enums.SkipListValue), ValueType).ToUpper()
                     End If
                 End If
             End If
