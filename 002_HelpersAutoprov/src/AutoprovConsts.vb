@@ -1115,6 +1115,7 @@ Public Class AutoprovConsts
 
     Public Enum paramsVariables
         AutoprovURL
+        AutoprovBaseURL
     End Enum
 
 End Class

@@ -1,5 +1,5 @@
-Imports HelpersTerziusPublic.SQL2
-Imports HelpersTerziusPublic.SQL2.MySQL.CheckDB
+Imports HelpersObnorelPublic.SQL2
+Imports HelpersObnorelPublic.SQL2.MySQL.CheckDB
 Imports TerziusPublic.Misc
 Imports TerziusPublic.SQL2
 Imports TerziusPublic.TypeConverter
@@ -9,7 +9,7 @@ Namespace HelpersAutoprov
 Partial Public Class Queries
     Partial Public Class CheckDB
         Partial Private Class MySQL
-            Inherits HelpersTerziusPublic.SQL2.MySQL.CheckDB
+            Inherits HelpersObnorelPublic.SQL2.MySQL.CheckDB
 
             '-------------------------------------------------------------------------------------------------------------------------------
             Private Shared Sub poll_reload()

@@ -2,7 +2,7 @@ Namespace HelpersAutoprov
 Partial Public Class Queries
     Partial Public Class CheckDB
         Partial Private Class MySQL
-            Inherits HelpersTerziusPublic.SQL2.MySQL.CheckDB
+            Inherits HelpersObnorelPublic.SQL2.MySQL.CheckDB
             ''' <summary>
             ''' Each entry gives the column name, its type and the column it is placed after. The
             ''' first column names none, so list order is the column order the table check aims for.
@@ -43,7 +43,7 @@ Partial Public Class Queries
 
                 ' The table is looked up through GetTableName, so the check targets whatever name
                 ' that returns for the enum value.
-                HelpersTerziusPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_contacts), list_columns)
+                HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_contacts), list_columns)
             End Sub
 
             Private Shared Sub files()
@@ -58,7 +58,7 @@ Partial Public Class Queries
                 list_columns.Add(New TableField("CreatedDate", FieldType.DATETIME, "FileBytes", False, "", False, False, ""))
                 list_columns.Add(New TableField("RoboTimeStamp", FieldType.TIMESTAMP, "CreatedDate", True, "", False, False, ""))
 
-                HelpersTerziusPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_files), list_columns)
+                HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_files), list_columns)
             End Sub
 
             Private Shared Sub forms()
@@ -75,7 +75,7 @@ Partial Public Class Queries
                 list_columns.Add(New TableField("Deleted", FieldType.BLEANO, "positioning", False, "", False, False, ""))
                 list_columns.Add(New TableField("RoboTimeStamp", FieldType.TIMESTAMP, "Deleted", True, "", False, False, ""))
 
-                HelpersTerziusPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_forms), list_columns)
+                HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_forms), list_columns)
             End Sub
 
             Private Shared Sub groups()
@@ -90,7 +90,7 @@ Partial Public Class Queries
                 list_columns.Add(New TableField("Deleted", FieldType.BLEANO, "params", False, "", False, False, ""))
                 list_columns.Add(New TableField("RoboTimeStamp", FieldType.TIMESTAMP, "Deleted", True, "", False, False, ""))
 
-                HelpersTerziusPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_groups), list_columns)
+                HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_groups), list_columns)
             End Sub
 
             ''' <summary>
@@ -127,18 +127,18 @@ Partial Public Class Queries
                     ' inserted without it get '' instead of NULL. It runs on every start, and
                     ' repeating it on a column that already matches changes nothing.
                     Dim sql As String = String.Format("ALTER TABLE {0} MODIFY {1} {2} NOT NULL DEFAULT '';", tblName, "reqLIC", "VARCHAR(255)")
-                    HelpersTerziusPublic.SQL2.ExecuteCommand(sql)
+                    HelpersObnorelPublic.SQL2.ExecuteCommand(sql)
                 Catch ex As Exception
                 End Try
                 ' When reqID is already gone the DROP fails, and the empty Catch swallows the
                 ' error.
                 Try
                     Dim sql As String = String.Format("ALTER TABLE {0} DROP reqID;", tblName)
-                    HelpersTerziusPublic.SQL2.ExecuteCommand(sql)
+                    HelpersObnorelPublic.SQL2.ExecuteCommand(sql)
                 Catch ex As Exception
                 End Try
                 ' Runs last so it works on the table as the two ALTER statements left it.
-                HelpersTerziusPublic.SQL2.CheckDBTable(tblName, list_columns)
+                HelpersObnorelPublic.SQL2.CheckDBTable(tblName, list_columns)
             End Sub
 
             ''' <summary>
@@ -157,7 +157,7 @@ Partial Public Class Queries
                 list_columns.Add(New TableField("Position", FieldType.INTEGER, "FormBorder", False, "", False, False, ""))
                 list_columns.Add(New TableField("TopMost", FieldType.BLEANO, "Position", False, "", False, False, ""))
 
-                HelpersTerziusPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_message_editor), list_columns)
+                HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_message_editor), list_columns)
             End Sub
 
             Private Shared Sub messages()
@@ -172,7 +172,7 @@ Partial Public Class Queries
                 list_columns.Add(New TableField("Deleted", FieldType.BLEANO, "messageXML", False, "", False, False, ""))
                 list_columns.Add(New TableField("RoboTimeStamp", FieldType.TIMESTAMP, "Deleted", True, "", False, False, ""))
 
-                HelpersTerziusPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_messages), list_columns)
+                HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_messages), list_columns)
             End Sub
 
             Private Shared Sub params()
@@ -189,7 +189,7 @@ Partial Public Class Queries
                 list_columns.Add(New TableField("Deleted", FieldType.BLEANO, "messageXML", False, "", False, False, ""))
                 list_columns.Add(New TableField("RoboTimeStamp", FieldType.TIMESTAMP, "Deleted", True, "", False, False, ""))
 
-                HelpersTerziusPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_params), list_columns)
+                HelpersObnorelPublic.SQL2.CheckDBTable(HelpersAutoprov.DB.GetTableName(AutoprovConsts.dbTables.ninja_params), list_columns)
             End Sub
 
             ''' <summary>
@@ -206,10 +206,10 @@ Partial Public Class Queries
                 list_columns.Add(New TableField("PollDate", FieldType.DATETIME, "AccountGUID", False, "", False, False, ""))
                 ' The column check runs first, so both key columns exist before the key is read
                 ' back.
-                HelpersTerziusPublic.SQL2.CheckDBTable(tblName, list_columns)
+                HelpersObnorelPublic.SQL2.CheckDBTable(tblName, list_columns)
 
 
-                Dim primaryKeys = HelpersTerziusPublic.SQL2.MySQL.CheckDB.GetPrimaryKeys(tblName)
+                Dim primaryKeys = HelpersObnorelPublic.SQL2.MySQL.CheckDB.GetPrimaryKeys(tblName)
                 ' Or evaluates both Contains calls, and if either name is missing the key is
                 ' rebuilt. For example, a key of only LICID becomes LICID, SchemeGUID. When both
                 ' are present nothing is touched, even if the key has more columns.
@@ -219,7 +219,7 @@ Partial Public Class Queries
                     primaryKeys.Clear()
                     primaryKeys.Add("LICID")
                     primaryKeys.Add("SchemeGUID")
-                    HelpersTerziusPublic.SQL2.MySQL.CheckDB.AddPrimaryKeys(tblName, primaryKeys)
+                    HelpersObnorelPublic.SQL2.MySQL.CheckDB.AddPrimaryKeys(tblName, primaryKeys)
                 End If
             End Sub
         End Class

@@ -150,6 +150,10 @@ Partial Public Class Queries
     End Class
 
     Public Class DB
+        ' Inside Queries this class hides HelpersAutoprov.DB, so its GetTableName is passed on here.
+        Public Shared Function GetTableName(ByVal dbTable As AutoprovConsts.dbTables) As String
+            Return HelpersAutoprov.DB.GetTableName(dbTable)
+        End Function
         Public Class Files
 
             ''' <summary> Return list of file. </summary>

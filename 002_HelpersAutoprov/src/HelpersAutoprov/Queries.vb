@@ -63,9 +63,9 @@ Partial Public Class Queries
         ''' never writes to the database.
         ''' </summary>
         Private Shared Sub CheckBasicConfiguration()
-            Dim baseTables As dbTables() = {dbTables.ninja_schemes, dbTables.ninja_params, dbTables.ninja_messages}
+            Dim baseTables As AutoprovConsts.dbTables() = {AutoprovConsts.dbTables.ninja_schemes, AutoprovConsts.dbTables.ninja_params, AutoprovConsts.dbTables.ninja_messages}
             Dim cntTableRows As Integer = 0
-            For Each baseTable As dbTables In baseTables
+            For Each baseTable As AutoprovConsts.dbTables In baseTables
                 ' An empty filter counts every row of the table, deleted or not.
                 cntTableRows += SELECT_COUNT_FROM_TABLE(DB.GetTableName(baseTable), "")
             Next
@@ -96,8 +96,8 @@ Partial Public Class Queries
         Private Shared Function UpdateAccountCredentials() As Boolean
             Dim result As Boolean = False
 
-            Dim tableName As String = String.Format(DB.GetTableName(dbTables.ninja_accounts))
-            Dim tableName_cred As String = String.Format(DB.GetTableName(dbTables.ninja_account_credentials))
+            Dim tableName As String = String.Format(DB.GetTableName(AutoprovConsts.dbTables.ninja_accounts))
+            Dim tableName_cred As String = String.Format(DB.GetTableName(AutoprovConsts.dbTables.ninja_account_credentials))
 
             ' Both tables are read in full with no filter, so memory use grows with the number of
             ' accounts.
@@ -138,13 +138,13 @@ Partial Public Class Queries
         End Function
 
         Public Shared Sub CheckDefaultConfig()
-            Dim tableName As String = DB.GetTableName(dbTables.ninja_configuration)
+            Dim tableName As String = DB.GetTableName(AutoprovConsts.dbTables.ninja_configuration)
             ' Only rows not marked deleted count. A table holding only deleted rows therefore gets
             ' a fresh default row as well.
             If SELECT_COUNT_FROM_TABLE(tableName, "Deleted=0") = 0 Then
                 Dim arFieldValues As New ArrayList
                 ' The same new GUID is the GUID column value and the key passed to SaveRow.
-                Dim rowGUID As String = Common.NewGUID(32)
+                Dim rowGUID As String = HelpersObnorelPublic.Common.NewGUID(32)
                 arFieldValues.Add(New FieldValue("GUID", rowGUID))
                 arFieldValues.Add(New FieldValue("active", 1))
                 arFieldValues.Add(New FieldValue("AprTemplatePath", "c:\xwcg\xwcg_template.apr"))
@@ -157,12 +157,12 @@ Partial Public Class Queries
         End Sub
 
         Public Shared Sub CheckDefaultAgent()
-            Dim tableName As String = DB.GetTableName(dbTables.ninja_agents)
+            Dim tableName As String = DB.GetTableName(AutoprovConsts.dbTables.ninja_agents)
             ' Seeds a super administrator only when no undeleted agent exists. Its login name and
             ' password are both "1".
             If SELECT_COUNT_FROM_TABLE(tableName, "Deleted=0") = 0 Then
                 Dim arFieldValues As New ArrayList
-                Dim rowGUID As String = Common.NewGUID(32)
+                Dim rowGUID As String = HelpersObnorelPublic.Common.NewGUID(32)
                 arFieldValues.Add(New FieldValue("GUID", rowGUID))
                 arFieldValues.Add(New FieldValue("active", 1))
                 arFieldValues.Add(New FieldValue("isSuperAdmin", 1))
@@ -256,7 +256,7 @@ Partial Public Class Queries
                 fields.Add(New TableField("UseCryptedParams", FieldType._Password, "DownloadFileName"))
                 fields.Add(New TableField("Deleted", FieldType._Bool, "UseCryptedParams"))
                 fields.Add(New TableField("RoboTimeStamp", FieldType._Timestamp, "Deleted", True))
-                SQL2.CheckDBTable(DB.GetTableName(dbTables.ninja_configuration), fields)
+                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_configuration), fields)
             End Sub
 #End Region
 
@@ -268,7 +268,7 @@ Partial Public Class Queries
                 fields.Add(New TableField("SettingValue", FieldType._Password, "SettingName"))
                 fields.Add(New TableField("SettingData", FieldType._Binary, "SettingValue", True))
                 fields.Add(New TableField("RoboTimeStamp", FieldType._Timestamp, "SettingData"))
-                SQL2.CheckDBTable(DB.GetTableName(dbTables.ninja_app_settings), fields)
+                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_app_settings), fields)
             End Sub
 #End Region
 
@@ -289,7 +289,7 @@ Partial Public Class Queries
                 fields.Add(New TableField("CreatedDate", FieldType._DateTime, "Email"))
                 fields.Add(New TableField("Deleted", FieldType._Bool, "CreatedDate"))
                 fields.Add(New TableField("RoboTimeStamp", FieldType._Timestamp, "Deleted", True))
-                SQL2.CheckDBTable(DB.GetTableName(dbTables.ninja_agents), fields)
+                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_agents), fields)
             End Sub
 #End Region
 
@@ -310,7 +310,7 @@ Partial Public Class Queries
                 fields.Add(New TableField("CRMSecurityToken", FieldType._Text, "CostUnit"))
                 fields.Add(New TableField("Deleted", FieldType._Bool, "CRMSecurityToken"))
                 fields.Add(New TableField("RoboTimeStamp", FieldType._Timestamp, "Deleted", True))
-                SQL2.CheckDBTable(DB.GetTableName(dbTables.ninja_accounts), fields)
+                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_accounts), fields)
             End Sub
 #End Region
 
@@ -325,7 +325,7 @@ Partial Public Class Queries
                 fields.Add(New TableField("AuthUsername", FieldType._GermanText, "Username"))
                 fields.Add(New TableField("Password", FieldType._GermanText, "AuthUsername"))
                 fields.Add(New TableField("RoboTimeStamp", FieldType._Timestamp, "Deleted"))
-                SQL2.CheckDBTable(DB.GetTableName(dbTables.ninja_account_credentials), fields)
+                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_account_credentials), fields)
             End Sub
 #End Region
 
@@ -338,7 +338,7 @@ Partial Public Class Queries
                 fields.Add(New TableField("CntRows", FieldType._Decimal, "CntTables"))
                 fields.Add(New TableField("CntErrors", FieldType._Decimal, "CntRows"))
                 fields.Add(New TableField("CreatedDate", FieldType._DateTime, "CntErrors"))
-                SQL2.CheckDBTable(DB.GetTableName(dbTables.ninja_autobackup), fields)
+                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_autobackup), fields)
             End Sub
 #End Region
 
@@ -354,7 +354,7 @@ Partial Public Class Queries
                 fields.Add(New TableField("Designation", FieldType._GermanText, "Expanded"))
                 fields.Add(New TableField("CreatedDate", FieldType._DateTime, "Designation"))
                 fields.Add(New TableField("RoboTimeStamp", FieldType._Timestamp, "CreatedDate", True))
-                SQL2.CheckDBTable(DB.GetTableName(dbTables.ninja_contact_groups), fields)
+                SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_contact_groups), fields)
             End Sub
 #End Region
 #End Region

@@ -83,7 +83,7 @@ Namespace HelpersAutoprov
                     ' 0001, the minimum Date. The CreatedDate default is whatever Common.OleDbDate
                     ' returns for that value. It is computed each time this method runs, not
                     ' written out as fixed text.
-                    n.Add(New TableField("CreatedDate", FieldType.Freal, Common.OleDbDate(#12:00:00 AM#, True), False, False))
+                    n.Add(New TableField("CreatedDate", FieldType.Freal, HelpersObnorelPublic.Common.OleDbDate(#12:00:00 AM#, True), False, False))
                     n.Add(New TableField("Deleted", FieldType.Finteger, "0", False, False))
                     n.Add(New TableField("RoboTimeStamp", FieldType.Freal, "", False, False))
 
@@ -156,7 +156,7 @@ Namespace HelpersAutoprov
 
                     ' Same CreatedDate default as in agents: the OleDbDate value for the minimum
                     ' Date, computed on each run.
-                    n.Add(New TableField("CreatedDate", FieldType.Freal, Common.OleDbDate(#12:00:00 AM#, True), False, False))
+                    n.Add(New TableField("CreatedDate", FieldType.Freal, HelpersObnorelPublic.Common.OleDbDate(#12:00:00 AM#, True), False, False))
 
                     SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_autobackup), n)
 
@@ -254,7 +254,7 @@ Namespace HelpersAutoprov
                     n.Add(New TableField("FileBytes", FieldType.Fblob, "", False, False))
 
                     ' Same CreatedDate default as in agents and autobackup.
-                    n.Add(New TableField("CreatedDate", FieldType.Freal, Common.OleDbDate(#12:00:00 AM#, True), False, False))
+                    n.Add(New TableField("CreatedDate", FieldType.Freal, HelpersObnorelPublic.Common.OleDbDate(#12:00:00 AM#, True), False, False))
                     n.Add(New TableField("RoboTimeStamp", FieldType.Freal, "", False, False))
 
                     SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_files), n)

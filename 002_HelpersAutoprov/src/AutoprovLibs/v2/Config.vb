@@ -1,5 +1,6 @@
 Imports System.Xml
 Imports HelpersObnorelPublic
+Imports Log = HelpersAutoprov.Log
 Imports HelpersAutoprov
 Imports System.Configuration
 Imports System.IO

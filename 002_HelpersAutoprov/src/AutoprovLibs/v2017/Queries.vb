@@ -3,6 +3,8 @@ Imports System.Text
 Imports System.Web
 Imports HelpersAutoprov
 Imports HelpersObnorelPublic
+Imports Common = HelpersObnorelPublic.Common
+Imports Log = HelpersAutoprov.Log
 
 Namespace AutoprovLibs.v2017
 

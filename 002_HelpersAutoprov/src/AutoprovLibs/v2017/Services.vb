@@ -1,5 +1,6 @@
 Imports HelpersAutoprov
 Imports HelpersObnorelPublic
+Imports Common = HelpersObnorelPublic.Common
 Imports AutoprovLibs.v2
 
 Namespace AutoprovLibs.v2017

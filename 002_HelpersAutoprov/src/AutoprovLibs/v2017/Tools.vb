@@ -1,5 +1,6 @@
 Imports HelpersAutoprov
 Imports HelpersObnorelPublic
+Imports Common = HelpersObnorelPublic.Common
 Imports System.Text.RegularExpressions
 Imports AutoprovLibs.v2
 Imports AutoprovLibs.Sandbox.WelbevioProvisioing
