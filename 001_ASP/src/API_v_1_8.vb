@@ -15,6 +15,10 @@ Imports HelpersObnorelPublic.XML.XmlBuilder
 Imports HelpersObnorelPublic.XML
 Imports AutoprovLibs.v1.Controllers
 Imports AutoprovLibs.v2.Enums
+Imports Common = HelpersObnorelPublic.Common
+Imports DB = AutoprovLibs.v2.Structures.DB
+Imports Queries = AutoprovLibs.v2.Queries
+Imports Queries2 = HelpersAutoprov.Queries.Queries2
 
 Friend Class API_v_1_8
    Private Enum qsParamName

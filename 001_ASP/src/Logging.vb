@@ -62,7 +62,7 @@ Friend Class Logging
                 mailReceivers.Add(New EmailReceiver(EmailReceiverType.Normal, "logs@mailhost.example"))
 
                 Dim mailSubject As String = String.Format("provisioning.example logging, log_type {0} ({1})", CInt(logType), logType.ToString)
-                strhtml = RenderControl(ctrlFile)
+                strhtml = HTML.RenderControl(ctrlFile)
 
                 Dim sendMailError As String = ""
                 EMail.SendMail(smtpSettings, mailReceivers, mailSubject, strhtml, Nothing, sendMailError)

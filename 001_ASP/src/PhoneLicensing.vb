@@ -4,7 +4,8 @@ Imports Microsoft.VisualBasic
 Imports HelpersAutoprov.Enums
 Imports DBDayTrigger
 Imports DBHourTrigger
-Imports Queries2
+Imports HelpersAutoprov.Queries.Queries2
+Imports Common = HelpersObnorelPublic.Common
 Imports AutoprovLibs
 Imports HelpersAutoprov
 Imports HelpersObnorelPublic

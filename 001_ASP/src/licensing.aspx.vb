@@ -3,7 +3,8 @@ Imports System.Xml
 Imports HelpersObnorelPublic
 Imports AutoprovLibs
 Imports HelpersAutoprov
-Imports Queries2
+Imports HelpersAutoprov.Queries.Queries2
+Imports Common = HelpersObnorelPublic.Common
 Imports System.Threading
 Imports System.Web.Configuration
 
@@ -319,7 +320,7 @@ Partial Public Class licenseRequest
             Dim inP As New v2017.Cloud.IncomingParams.Licensing With {.BrandID = QS.BrandID, .SchemeGUID = QS.SchemeGUID, .CustomerNumber = QS.CustomerNumber}
 
             Dim exs As New List(Of v2017.Cloud.Exception)
-            Dim resp As String = CStr(v2017.Cloud.Tools.BuildXML(exs, v2017.Cloud.Enums.RequestType.LICENSING, inP, lic, v2017.Cloud.Enums.XmlOutputFormat.XmlString))
+            Dim resp As String = CStr(v2017.Cloud.Tools.BuildXML(exs, v2017.Cloud.Enums.RequestType.FormLicensing, inP, lic, v2017.Cloud.Enums.XmlOutputFormat.XmlString))
             XML.XmlBuilder.XmlAppendNode(xmlDoc, xDataNode, "SDKLicense", resp)
 
             If QS.IsTestRequest Then XML.XmlBuilder.XmlAppendNode(xmlDoc, xDataNode, "TestRequest", QS.IsTestRequest.ToString)
@@ -619,11 +620,11 @@ Partial Public Class licenseRequest
             RequestType = Enums.ServiceRequestType.NOTSET
             If strRequestType > "" Then
                 strRequestType = strRequestType.ToLower
-                If strRequestType = System.Enum.GetName(GetType(Enums.ServiceRequestType), Enums.ServiceRequestType.NEW) Then
+                If strRequestType = "new" Then
                     RequestType = Enums.ServiceRequestType.NEW
-                ElseIf strRequestType = System.Enum.GetName(GetType(Enums.ServiceRequestType), Enums.ServiceRequestType.UPDATE) Then
+                ElseIf strRequestType = "update" Then
                     RequestType = Enums.ServiceRequestType.UPDATE
-                ElseIf strRequestType = System.Enum.GetName(GetType(Enums.ServiceRequestType), Enums.ServiceRequestType.DELETE) Then
+                ElseIf strRequestType = "delete" Then
                     RequestType = Enums.ServiceRequestType.DELETE
                 End If
             End If

@@ -20,6 +20,10 @@ Imports AutoprovLibs.v2.Structures
 Imports AutoprovLibs.v2.Setup
 Imports HelpersAutoprov
 Imports HelpersAutoprov.Queries.Queries2
+Imports DB = AutoprovLibs.v2.Structures.DB
+Imports Params = HelpersAutoprov.Params
+Imports Log = HelpersObnorelPublic.Log
+Imports Exception = System.Exception
 
 Partial Public Class services
     Inherits System.Web.UI.Page
@@ -430,7 +434,7 @@ Partial Public Class services
                 '/ LEGGI E RESTITUISCI IL PARAMETRO LOOKASIDEFILE
                 '/ Legge il parametro \CompilerValue\ArchiveName dal database e usa quello come file name di ritorno.
                 '/ se il parametro non è trovato o è vuoto, usare il nome del file trovato per scheme guid
-                Dim dr As DataRow = XWCG.getParams(schemeGUID, "", ParamsTypes.PT_DeviceParams, MessageTypes.MT_NotSet)
+                Dim dr As DataRow = Queries2.XWCG.getParams(schemeGUID, "", ParamsTypes.PT_DeviceParams, MessageTypes.MT_NotSet)
                 If dr IsNot Nothing Then
 
                     Dim paramsStr As String = dr.Item("params")
@@ -651,7 +655,7 @@ Partial Public Class services
 
             '/ il phone ID esiste, carichiamo i parametri inviati via http
             Dim enableBrand As Boolean = phoneScheme.isBrand And _license.enableBranding
-            Dim enableACSPlugin As Boolean = ModuleIsEnabled(_license, XLicense.Enums.Modules.ACSAuthPlugin)
+            Dim enableACSPlugin As Boolean = ModuleIsEnabled(_license, XLicense.Enums.Modules.ACS_Provisioning)
 
             If Not enableBrand And Not enableACSPlugin Then
                 '/ ACS request On non abilitate
@@ -757,7 +761,7 @@ Partial Public Class services
             Dim paramAlternativeSetup As String = Params.GetParamValue(paramsCompilerStr, "\CompilerValue\AlternativeSetup")
             Dim outSetupTemplate As String = IIf(enableCustomBrand, Params.GetParamValue(paramsCompilerStr, "\CompilerValue\SetupTemplate"), "")
             Dim SoftwareVersionInfo As SoftwareTemplateFileInfo = SoftwareNEW.GetVersionInfo(brandname, phoneScheme.setupTemplate, paramAlternativeSetup, outSetupTemplate)
-            Dim packageType As SoftwarePackageType = SoftwarePackageType.Compile_NEW_package
+            Dim packageType As SoftwarePackageType = SoftwarePackageType.EXE
             Dim MSIEnabled As Boolean = SoftwareVersionInfo.MSIEnabled
 
             Dim customSetupAPRFolder() As Byte = SoftwareNEW.GenerateAPR(_license, packageType, SoftwareVersionInfo.SoftwareVersionInt, MSIEnabled, phoneScheme, paramsCompilerStr, paramsLookASideStr, acs_log.ToString, True)
@@ -775,7 +779,7 @@ Partial Public Class services
 
             '/ build setup custom_setup
             AutoprovLibs.v2.Setup.BuildSoftwarePackage(packageType, phoneScheme.GUID, enableCustomBrand, brandname, HPPayPageLink, HPPayISOCurrency, SoftwareFolder _
-                                                          , SoftwareVersionInfo, customSetupAPRFolder, paramsCompilerStr, enableSignSoftware, OutputType.OutputTypeCustomSetup, fileOutName, customSetupNEWFolder, e)
+                                                          , SoftwareVersionInfo, customSetupAPRFolder, paramsCompilerStr, enableSignSoftware, OutputType.BytesBuffer, fileOutName, customSetupNEWFolder, e)
 
             If e IsNot Nothing Then
 
@@ -1018,32 +1022,32 @@ Partial Public Class services
                         '/ valida l'agente
 
                         If agent.CRMAgentGUID = "" Then
-                            importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = agent.CRMAgentGUID, .Reason = XmlAccountsImporter_Response.SkipReason.CRMAgentGUID_is_not_valid})
+                            importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = agent.CRMAgentGUID, .Reason = XmlAccountsImporter_Response.SkipReason.CRMAgentGUID_Empty})
                         End If
 
                         If agent.CRMAgentGUID.Length > 32 Then
-                            importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = agent.CRMAgentGUID, .Reason = XmlAccountsImporter_Response.SkipReason.CRMAgentGUID_exceeds_max_length_32_char})
+                            importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = agent.CRMAgentGUID, .Reason = XmlAccountsImporter_Response.SkipReason.CRMAgentGUID_ValueTooLong})
                         End If
 
                         If agent.CRMSecurityToken.Length > 32 Then
-                            importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = agent.CRMSecurityToken, .Reason = XmlAccountsImporter_Response.SkipReason.CRMSecurityToken_exceeds_max_length_32_char})
+                            importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = agent.CRMSecurityToken, .Reason = XmlAccountsImporter_Response.SkipReason.CRMSecurityToken_ValueTooLong})
                         End If
 
                         If agent.FirstName.Length > 255 Then
-                            importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = agent.FirstName, .Reason = XmlAccountsImporter_Response.SkipReason.FirstName_exceeds_max_length_255_char})
+                            importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = agent.FirstName, .Reason = XmlAccountsImporter_Response.SkipReason.Firstname_ValueTooLong})
                         End If
 
                         If agent.LastName.Length > 255 Then
-                            importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = agent.LastName, .Reason = XmlAccountsImporter_Response.SkipReason.LastName_exceeds_max_length_255_char})
+                            importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = agent.LastName, .Reason = XmlAccountsImporter_Response.SkipReason.Lastname_ValueTooLong})
                         End If
 
 
                         If agent.IntUsername.Length > 255 Then
-                            importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = agent.IntUsername, .Reason = XmlAccountsImporter_Response.SkipReason.IntUsername_exceeds_max_length_255_char})
+                            importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = agent.IntUsername, .Reason = XmlAccountsImporter_Response.SkipReason.IntUsername_ValueTooLong})
                         End If
 
                         If agent.IntPassword.Length > 255 Then
-                            importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = agent.IntPassword, .Reason = XmlAccountsImporter_Response.SkipReason.IntPassword_exceeds_max_length_255_char})
+                            importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = agent.IntPassword, .Reason = XmlAccountsImporter_Response.SkipReason.IntPassword_ValueTooLong})
                         End If
 
                         '/ credentials
@@ -1051,24 +1055,24 @@ Partial Public Class services
 
                             If credential.Index < 0 Or credential.Index > 9 Then
 
-                                importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = credential.Index, .Reason = XmlAccountsImporter_Response.SkipReason.SipAccountIndex_is_not_valid})
+                                importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = credential.Index, .Reason = XmlAccountsImporter_Response.SkipReason.SipAccountIndex_Value_shoul_be_between_0_and_9})
 
                             End If
 
                             If credential.DisplayName.Length > 255 Then
-                                importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = credential.DisplayName, .Reason = XmlAccountsImporter_Response.SkipReason.SipAccountDisplayName_exceeds_max_length_255_char})
+                                importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = credential.DisplayName, .Reason = XmlAccountsImporter_Response.SkipReason.SipAccount_DisplayName_ValueTooLong})
                             End If
 
                             If credential.Username.Length > 255 Then
-                                importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = credential.Username, .Reason = XmlAccountsImporter_Response.SkipReason.SipAccountUsername_exceeds_max_length_255_char})
+                                importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = credential.Username, .Reason = XmlAccountsImporter_Response.SkipReason.SipAccount_Username_ValueTooLong})
                             End If
 
                             If credential.AuthUsername.Length > 255 Then
-                                importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = credential.AuthUsername, .Reason = XmlAccountsImporter_Response.SkipReason.SipAccountAuthUsername_exceeds_max_length_255_char})
+                                importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = credential.AuthUsername, .Reason = XmlAccountsImporter_Response.SkipReason.SipAccount_AuthUsername_ValueTooLong})
                             End If
 
                             If credential.Password.Length > 255 Then
-                                importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = credential.Password, .Reason = XmlAccountsImporter_Response.SkipReason.SipCredentialsPassword_exceeds_max_length_255_char})
+                                importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .SkippedValue = credential.Password, .Reason = XmlAccountsImporter_Response.SkipReason.SipAccount_Password_ValueTooLong})
                             End If
 
                         Next
@@ -1092,7 +1096,7 @@ Partial Public Class services
                                 aList.Add(agentGUID)
                             Else
                                 '/ skip this
-                                importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .Reason = XmlAccountsImporter_Response.SkipReason.Old_data_not_imported})
+                                importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .Reason = XmlAccountsImporter_Response.SkipReason.TimeStampSkip})
                                 Continue For
                             End If
                         End If

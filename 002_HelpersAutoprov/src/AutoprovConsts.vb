@@ -974,6 +974,7 @@ Public Class AutoprovConsts
     Public Enum MessageTypes
 
         [NotSet] = -1
+        MT_NotSet = [NotSet]
 
         GlobalError = 1
 
@@ -997,6 +998,9 @@ Public Class AutoprovConsts
         ErrorParams
 
         EditorCustomParams = 9
+        CompilerValue
+        PT_DeviceParams
+        PT_LookASideFile
 
     End Enum
 
@@ -1101,6 +1105,20 @@ Public Class AutoprovConsts
         sync_phoneids_deletes
         sync_phoneids_updates
         logs_poll_force_demo
+        ninja_xml_profiles_system
+        ninja_brands
+        ninja_profiles
+        ninja_scripts
+        ninja_translations
+        GUI_ImportExport
+        GUI_ImportExportSQL
+        GUI_ImportExportXSQL
+        ninja_keys_license_activation
+        ninja_keys_instances
+        tb_phone_licenses
+        tb_shop_licenses_log
+        tb_click_to_load_configuration
+        ninja_keys_license_export
     End Enum
 
 

@@ -69,8 +69,8 @@ Namespace HelpersAutoprov
         ''' Returns True only when the settings were read and the field table has id and value
         ''' columns. Non-numeric counts leave the caller's value unchanged.
         ''' </summary>
-        Public Shared Function GetAppConfiguration(ByRef softwareFolderPath As String, ByRef pageTitle As String, ByRef countAccounts As Int32, ByRef countAgents As Int32, _
-    ByRef countAllLogs As Int32, ByVal countGroups As Int32, ByRef countLogs As Int32, ByRef countSchemes As Int32) As Boolean
+        Public Shared Function GetAppConfiguration(ByRef softwareFolderPath As String, Optional ByRef pageTitle As String = "", Optional ByRef countAccounts As Int32 = 0, Optional ByRef countAgents As Int32 = 0, _
+    Optional ByRef countAllLogs As Int32 = 0, Optional ByRef countGroups As Int32 = 0, Optional ByRef countLogs As Int32 = 0, Optional ByRef countSchemes As Int32 = 0) As Boolean
 
             Dim ret As Boolean = False
 

@@ -12,7 +12,7 @@ Public Class Enums
     End Enum
 
     ''' <summary>
-    ''' The tens digit groups reasons: 1x register, 2x unregister, 3x and 4x validation, 5x poll.
+    ''' The tens digit groups reasons: 1x register, 2x unregister, 3x and 4x validation, 5x poll, 6x API.
     ''' </summary>
     Public Enum RegUnregReason
         'R|U --> Register or Unregister
@@ -59,6 +59,8 @@ Public Class Enums
         Validation_Unregister_could_not_decrypt_str = 49
 
         Poll_Unregister_phone_unregitered = 51
+
+        api_unreg = 61                  'UNREGISTER through the licence API
 
     End Enum
 
@@ -143,6 +145,19 @@ Public Class Enums
         request_shop_customer_license_codes
         create_shop_customer_license_code
         decrease_shop_customer_license_counter
+        ' The names the licence pages use for the same values.
+        [NEW] = request_license
+        UPDATE = update_license
+        DELETE = remove_license
+        REQUEST_NEW = request_license
+        REQUEST_UPDATE = update_license
+        REQUEST_DELETE = remove_license
+        REQUEST_PHONE_LICENSE_KEY = create_shop_customer_license_code
+        REQUEST_DECREASE = decrease_shop_customer_license_counter
+    End Enum
+
+    Public Enum LicenseTypes
+        Licensing = 1
     End Enum
 
     ''' <summary>

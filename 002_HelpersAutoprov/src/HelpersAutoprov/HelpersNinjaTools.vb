@@ -29,7 +29,7 @@ Public Class HelpersNinjaTools
         Dim res As String = NT.EncryptString(PlainStr, SaltKey)
         Return res
     End Function
-    Public Shared Function DecryptString(ByVal EncryptedStr As String, ByVal SaltKey As String) As String
+    Public Shared Function DecryptString(ByVal EncryptedStr As String, Optional ByVal SaltKey As String = "") As String
         Dim NT As NinjaComTools = GetNinjaToolsFromApplication()
         Dim res As String = NT.DecryptString(EncryptedStr, SaltKey)
         Return res

@@ -228,6 +228,11 @@ Namespace HelpersObnorelPublic
             Return FirstRow(FillTable("SELECT * FROM " & table & WhereOrder(where, "") & If(limitToOne, " LIMIT 1", "")))
         End Function
 
+        ''' <summary>Every row whose keyField equals keyValue.</summary>
+        Public Shared Function SELECT_FROM_TABLE(table As String, keyValue As Object, keyField As String, orderBy As String) As DataTable
+            Return FillTable(String.Format("SELECT * FROM {0} WHERE {1}=@key", table, Q(keyField)) & WhereOrder("", orderBy), If(keyValue, ""))
+        End Function
+
         ''' <summary>First row whose keyField equals keyValue, or Nothing.</summary>
         Public Shared Function SELECT_ROW_FROM_TABLE(table As String, keyValue As Object, keyField As String, orderBy As String) As DataRow
             Dim sql As String = String.Format("SELECT * FROM {0} WHERE {1}=@key", table, Q(keyField))
