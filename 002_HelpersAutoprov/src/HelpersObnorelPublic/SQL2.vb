@@ -189,6 +189,37 @@ Namespace HelpersObnorelPublic
             End Using
             Return ds
         End Function
+
+        ''' <summary>
+        ''' Runs the statement with its @placeholders bound to the values: each FieldValue's Name
+        ''' is a placeholder without the @. Returns the rows of the first result set (an empty
+        ''' table when there is none); throws on a database error.
+        ''' </summary>
+        Public Shared Function GetDataTable(sql As String, parameters As List(Of FieldValue)) As DataTable
+            Using conn As MySqlConnection = OpenConnection()
+                Using cmd As MySqlCommand = NewCommand(conn, sql)
+                    If parameters IsNot Nothing Then parameters.ForEach(Sub(p) AddParam(cmd, "@" & p.Name, p.Value))
+                    Dim dt As New DataTable
+                    Using da As New MySqlDataAdapter(cmd)
+                        da.Fill(dt)
+                    End Using
+                    Return dt
+                End Using
+            End Using
+        End Function
+
+        ''' <summary>
+        ''' As GetDataTable(sql, parameters), for statements without result: returns the number of
+        ''' rows matched; throws on a database error.
+        ''' </summary>
+        Public Shared Function ExecuteCommand(sql As String, parameters As List(Of FieldValue)) As Integer
+            Using conn As MySqlConnection = OpenConnection()
+                Using cmd As MySqlCommand = NewCommand(conn, sql)
+                    If parameters IsNot Nothing Then parameters.ForEach(Sub(p) AddParam(cmd, "@" & p.Name, p.Value))
+                    Return cmd.ExecuteNonQuery()
+                End Using
+            End Using
+        End Function
 #End Region
 
 #Region "SELECT"

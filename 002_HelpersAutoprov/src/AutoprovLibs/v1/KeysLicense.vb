@@ -1,5 +1,3 @@
-Imports System.Text.RegularExpressions
-
 Namespace AutoprovLibs.v1
 
 ''' <summary>
@@ -203,15 +201,24 @@ Public Class Autoprovisioning
 #Region "SQL helpers"
 
     ''' <summary>
-    ''' SQL2 takes values as parameters only for single-key lookups (SELECT_ROW_FROM_TABLE) and
-    ''' writes (SaveRow). The multi-row reads below put values into their WHERE text only after
-    ''' they are reduced to a safe alphabet: keys to hex by GetClearCode, identifiers checked by
-    ''' this pattern, flags as 0/1. Free text (customer and invoice numbers) is compared in memory.
+    ''' Rows of a query whose values are all parameters: conditions are (column, value) pairs
+    ''' joined with AND, written as `column`=@pN. The column names are this class's constants.
     ''' </summary>
-    Private Shared ReadOnly SafeToken As New Regex("^[A-Za-z0-9{}_\-]{1,128}$", RegexOptions.Compiled)
+    Private Shared Function SelectRows(ByVal table As String, ByVal conditions As List(Of KeyValuePair(Of String, Object)), ByVal orderBy As String) As DataTable
+        Dim sql As New System.Text.StringBuilder
+        sql.AppendFormat("SELECT * FROM {0}", table)
+        Dim parameters As New List(Of HelpersObnorelPublic.SQL2.FieldValue)
+        For i As Integer = 0 To conditions.Count - 1
+            sql.Append(If(i = 0, " WHERE ", " AND "))
+            sql.AppendFormat("`{0}`=@p{1}", conditions(i).Key, i)
+            parameters.Add(New HelpersObnorelPublic.SQL2.FieldValue("p" & i, conditions(i).Value))
+        Next
+        If orderBy > "" Then sql.AppendFormat(" ORDER BY {0}", orderBy)
+        Return HelpersObnorelPublic.SQL2.GetDataTable(sql.ToString, parameters)
+    End Function
 
-    Private Shared Function IsSafeToken(ByVal value As String) As Boolean
-        Return value IsNot Nothing AndAlso SafeToken.IsMatch(value)
+    Private Shared Function Condition(ByVal column As String, ByVal value As Object) As KeyValuePair(Of String, Object)
+        Return New KeyValuePair(Of String, Object)(column, value)
     End Function
 
     Private Shared Function ClearKey(ByVal licenseKey As String) As String
@@ -320,8 +327,7 @@ Public Class Autoprovisioning
         Dim list As New List(Of JugglerKey.JugglerKeyPhoneID)
         Dim key As String = ClearKey(storedKey)
         If key = "" Then Return list
-        ' key holds hex digits only (see SafeToken).
-        Dim dt As DataTable = HelpersObnorelPublic.SQL2.SELECT_FROM_TABLE(PhoneIdsTable, String.Format("LicenseKey='{0}'", key), "CreatedDate ASC")
+        Dim dt As DataTable = SelectRows(PhoneIdsTable, New List(Of KeyValuePair(Of String, Object)) From {Condition("LicenseKey", key)}, "CreatedDate ASC")
         For Each r As AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes_phoneids In HelpersObnorelPublic.Data.DataTableToList(Of AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes_phoneids)(dt)
             list.Add(New JugglerKey.JugglerKeyPhoneID With {
                 .GUID = r.GUID,
@@ -337,28 +343,28 @@ Public Class Autoprovisioning
     End Function
 
     ''' <summary>
-    ''' The keys of one scheme, newest first, narrowed by the filter. An empty or malformed scheme
-    ''' GUID gives an empty list.
+    ''' The keys of one scheme, newest first, narrowed by the filter. An empty scheme GUID gives an
+    ''' empty list.
     ''' </summary>
     Public Function GetLicenseKeyList(ByVal filter As LicenseKeyListFilter) As List(Of AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes)
         Dim empty As New List(Of AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes)
-        If filter Is Nothing OrElse Not IsSafeToken(filter.SchemeGUID) Then Return empty
+        If filter Is Nothing OrElse String.IsNullOrEmpty(filter.SchemeGUID) Then Return empty
 
-        Dim wheres As New ArrayList
-        wheres.Add(String.Format("SchemeGUID='{0}'", filter.SchemeGUID))
+        Dim conditions As New List(Of KeyValuePair(Of String, Object))
+        conditions.Add(Condition("SchemeGUID", filter.SchemeGUID))
         If filter.DisplayDeletedKeys = LicenseKeyListFilter.DeletedKeys.NotDeleted OrElse filter.DisplayDeletedKeys = LicenseKeyListFilter.DeletedKeys.Deleted Then
-            wheres.Add(String.Format("Deleted={0}", CInt(filter.DisplayDeletedKeys)))
+            conditions.Add(Condition("Deleted", CInt(filter.DisplayDeletedKeys)))
         End If
         If filter.DisplayActiveKeys = LicenseKeyListFilter.ActiveKeys.NotActive OrElse filter.DisplayActiveKeys = LicenseKeyListFilter.ActiveKeys.Active Then
-            wheres.Add(String.Format("IsActive={0}", CInt(filter.DisplayActiveKeys)))
+            conditions.Add(Condition("IsActive", CInt(filter.DisplayActiveKeys)))
         End If
         If filter.DisplayTrialKeys = LicenseKeyListFilter.TrialKeys.NoTrial OrElse filter.DisplayTrialKeys = LicenseKeyListFilter.TrialKeys.Trial Then
-            wheres.Add(String.Format("IsTestKey={0}", CInt(filter.DisplayTrialKeys)))
+            conditions.Add(Condition("IsTestKey", CInt(filter.DisplayTrialKeys)))
         End If
         Dim key As String = ClearKey(filter.LicenseKey)
-        If key > "" Then wheres.Add(String.Format("LicenseKey='{0}'", key))
+        If key > "" Then conditions.Add(Condition("LicenseKey", key))
 
-        Dim dt As DataTable = HelpersObnorelPublic.SQL2.SELECT_FROM_TABLE(CodesTable, wheres, "CreatedDate DESC")
+        Dim dt As DataTable = SelectRows(CodesTable, conditions, "CreatedDate DESC")
         Dim list As List(Of AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes) = HelpersObnorelPublic.Data.DataTableToList(Of AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes)(dt)
 
         If Not filter.DisplayLicenseKeys Then
@@ -373,8 +379,9 @@ Public Class Autoprovisioning
     ''' <summary>
     ''' The key already issued for the same shop order line, or "". A stored, not deleted key
     ''' matches when every non-empty argument equals its column (customer GUID, shop customer,
-    ''' invoice and article GUIDs, customer and invoice number). At least one GUID must be given,
-    ''' and the table must have the shop columns (intern requests); otherwise "".
+    ''' invoice and article GUIDs, customer and invoice number; the database compares text without
+    ''' regard to case). At least one GUID must be given, and the table must have the shop columns
+    ''' (intern requests); otherwise "". The oldest match wins.
     ''' </summary>
     Public Function GetExistingLicenseKey(ByVal customerGUID As String, ByVal shopCustomerGUID As String, ByVal shopInvoiceGUID As String, ByVal shopArticleGUID As String,
                                           ByVal customerNumber As String, ByVal invoiceNumber As String) As String
@@ -386,21 +393,20 @@ Public Class Autoprovisioning
         }
         Dim given As List(Of KeyValuePair(Of String, String)) = guidFields.FindAll(Function(x) Not String.IsNullOrEmpty(x.Value))
         If given.Count = 0 Then Return ""
-        ' A value outside the identifier alphabet cannot be stored by the shop either.
-        If given.Exists(Function(x) Not IsSafeToken(x.Value)) Then Return ""
 
         Dim cols As HashSet(Of String) = TableColumns(CodesTable)
         If given.Exists(Function(x) Not cols.Contains(x.Key)) Then Return ""
 
-        Dim wheres As New ArrayList
-        wheres.Add("Deleted=0")
+        Dim conditions As New List(Of KeyValuePair(Of String, Object))
+        conditions.Add(Condition("Deleted", 0))
         For Each g As KeyValuePair(Of String, String) In given
-            wheres.Add(String.Format("{0}='{1}'", g.Key, g.Value))
+            conditions.Add(Condition(g.Key, g.Value))
         Next
-        Dim dt As DataTable = HelpersObnorelPublic.SQL2.SELECT_FROM_TABLE(CodesTable, wheres, "CreatedDate ASC")
+        If Not String.IsNullOrEmpty(customerNumber) Then conditions.Add(Condition("CustomerNumber", customerNumber))
+        If Not String.IsNullOrEmpty(invoiceNumber) Then conditions.Add(Condition("InvoiceNumber", invoiceNumber))
+
+        Dim dt As DataTable = SelectRows(CodesTable, conditions, "CreatedDate ASC")
         For Each r As DataRow In dt.Rows
-            If Not String.IsNullOrEmpty(customerNumber) AndAlso Not String.Equals(Convert.ToString(r("CustomerNumber")), customerNumber) Then Continue For
-            If Not String.IsNullOrEmpty(invoiceNumber) AndAlso Not String.Equals(Convert.ToString(r("InvoiceNumber")), invoiceNumber) Then Continue For
             Dim key As String = Convert.ToString(r("LicenseKey"))
             If key > "" Then Return key
         Next
