@@ -1,9 +1,12 @@
 #!/usr/bin/env bash
-# Builds everything and runs all the tests (MariaDB is started as needed).
+# Builds everything, starts MariaDB and the site (127.0.0.1:8090, database autoprov_site) and runs
+# all the tests; the site is stopped after.
 set -e
 cd "$(dirname "$0")/.."
 dotnet build Autoprov.sln -nologo -v:q
-DB_NAME=autoprov_test bash scripts/db.sh
+export SITE_PORT=${SITE_PORT:-8090}
+PORT=$SITE_PORT DB_NAME=autoprov_site NO_BUILD=1 bash scripts/start.sh
+trap 'bash scripts/stop.sh $SITE_PORT' EXIT
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 set +e
 mono "$runner" tests/bin/Debug/net48/Tests.dll -noshadow -parallel none -xml /tmp/autoprov-tests.xml

@@ -4,7 +4,7 @@ Imports Microsoft.VisualBasic
 Imports HelpersAutoprov.Enums
 Imports DBDayTrigger
 Imports DBHourTrigger
-Imports HelpersAutoprov.Queries.Queries2
+Imports Queries2 = HelpersAutoprov.Queries.Queries2
 Imports Common = HelpersObnorelPublic.Common
 Imports AutoprovLibs
 Imports HelpersAutoprov

@@ -368,7 +368,7 @@ Partial Public Class services
         Dim xmlStr As String = InOut.ReadTextData(strFolderCompleteName, strError)
         Dim xMasterLicense As XMLMasterLicenseOnlineCheck = Data.XMLtoGeneric(Of XMLMasterLicenseOnlineCheck)(xmlStr, "NinjaAutoprov", strError)
 
-        Dim customer As XMLMasterLicenseOnlineCheck.xMasterLicenseOnlineCheck.xCustomer = xMasterLicense.MasterLicenseOnlineCheck.Customers.Find(Function(x) x.GUID = _license.customerGUID)
+        Dim customer As XMLMasterLicenseOnlineCheck.xMasterLicenseOnlineCheck.xCustomer = xMasterLicense.MasterLicenseOnlineCheck.Customers.Find(Function(x) x.GUID = masterReq.CustomerGUID)
 
         Dim masterResp As New MasterResponse
         If customer IsNot Nothing Then
