@@ -1,7 +1,8 @@
 #!/usr/bin/env bash
 # Builds, prepares MariaDB and the data folder, and serves the site on 127.0.0.1:$PORT
 # (fastcgi-mono-server4 behind nginx). PORT (default 8080) and DB_NAME (default autoprov) may be set,
-# so that more than one instance can run side by side. Stop it with scripts/stop.sh.
+# so that more than one instance can run side by side; SITE_BIN names another folder of built
+# assemblies. Stop it with scripts/stop.sh.
 set -e
 ROOT=$(cd "$(dirname "$0")/.." && pwd)
 PORT=${PORT:-8080}
@@ -17,7 +18,7 @@ mkdir -p "$DATA/logs" "$DATA/Setups" "$RUN/www/bin"
 for f in "$ROOT"/data/NinjaAutoprovAppData/*; do [ -e "$DATA/$(basename "$f")" ] || cp -r "$f" "$DATA/"; done
 sed -i "s/Database=[^;]*;/Database=$DB_NAME;/" "$DATA/config.ini"
 cp -r "$ROOT"/site/. "$RUN/www/"
-cp "$ROOT"/001_ASP/src/bin/Debug/net48/*.dll "$RUN/www/bin/"
+cp "${SITE_BIN:-$ROOT/001_ASP/src/bin/Debug/net48}"/*.dll "$RUN/www/bin/"
 
 cat > "$RUN/nginx.conf" <<CONF
 pid $RUN/nginx.pid;
@@ -45,7 +46,7 @@ nohup fastcgi-mono-server4 /applications=/:"$RUN/www" /socket=tcp:127.0.0.1:$((P
 echo $! > "$RUN/fastcgi.pid"
 nginx -c "$RUN/nginx.conf" -p "$RUN"
 for i in $(seq 1 60); do
-  curl -s -o /dev/null "http://127.0.0.1:$PORT/services.aspx?Timestamp" && break
+  curl -sf -o /dev/null "http://127.0.0.1:$PORT/services.aspx?Timestamp" && break
   sleep 1
 done
 echo "serving on http://127.0.0.1:$PORT/"

@@ -1225,10 +1225,9 @@ Namespace ASP
             __BuildControlTree(Me)
             ' Adds the two files recorded in the constructor to this request's dependencies.
             Me.AddWrappedFileDependencies(__fileDependencies)
-            ' Request validation is off for this page and for controls that inherit the setting.
+            ' Request validation is off (web.config, as Mono's System.Web has no ValidateRequestMode).
             ' Posted text, such as the customer number, the licence key or the hidden field
             ' values, reaches the code without being checked for markup.
-            Me.ValidateRequestMode = System.Web.UI.ValidateRequestMode.Disabled
         End Sub
 
         <DebuggerNonUserCode()>

@@ -45,7 +45,6 @@ Namespace ASP
             ' Relies on __fileDependencies set by the constructor, which always runs before
             ' FrameworkInitialize.
             Me.AddWrappedFileDependencies(__fileDependencies)
-            Me.ValidateRequestMode = System.Web.UI.ValidateRequestMode.Disabled
         End Sub
 
         <DebuggerNonUserCode()>

@@ -49,10 +49,10 @@ Namespace HelpersAutoprov
         Private Shared Function GetXmlPath(ByVal WC_CONFIG_DATA_PATH As String) As String
             Dim ret As String = WC_CONFIG_DATA_PATH
 
-            ' A path whose second and third characters are ":\" counts as absolute, so
+            ' A path whose second and third characters are ":\" or ":/" counts as absolute, so
             ' "C:\data\x.xml" is kept and "App_Data\x.xml" gets the physical application path
             ' prefixed. This branch needs a current HTTP request.
-            If ret > "" AndAlso ret.Length > 2 And ret.Substring(1).StartsWith(":\") = False Then
+            If ret > "" AndAlso ret.Length > 2 And ret.Substring(1).StartsWith(":\") = False And ret.Substring(1).StartsWith(":/") = False Then
                 Dim rq As System.Web.HttpRequest = System.Web.HttpContext.Current.Request
                 ret = rq.PhysicalApplicationPath & ret
             End If
@@ -213,18 +213,19 @@ Namespace HelpersAutoprov
 
         ''' <summary>
         ''' Uses the same absolute-path rule as GetXmlPath. Relative paths need a current HTTP
-        ''' request.
+        ''' request. The result is a full path (a drive-letter path resolves under the working
+        ''' folder where there are no drives), so XML readers that take it as a URI find the file.
         ''' </summary>
         Public Shared Function System_GetFilePath(ByVal defaultPath As String) As String
             Dim ret As String
             ret = defaultPath
 
-            If ret > "" AndAlso ret.Length > 2 And ret.Substring(1).StartsWith(":\") = False Then
+            If ret > "" AndAlso ret.Length > 2 And ret.Substring(1).StartsWith(":\") = False And ret.Substring(1).StartsWith(":/") = False Then
                 Dim rq As System.Web.HttpRequest = System.Web.HttpContext.Current.Request
                 ret = rq.PhysicalApplicationPath & ret
             End If
 
-            Return ret
+            Return IO.Path.GetFullPath(ret)
         End Function
 
         Public Shared Function GetAutoprovURL(ByVal sender As GetAutoprovUrlCaller) As String

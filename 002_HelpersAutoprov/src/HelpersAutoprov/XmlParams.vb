@@ -33,7 +33,7 @@ Friend Class XmlParamsReader
 
         Dim ds As New DataSet
         Try
-            ds.ReadXml(fn)
+            ds.ReadXml(Common.System_GetFilePath(fn))
         Catch ex As Exception
             err = ex.Message
             'Return a dataset even if the xml file is not found

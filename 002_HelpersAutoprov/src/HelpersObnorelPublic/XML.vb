@@ -18,7 +18,9 @@ Namespace HelpersObnorelPublic
         Public Shared Sub SetNodeValue(ByVal filePath As String, ByVal xpath As String, ByVal value As String)
             If Not File.Exists(filePath) Then Return
             Dim doc As New XmlDocument
-            doc.Load(filePath)
+            Using fs As New FileStream(filePath, FileMode.Open, FileAccess.Read)
+                doc.Load(fs)
+            End Using
             If doc.DocumentElement Is Nothing Then Return
             Dim node As XmlNode = If(xpath.StartsWith("/"), doc.SelectSingleNode(xpath), doc.DocumentElement.SelectSingleNode(xpath))
             If node Is Nothing Then Return
