@@ -1,11 +1,14 @@
 #!/usr/bin/env bash
-# Builds everything, starts MariaDB and the site (127.0.0.1:8090, database autoprov_site) and runs
+# Builds everything, starts MariaDB and the site (127.0.0.1:$SITE_PORT, default 8090, database
+# $SITE_DB, default autoprov_site) and runs
 # all the tests; the site is stopped after.
 set -e
 cd "$(dirname "$0")/.."
 dotnet build Autoprov.sln -nologo -v:q
 export SITE_PORT=${SITE_PORT:-8090}
-PORT=$SITE_PORT DB_NAME=autoprov_site NO_BUILD=1 bash scripts/start.sh
+export SITE_DB=${SITE_DB:-autoprov_site}
+bash scripts/db.sh && mysql -uroot -e "DROP DATABASE IF EXISTS \`$SITE_DB\`"
+PORT=$SITE_PORT DB_NAME=$SITE_DB NO_BUILD=1 bash scripts/start.sh
 trap 'bash scripts/stop.sh $SITE_PORT' EXIT
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 set +e
