@@ -23,6 +23,12 @@ Public Class LibraryRulesTests
         TestDb.Query(Db, "ALTER TABLE ninja_keys_license_codes DROP COLUMN ValidUntil")
         HelpersAutoprov.Queries.CheckDB.CheckDbTables(HelpersAutoprov.XLicense.Enums.ServerType.Fallback, True, True)
         Assert.Equal(1, TestDb.Query(Db, "SHOW COLUMNS FROM ninja_keys_license_codes LIKE 'ValidUntil'").Rows.Count)
+
+        ' Every start drops ninja_logs.reqID and the check adds it again: many starts must not wear the table out.
+        For i As Integer = 1 To 30
+            HelpersAutoprov.Queries.CheckDB.CheckDbTables(HelpersAutoprov.XLicense.Enums.ServerType.Fallback, False, False)
+        Next
+        Assert.Equal(1, TestDb.Query(Db, "SHOW COLUMNS FROM ninja_logs LIKE 'reqID'").Rows.Count)
     End Sub
 
     <Fact>

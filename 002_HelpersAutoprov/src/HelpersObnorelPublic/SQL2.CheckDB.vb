@@ -30,7 +30,10 @@ Namespace HelpersObnorelPublic
                     If Not present.Contains(f.Name) Then
                         Dim sql As String = String.Format("ALTER TABLE {0} ADD COLUMN {1}", table, f.ColumnDefinition())
                         If f.AfterColumn > "" AndAlso present.Contains(f.AfterColumn) Then sql &= " AFTER " & Q(f.AfterColumn)
-                        ExecuteCommand(sql)
+                        ' A copying ALTER rebuilds the table: columns dropped instantly before (logs()
+                        ' drops reqID at every start) would otherwise stay hidden in the row format
+                        ' until the row size limit refuses further columns.
+                        ExecuteCommand(sql & ", ALGORITHM=COPY")
                         present.Add(f.Name)
                     End If
                 Next
