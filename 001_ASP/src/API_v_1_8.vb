@@ -287,9 +287,6 @@ Friend Class API_v_1_8
       LicenseKey = _request.QueryString.Item("aid")
       PhoneID = _request.QueryString.Item("licid")
       LICID = ""
-      If Not IsAllowedToUseThisService(LicenseKey, True, "", False) Then
-         Exit Sub
-      End If
       '-----------------------------------------
       If str > "" And sessionid > "" Then
          str = Replace(str, " ", "+")
@@ -312,6 +309,9 @@ Friend Class API_v_1_8
       End If
       '-----------------------------------------
       LicenseKey = v1.JugglerLicenser.GetClearCode(LicenseKey)
+      If Not IsAllowedToUseThisService(LicenseKey, True, "", False) Then
+         Exit Sub
+      End If
       Dim UnregisterPhone As Boolean
       UnregisterPhone = Queries2.NinjaLicensing.UnregisterPhone(LicenseKey, PhoneID, LICID)
       If UnregisterPhone Then

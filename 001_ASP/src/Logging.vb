@@ -56,7 +56,7 @@ Friend Class Logging
                         End With
                     End If
                 Next
-                Dim smtpSettings As New Structures.SMTP("mail.mailhost.example", 25, False, "system@mailhost.example", "SMTP_PASSWORD_PLACEHOLDER", "system@mailhost.example", "provisioning.example")
+                Dim smtpSettings As New Structures.SMTP(System.Web.Configuration.WebConfigurationManager.AppSettings("SMTP_HOST"), CInt(System.Web.Configuration.WebConfigurationManager.AppSettings("SMTP_PORT")), False, "system@mailhost.example", "SMTP_PASSWORD_PLACEHOLDER", "system@mailhost.example", "provisioning.example")
 
                 Dim mailReceivers As New List(Of EmailReceiver)
                 mailReceivers.Add(New EmailReceiver(EmailReceiverType.Normal, "logs@mailhost.example"))

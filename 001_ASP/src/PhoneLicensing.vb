@@ -107,10 +107,10 @@ Friend Class PhoneLicensing
                             Dim retByte() As Byte = Data.SerializeObject(retStr, licenseCodesDT, strSessionID)
                             If retStr = "" Then
                                 HTTP.ResponseBYTE(retByte, "data.bin", HTTP.ResponseType.Binary, Nothing, False)
+                                Exit Sub
                             Else
                                 strResponse = "ERROR;1021;ResponseRequestLicense(request_shop_customer_license_codes), exception: " & retStr
                             End If
-                            Exit Sub
 
                         Case ServiceRequestType.REQUEST_PHONE_LICENSE_KEY
                             Dim phoneIDLicenseKey() As Byte
@@ -167,10 +167,10 @@ Friend Class PhoneLicensingX
         Dim codeRequest As AutoprovSharedLibs.Structures.Request.LicenseCodeSet = Data.DeserializeObject(Of AutoprovSharedLibs.Structures.Request.LicenseCodeSet)(byteself, True, strSessionID)
         Select Case codeRequest.RequestType
             Case AutoprovSharedLibs.Structures.Request.RequestType.COMPARE
-                Dim licenscodeDataRow As DataRow = SQL2.SELECT_ROW_FROM_TABLE("ninja_key_license_codes", codeRequest.LicenseCode.GUID, "GUID", "")
+                Dim licenscodeDataRow As DataRow = SQL2.SELECT_ROW_FROM_TABLE("ninja_keys_license_codes", codeRequest.LicenseCode.GUID, "GUID", "")
                 Dim serverCode As AutoprovSharedLibs.Structures.LicenseCode = Data.DataRowToGeneric(Of AutoprovSharedLibs.Structures.LicenseCode)(licenscodeDataRow)
                 Dim serverCodeCondition As String = String.Format("LicenseKey='{0}'", If(codeRequest.LicenseCode.LicenseKey, "").Replace("'", "''"))
-                Dim serverPhoneIDCodeData As DataTable = SQL2.SELECT_FROM_TABLE("ninja_key_license_codes_phoneids", serverCodeCondition, "")
+                Dim serverPhoneIDCodeData As DataTable = SQL2.SELECT_FROM_TABLE("ninja_keys_license_codes_phoneids", serverCodeCondition, "")
                 serverCode.LicenseCodesPhoneIDs = Data.DataTableToList(Of AutoprovSharedLibs.Structures.LicenseCodesPhoneID)(serverPhoneIDCodeData)
                 Dim result As Boolean = True
 

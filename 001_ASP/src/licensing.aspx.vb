@@ -575,7 +575,7 @@ Partial Public Class licenseRequest
                 End If
 
                 Dim ninjaProfile As v2.Structures.AutoprovProfile = Profiles.GetProfile(SchemeGUID)
-                If ninjaProfile.Scheme Is Nothing OrElse ninjaProfile.Scheme.GUID = "" Then
+                If ninjaProfile Is Nothing OrElse ninjaProfile.Scheme Is Nothing OrElse ninjaProfile.Scheme.GUID = "" Then
                     QueryStringError = [Error].Profile_not_found
                     Exit Sub
                 End If
@@ -620,11 +620,11 @@ Partial Public Class licenseRequest
             RequestType = Enums.ServiceRequestType.NOTSET
             If strRequestType > "" Then
                 strRequestType = strRequestType.ToLower
-                If strRequestType = "new" Then
+                If strRequestType = System.Enum.GetName(GetType(Enums.ServiceRequestType), Enums.ServiceRequestType.NEW) Then
                     RequestType = Enums.ServiceRequestType.NEW
-                ElseIf strRequestType = "update" Then
+                ElseIf strRequestType = System.Enum.GetName(GetType(Enums.ServiceRequestType), Enums.ServiceRequestType.UPDATE) Then
                     RequestType = Enums.ServiceRequestType.UPDATE
-                ElseIf strRequestType = "delete" Then
+                ElseIf strRequestType = System.Enum.GetName(GetType(Enums.ServiceRequestType), Enums.ServiceRequestType.DELETE) Then
                     RequestType = Enums.ServiceRequestType.DELETE
                 End If
             End If
@@ -633,5 +633,18 @@ Partial Public Class licenseRequest
 
     End Class
 
+    ' The request types of this page: their names are the type parameter's values (compared with
+    ' the lower-cased parameter) and the answer's RequestType, their numbers the RequestType of
+    ' the remote request (services.aspx?RequestLicense_v2016: 1 new, 2 update, 3 delete). Every
+    ' other Enums member is HelpersAutoprov.Enums's.
+    Private Class Enums
+        Inherits HelpersAutoprov.Enums
+        Public Shadows Enum ServiceRequestType
+            NOTSET
+            [new]
+            update
+            delete
+        End Enum
+    End Class
 
 End Class

@@ -110,6 +110,7 @@ Partial Public Class services
             Case AutoprovSharedLibs.Enums.Services.ServiceType.DataSyncIncoming
 
                 Call ReceiveData()
+                Exit Sub
 
             Case AutoprovSharedLibs.Enums.Services.ServiceType.DataSyncManage
 
@@ -123,10 +124,12 @@ Partial Public Class services
             Case AutoprovSharedLibs.Enums.Services.ServiceType.ImportAccounts_v2016
 
                 Call ImportAccounts()
+                Exit Sub
 
             Case AutoprovSharedLibs.Enums.Services.ServiceType.ImportCRMAccounts_v2017
 
                 Call ImportCRMAccounts()
+                Exit Sub
 
 
             Case AutoprovSharedLibs.Enums.Services.ServiceType.RequestLicense_v2016
@@ -398,7 +401,8 @@ Partial Public Class services
         Dim fileExtension As String
 
         '/ estrai i parametri
-        Dim qrStrDecoded As String = Request.Url.Query.Substring(1)
+        '/ the service is named first (?svc=DownloadSoftwarePack&...), the encrypted parameters follow it
+        Dim qrStrDecoded As String = Request.Url.Query.Substring(Request.Url.Query.IndexOf("&") + 1)
         qrStrDecoded = System.Web.HttpUtility.UrlDecode(qrStrDecoded)
         qrStrDecoded = HelpersNinjaTools.DecryptString(qrStrDecoded)
         Dim qrParams() As String = Split(qrStrDecoded, "&")
@@ -425,7 +429,7 @@ Partial Public Class services
         If schemeGUID > "" And licence.Brands(0).BrandName > "" Then
 
             '/ GUID esiste?
-            Dim accountSchemeDR As DataRow = Queries2.Common.GetDataRow(dbTables.ninja_xml_profiles_system, schemeGUID)
+            Dim accountSchemeDR As DataRow = Queries2.Common.GetDataRow(dbTables.ninja_schemes, schemeGUID)
             If accountSchemeDR IsNot Nothing Then
 
                 '/ il brand è valido?
@@ -664,7 +668,7 @@ Partial Public Class services
             End If
             '/ carica la white list per il phone id
 
-            Dim paramFile As String = System.IO.Path.Combine(Request.PhysicalApplicationPath, "App_Data\white_list_params.xml")
+            Dim paramFile As String = System.IO.Path.Combine(Request.PhysicalApplicationPath, "App_Data/white_list_params.xml")
 
             Dim tblNinjaParamsWhiteList As DataTable = tblNinjaParams.Clone
             Try
@@ -1077,7 +1081,7 @@ Partial Public Class services
 
                         Next
 
-                        If importResponse.Exceptions.Find(Function(x) x.ExceptionType > 9000) IsNot Nothing Then
+                        If importResponse.Skips.Find(Function(x) x.Reason > 9000 And x.CRMAgentGUID = agent.CRMAgentGUID) IsNot Nothing Then
                             Continue For
                         End If
 

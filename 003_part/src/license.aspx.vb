@@ -11,8 +11,11 @@ Imports HelpersAutoprov.Enums
 Imports HelpersAutoprov.XLicense
 Imports HelpersLicenseForm
 Imports HelpersLicensing_2015
-Imports HelpersTerziusPublic
+Imports HelpersObnorelPublic
+Imports HelpersTerziusPublic = HelpersObnorelPublic
 Imports System.Math
+Imports Log = HelpersAutoprov.Log
+Imports Enums = HelpersAutoprov.Enums
 #End Region
 
 Partial Public Class licensing_devWELBEVIO_license
@@ -490,9 +493,9 @@ Partial Public Class licensing_devWELBEVIO_license
             If Not String.IsNullOrEmpty(incomingParamsActivationKey.LicenseKey) Then
                 status = LICID.GetPhoneStatus(incomingParamsActivationKey, pRequest.LicID, pRequest.LicID_Left, pRequest.PreviousLicID, False)
                 InfoSB.AppendLine(vbTab & "phoneStatus:" & vbTab & status)
-                ' Found means the request's own key is registered to this phone, and the lookup
+                ' Registered means the request's own key is registered to this phone, and the lookup
                 ' ends. The log is written here because Exit Sub skips the final log call.
-                If status = PhoneStatus.Found Then
+                If status = PhoneStatus.Registered Then
                     pPageSettings.Have_REAL_LicenseKey = True
                     pPageSettings.RealLicenseKeyIsRegistered = True
                     pPageSettings.LicenseKey_REAL = incomingParamsActivationKey
@@ -509,7 +512,7 @@ Partial Public Class licensing_devWELBEVIO_license
                 Dim cfg As AutoprovLibs.v2.Structures.Config = AutoprovLibs.v2.Config.GetConfig(False, 0)
                 Dim knownPhoneDays As Integer = 5
                 InfoSB.AppendLine(vbTab & "Starting sync")
-                Dim reslist As List(Of AutoprovLibs.v2.Structures.Sync.SyncResult) = dbSync.PhoneLicensing.SyncLicenses(pXLicense, cfg, knownPhoneDays, Enums.Sync.RequestType.toPL_CheckKeyLifeCycle, pRequest.LicenseKey)
+                Dim reslist As List(Of AutoprovLibs.v2.Structures.Sync.SyncResult) = dbSync.PhoneLicensing.SyncLicenses(pXLicense, cfg, knownPhoneDays, Enums.Sync.RequestType.SendOneLicenseSyncRequest, pRequest.LicenseKey)
                 InfoSB.AppendLine(vbTab & "Sync results:" & vbTab & reslist.Count)
                 ' Only the first result is checked. The loop restarts only when that result
                 ' reports at least one phone id. In every other case the code falls through to the
@@ -533,7 +536,7 @@ Partial Public Class licensing_devWELBEVIO_license
                         status = LICID.GetPhoneStatus(possiblyActiveLicenseKey, pRequest.LicID, pRequest.LicID_Left, pRequest.PreviousLicID, False)
                         InfoSB.AppendLine(vbTab & "phoneStatus:" & vbTab & status)
                         ' Same early exit as above, this time for the stored key.
-                        If status = PhoneStatus.Found Then
+                        If status = PhoneStatus.Registered Then
                             pPageSettings.Have_REAL_LicenseKey = True
                             pPageSettings.RealLicenseKeyIsRegistered = True
                             pPageSettings.LicenseKey_REAL = possiblyActiveLicenseKey
@@ -562,7 +565,7 @@ Partial Public Class licensing_devWELBEVIO_license
                     If Not pPageSettings.TrialLicenseKeyExpired Then
                         status = LICID.GetPhoneStatus(pPageSettings.LicenseKey_TRIAL, pRequest.LicID, pRequest.LicID_Left, pRequest.PreviousLicID, False)
                         InfoSB.AppendLine(vbTab & "phoneStatus:" & vbTab & status)
-                        If status = PhoneStatus.Found Then
+                        If status = PhoneStatus.Registered Then
                             pPageSettings.TrialLicenseKeyIsRegistered = True
                         End If
                     End If
@@ -576,7 +579,7 @@ Partial Public Class licensing_devWELBEVIO_license
                 Dim cfg As AutoprovLibs.v2.Structures.Config = AutoprovLibs.v2.Config.GetConfig(False, 0)
                 Dim knownPhoneDays As Integer = 5
                 InfoSB.AppendLine(vbTab & "Starting sync.")
-                Dim reslist As List(Of AutoprovLibs.v2.Structures.Sync.SyncResult) = dbSync.PhoneLicensing.SyncLicenses(pXLicense, cfg, knownPhoneDays, Enums.Sync.RequestType.toPL_CheckKeyLifeCycle, possibleActiveLicense)
+                Dim reslist As List(Of AutoprovLibs.v2.Structures.Sync.SyncResult) = dbSync.PhoneLicensing.SyncLicenses(pXLicense, cfg, knownPhoneDays, Enums.Sync.RequestType.SendOneLicenseSyncRequest, possibleActiveLicense)
                 InfoSB.AppendLine(vbTab & "Sync results:" & vbTab & reslist.Count)
                 If reslist.Count > 0 AndAlso reslist(0).CountLicenseCodesPhoneIDs > 0 Then
                     restartloop = True
@@ -627,7 +630,7 @@ Partial Public Class licensing_devWELBEVIO_license
 
         ' The default keeps all six format arguments ({0}..{5}) filled when there is no trial
         ' date. The trial text then reads with zeros.
-        Dim trialDaysFormatted_Temp() As String = {0, 0, 0, "", "", ""}
+        Dim trialDaysFormatted_Temp() As String = {0, pt_pluralDays, 0, pt_pluralHours, 0, pt_pluralMinutes}
         Dim trialDaysFormatted As String() = trialDaysFormatted_Temp
 
         If pPageSettings.LicenseKey_TRIAL IsNot Nothing Then
@@ -737,7 +740,7 @@ Partial Public Class licensing_devWELBEVIO_license
         HTML.AddCssClass(git_license_info, IIf(is_trial_relevant, css_div_ok, css_div_nok))
         ' The info box is hidden for a full license and for NotSet. Every other status shows it.
         git_license_info.Visible = Not (licStatus = LicenseStatus.full_licensed Or licStatus = LicenseStatus.NotSet)
-        If phStatus = PhoneStatus.Found Then
+        If phStatus = PhoneStatus.Registered Then
             git_license_summary.Visible = (licStatus = LicenseStatus.full_licensed)
             DisplayActivateDeactivateButtons(True, True)
             SetDiv_phone_status(True, ptStatus_registered)
@@ -781,9 +784,9 @@ Partial Public Class licensing_devWELBEVIO_license
     ''' </summary>
     Private Sub SetDiv_license_summary()
         Dim registeredPhones(2) As Integer
-        registeredPhones(0) = pPageSettings.LicenseKey_REAL.PhoneIDs.FindAll(Function(x) x.PhoneStatus = Enums.PhoneStatus.Found).Count
-        registeredPhones(1) = pPageSettings.LicenseKey_REAL.PhoneIDs.FindAll(Function(x) x.PhoneStatus = Enums.PhoneStatus.LicNotFound).Count
-        registeredPhones(2) = pPageSettings.LicenseKey_REAL.PhoneIDs.FindAll(Function(x) x.PhoneStatus = Enums.PhoneStatus.LicDeleted).Count
+        registeredPhones(0) = pPageSettings.LicenseKey_REAL.PhoneIDs.FindAll(Function(x) x.PhoneStatus = Enums.PhoneStatus.Registered).Count
+        registeredPhones(1) = pPageSettings.LicenseKey_REAL.PhoneIDs.FindAll(Function(x) x.PhoneStatus = Enums.PhoneStatus.Unregistered).Count
+        registeredPhones(2) = pPageSettings.LicenseKey_REAL.PhoneIDs.FindAll(Function(x) x.PhoneStatus = Enums.PhoneStatus.Banned).Count
 
 
         val_summary_cnt_licenseCounter.Text = pPageSettings.LicenseKey_REAL.LicenseCounterOrig

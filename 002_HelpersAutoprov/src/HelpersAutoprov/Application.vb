@@ -109,6 +109,8 @@ Public Class Application
             If reloadValue OrElse curApp(varName) Is Nothing Then
                 Dim result As Object = Nothing
                 curApp.Lock()
+                ' A failed load must not leave application state locked: every later request would wait for it.
+                Try
 
                 Select Case varName
 
@@ -155,7 +157,9 @@ Public Class Application
                 End Select
 
                 curApp(varName) = result
-                curApp.UnLock()
+                Finally
+                    curApp.UnLock()
+                End Try
             End If
         Catch ex As Exception
             Log.WriteLog("SetApplicationGlobalVariable", String.Format("Application({0}). Error: {1}", varName, ex.Message))

@@ -124,6 +124,13 @@ Public Class Enums
         Activation_status_registered = 9501
 
         Phone_set_to_demo_mode = 9999
+
+        ' The names the licence screen (licensing/devWELBEVIO/license.aspx) uses for its request checks.
+        PHONELICENSEINFO_REQUESTERROR = AES_decryption_exception
+        ERROR_MISSING_PARAMETER_SESSIONID = Empty_session_id
+        KEYMISSING = Empty_LICID
+        ERROR_MISSING_PARAMETER_SCHMEPARAMSGUID = Profile_not_found
+        ERROR_MISSING_PARAMETER_BRAND = Empty_brand_id
     End Enum
 
     Public Enum ResponseValidateStatus
@@ -145,10 +152,7 @@ Public Class Enums
         request_shop_customer_license_codes
         create_shop_customer_license_code
         decrease_shop_customer_license_counter
-        ' The names the licence pages use for the same values.
-        [NEW] = request_license
-        UPDATE = update_license
-        DELETE = remove_license
+        ' The names the shop's licence-key service (PhoneLicensing) uses for the same values.
         REQUEST_NEW = request_license
         REQUEST_UPDATE = update_license
         REQUEST_DELETE = remove_license

@@ -205,14 +205,14 @@ Public Class Log
 
     ''' <summary>
     ''' Acts only on files strictly larger than maxLength; a missing file or one of exactly
-    ''' maxLength is left alone.
+    ''' maxLength is left alone. A bigger file is set aside in its own folder as
+    ''' yyyyMMdd_HHmmss_&lt;name&gt;, so that the log starts anew.
     ''' </summary>
     Private Shared Sub DeleteFileIfTooBig(ByVal logFilePath As String, ByVal maxLength As Long)
         Try
             Dim fi As New FileInfo(logFilePath)
             If fi.Exists AndAlso fi.Length > maxLength Then
-                fi.MoveTo(String.Format("{0}_{1}", Format(Now, "yyyyMMdd_HHmmss"), fi.Name))
-                fi.Delete()
+                fi.MoveTo(Path.Combine(fi.DirectoryName, String.Format("{0}_{1}", Format(Now, "yyyyMMdd_HHmmss"), fi.Name)))
             End If
         Catch ex As Exception
         End Try

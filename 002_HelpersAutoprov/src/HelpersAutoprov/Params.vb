@@ -148,7 +148,7 @@ Public Class Params
 
     End Function
 
-    Public Shared Function GetParamValue(ByVal params As String, ByVal paramName As String, Optional ByVal delimiter As paramsListDelimiter = paramsListDelimiter.ParamsSeparator) As String
+    Public Shared Function GetParamValue(ByVal params As String, ByVal paramName As String, Optional ByVal delimiter As paramsListDelimiter = paramsListDelimiter.LineBreak) As String
         'trova il parametro paramName e ne restituisce il valore
         Dim delimiterString As String = Environment.NewLine
         If delimiter = paramsListDelimiter.ParamsSeparator Then

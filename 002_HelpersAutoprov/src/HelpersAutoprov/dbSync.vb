@@ -100,9 +100,6 @@ Public Class dbSync
                 ' application domain. TLS 1.0 is not offered.
                 System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls11 Or System.Net.SecurityProtocolType.Tls12
 
-                Dim client As New System.Net.WebClient
-                Dim response2 As Byte() = client.UploadData(url, "POST", reqData)
-
                 Dim request As System.Net.WebRequest = System.Net.WebRequest.Create(url)
                 request.Method = "POST"
                 request.ContentType = "application/octet-stream"

@@ -69,7 +69,8 @@ Namespace HelpersObnorelPublic
                 ' Receivers such as the server sync read exactly Content-Length bytes.
                 response.AddHeader("Content-Length", bytes.Length.ToString)
             End If
-            response.BinaryWrite(bytes)
+            ' Mono's BinaryWrite refuses an empty array.
+            If bytes.Length > 0 Then response.BinaryWrite(bytes)
             FlushResponse(ctx)
             If endResponse Then EndCurrentResponse(ctx)
         End Sub

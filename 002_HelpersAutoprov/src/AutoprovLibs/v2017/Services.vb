@@ -34,7 +34,7 @@ Partial Public Class Cloud
             If requestData.SchemeGUID = "" Then exceptions.Add(New Exception With {.Code = Exception.ExceptionCode.Empty_scheme_guid})
             If requestData.MachineID = "" Then exceptions.Add(New Exception With {.Code = Exception.ExceptionCode.Empty_machine_ID})
             If requestData.PartnerID = 0 Then exceptions.Add(New Exception With {.Code = Exception.ExceptionCode.PID_is_null})
-            If requestData.LCID = 0 Then exceptions.Add(New Exception With {.Code = Exception.ExceptionCode.LCID_is_null})
+            If requestData.LCID = "" Then exceptions.Add(New Exception With {.Code = Exception.ExceptionCode.LCID_is_null})
             If requestType = Enums.RequestType.RegisterPhone Or requestType = Enums.RequestType.UnregisterPhone Or requestType = Enums.RequestType.CheckLicense Then
                 If requestData.LicenseKey = "" Then exceptions.Add(New Exception With {.Code = Exception.ExceptionCode.License_key_is_null})
                 If requestData.CustomerNumber = "" Then exceptions.Add(New Exception With {.Code = Exception.ExceptionCode.Customer_number_is_null})
@@ -341,7 +341,7 @@ Partial Public Class Cloud
             If canunregister Then
                 Dim success As Boolean = Queries.PhoneLicensing.UnregisterPhone(ID, ReqData.LicenseKey, ReqData.MachineID, True)
                 If success Then
-                    foundLicense.RegisteredPhones = AllRegisteredPhoneIDs.Count - 1
+                    foundLicense.RegisteredPhones = AllRegisteredPhoneIDs.Count - If(ID = "", 0, 1)
                     foundLicense.Registered = False
                     foundLicense.ActionUnregistrationSuccess = True
                 Else

@@ -1,0 +1,1 @@
+<%@ WebHandler Language="C#" Class="licensing_handlers_license_activate_new_trial, AutoprovLicenseForm" %>
