@@ -58,6 +58,9 @@ Public Class CloudLicensingTests
         Try
             AutoprovLibs.v2017.Cloud.Services.DoTask()
         Finally
+            For Each name As String In {"AppVarName_License", "AppVarName_Profiles", "Application_Configuration"}
+                HttpContext.Current.Application.Remove(name)
+            Next
             HttpContext.Current = Nothing
             Environment.CurrentDirectory = folder
         End Try

@@ -15,10 +15,6 @@ Public Class LicensingPageTests
     Private ReadOnly Scheme As String
 
     Public Sub New()
-        ' The page runs in the test's folder; its data folder needs the XWCG parameter template
-        ' that the SDK licence part reads (here one without parameters).
-        IO.Directory.CreateDirectory(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "C:", "NinjaAutoprovAppData"))
-        IO.File.WriteAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "C:", "NinjaAutoprovAppData", "base_params.xml"), "<xwcg><xwcg_params /></xwcg>")
         ' The application's paths, which a hosted site has: the page reads its configuration there.
         AppDomain.CurrentDomain.SetData(".appVPath", "/")
         AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
@@ -28,14 +24,11 @@ Public Class LicensingPageTests
 
     ''' <summary>
     ''' Points SQL2 at the database; with createLicensingTables the licensing tables are made there
-    ''' when missing (the unlicensed site's own schema check leaves them out; each schema check
-    ''' drops and adds a column of ninja_logs, which MariaDB allows only a few dozen times).
+    ''' (the unlicensed site's own schema check leaves them out).
     ''' </summary>
     Private Shared Sub UseDb(name As String, Optional createLicensingTables As Boolean = False)
         SQL2.FallbackConnections = New List(Of SQL2.DB_Connection) From {New SQL2.DB_Connection(0, name, SQL2.dbTypes.MySql, TestDb.ConnectionString(name))}
-        If createLicensingTables AndAlso TestDb.Query(name, "SHOW TABLES LIKE 'ninja_keys_request_license'").Rows.Count = 0 Then
-            Queries.CheckDB.CheckDbTables(XLicense.Enums.ServerType.Fallback, True, True)
-        End If
+        If createLicensingTables Then Queries.CheckDB.CheckDbTables(XLicense.Enums.ServerType.Fallback, True, True)
     End Sub
 
     ''' <summary>Lets 127.0.0.1 request keys for the scheme.</summary>
@@ -90,7 +83,8 @@ Public Class LicensingPageTests
     Private Function Run(query As String, Optional setLicence As Action(Of XLicense.LicLicensing) = Nothing, Optional customerGUID As String = "partner-1") As XElement
         Dim output As New IO.StringWriter
         Dim folder As String = Environment.CurrentDirectory
-        Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
+        ' The page works in the site's folder, whose C:/NinjaAutoprovAppData holds the data files.
+        Environment.CurrentDirectory = IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(Site.DataFolder()))
         HttpContext.Current = New HttpContext(New Worker(query, output))
         Try
             HttpContext.Current.Application("AppDbConnections") = SQL2.FallbackConnections
@@ -103,7 +97,7 @@ Public Class LicensingPageTests
             CType(New licenseRequest, IHttpHandler).ProcessRequest(HttpContext.Current)
         Finally
             ' Application state outlives the request: other tests get their own.
-            For Each name As String In {"AppDbConnections", "AppVarName_License", "AppVarName_Profiles"}
+            For Each name As String In {"AppDbConnections", "AppVarName_License", "AppVarName_Profiles", "Application_Configuration"}
                 HttpContext.Current.Application.Remove(name)
             Next
             HttpContext.Current = Nothing
