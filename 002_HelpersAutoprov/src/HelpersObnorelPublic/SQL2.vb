@@ -111,16 +111,7 @@ Namespace HelpersObnorelPublic
         End Function
 
         Private Shared Function FillTable(sql As String, Optional key As Object = Nothing) As DataTable
-            Using conn As MySqlConnection = OpenConnection()
-                Using cmd As MySqlCommand = NewCommand(conn, sql)
-                    If key IsNot Nothing Then AddParam(cmd, "@key", key)
-                    Dim dt As New DataTable
-                    Using da As New MySqlDataAdapter(cmd)
-                        da.Fill(dt)
-                    End Using
-                    Return dt
-                End Using
-            End Using
+            Return GetDataTable(sql, If(key Is Nothing, Nothing, New List(Of FieldValue) From {New FieldValue("key", key)}))
         End Function
 
         Private Shared Function FirstRow(dt As DataTable) As DataRow
