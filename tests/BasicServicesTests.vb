@@ -30,8 +30,7 @@ Public Class BasicServicesTests
 
     <Fact>
     Public Sub ProfilesAndBrandSaltsComeFromTheDatabase()
-        Dim scheme As String = Common.NewGUID(32)
-        Site.Query(String.Format("INSERT INTO ninja_schemes VALUES ('{0}', 'Brand <A>', 1, 1, 0, '', 0, 0, '10', 0, 101, '', 0, '', 5, '2099-01-01', 14, 0, 0, 0, 0, 0, NOW())", scheme))
+        Dim scheme As String = TestDb.InsertScheme(Site.DbName, "Brand <A>", brandId:=101)
         Site.Query(String.Format("INSERT INTO ninja_params (GUID, SchemeGUID, active, paramsType, params, Deleted) VALUES ('{1}', '{0}', 1, 9, '\\WebApp\\ParamSalt=salt-{0}', 0)", scheme, Common.NewGUID(32)))
         Site.Query(String.Format("INSERT INTO ninja_params (GUID, SchemeGUID, active, paramsType, params, Deleted) VALUES ('{1}', '{0}', 1, 0, '\\Phone\\Volume=7', 0)", scheme, Common.NewGUID(32)))
 
@@ -46,7 +45,7 @@ Public Class BasicServicesTests
 
         ' ?ReloadBrandParamSalts reloads what GlobalQueries.GetBrandsParamSalts reads from these rows.
         Assert.Equal("1", Site.GetString("services.aspx?ReloadBrandParamSalts"))
-        HelpersObnorelPublic.SQL2.FallbackConnections = New List(Of SQL2.DB_Connection) From {New SQL2.DB_Connection(0, Site.DbName, SQL2.dbTypes.MySql, TestDb.ConnectionString(Site.DbName))}
+        TestDb.UseDatabase(Site.DbName)
         Dim salts As List(Of AutoprovLibs.v2.Structures.BrandParamSalt) = HelpersAutoprov.Queries.GlobalQueries.GetBrandsParamSalts()
         Assert.Equal("salt-" & scheme, salts.Find(Function(x) x.SchemeGUID = scheme).SaltKey)
     End Sub

@@ -1,4 +1,3 @@
-Imports System.Web
 Imports System.Xml
 Imports Xunit
 Imports HelpersObnorelPublic
@@ -13,30 +12,16 @@ Imports AutoprovLibs.v2017.Cloud
 Public Class CloudLicensingTests
 
     Private Shared ReadOnly Db As String = "autoprov_test_cloud_" & Site.Port
-    Private ReadOnly _scheme As String = Common.NewGUID(32)
+    Private ReadOnly _scheme As String
 
     Public Sub New()
         ' The handler runs in the test's folder; its data folder needs the XWCG parameter template
         ' that the SDK functionality bits are read from (here one without parameters).
         IO.Directory.CreateDirectory(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "C:", "NinjaAutoprovAppData"))
         IO.File.WriteAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "C:", "NinjaAutoprovAppData", "base_params.xml"), "<xwcg><xwcg_params /></xwcg>")
-        ' The application's virtual path, as an ASP.NET host sets it (the XML serializer reads its
-        ' settings through the web configuration, which maps paths under it).
-        AppDomain.CurrentDomain.SetData(".appVPath", "/")
         TestDb.UseFreshSchema(Db)
-        TestDb.Query(Db, String.Format("INSERT INTO ninja_schemes VALUES ('{0}', 'SDK', 1, 1, 0, '', 0, 0, '10', 0, 100, '', 0, '', 5, '1899-12-31', 14, 0, 0, 0, 0, 0, NOW())", _scheme))
+        _scheme = TestDb.InsertScheme(Db, "SDK", validUntil:="1899-12-31")
     End Sub
-
-    ''' <summary>A request from 127.0.0.1 to services.aspx in the test's folder.</summary>
-    Private Class Worker
-        Inherits Hosting.SimpleWorkerRequest
-        Public Sub New(query As String, output As IO.TextWriter)
-            MyBase.New("/", AppDomain.CurrentDomain.BaseDirectory, "services.aspx", query, output)
-        End Sub
-        Public Overrides Function MapPath(path As String) As String
-            Return IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, path.TrimStart("/"c))
-        End Function
-    End Class
 
     Private Class Answer
         Public Codes As New List(Of Integer)
@@ -47,26 +32,11 @@ Public Class CloudLicensingTests
     Private Function Ask(type As Integer, machineID As String, Optional key As String = "", Optional customer As String = "", Optional scheme As String = Nothing, Optional langCode As String = "1033") As Answer
         Dim uri As String = Testing.CreateUri_License(If(scheme, _scheme), "100", "12940", machineID, "", langCode, key, customer, False, "1.0", "1", "pc-user", False)
         Dim query As String = uri.Substring(uri.IndexOf("?") + 1).Replace("requ=12051", "requ=" & type)
-        Dim writer As New IO.StringWriter
-        Dim folder As String = Environment.CurrentDirectory
-        Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
-        HttpContext.Current = New HttpContext(New Worker(query, writer))
-        Dim lic As New HelpersAutoprov.XLicense.Lic
-        lic.Licensing.TrialDays = 30
-        HttpContext.Current.Application("AppVarName_License") = lic
-        HttpContext.Current.Application("AppVarName_Profiles") = HelpersAutoprov.Queries.GlobalQueries.GetAllProfiles()
-        Try
-            AutoprovLibs.v2017.Cloud.Services.DoTask()
-        Finally
-            For Each name As String In {"AppVarName_License", "AppVarName_Profiles", "Application_Configuration"}
-                HttpContext.Current.Application.Remove(name)
-            Next
-            HttpContext.Current = Nothing
-            Environment.CurrentDirectory = folder
-        End Try
+        Dim output As Byte() = SiteRequest.Run(Sub(lic) lic.Licensing.TrialDays = 30, Sub(ctx, lic) AutoprovLibs.v2017.Cloud.Services.DoTask(), query:=query,
+                                               folder:=AppDomain.CurrentDomain.BaseDirectory, profiles:=True)
 
         Dim doc As New XmlDocument
-        doc.LoadXml(writer.ToString)
+        doc.LoadXml(Text.Encoding.UTF8.GetString(output))
         Dim res As New Answer
         For Each c As XmlNode In doc.SelectNodes("//Exceptions/Exception/Code")
             res.Codes.Add(CInt(c.InnerText))
@@ -78,6 +48,12 @@ Public Class CloudLicensingTests
         Next
         Return res
     End Function
+
+    ''' <summary>Asserts that the request raised no exception and answered the licence params with the values.</summary>
+    Private Shared Sub AssertDone(reply As Answer, values As String(), ParamArray params As String())
+        Assert.Empty(reply.Codes)
+        Assert.Equal(values, params.Select(Function(p) reply.License(p)).ToArray())
+    End Sub
 
     Private Function NewKey(counter As Integer) As String
         Dim key As String = New AutoprovLibs.v1.KeysLicense(7, "", "", "", "").GenerateLicenseKey(False, Now, False)
@@ -104,9 +80,7 @@ Public Class CloudLicensingTests
     <Fact>
     Public Sub RegisterPhoneIsRefusedPastTheLicenceCounter()
         Dim key As String = NewKey(1)
-        Dim ok As Answer = Ask(Enums.RequestType.RegisterPhone, "machine-A", key, "C-7")
-        Assert.Empty(ok.Codes)
-        Assert.Equal({"1", "1", "1"}, {ok.License("Registered"), ok.License("ActionRegistrationSuccess"), ok.License("RegisteredPhones")})
+        AssertDone(Ask(Enums.RequestType.RegisterPhone, "machine-A", key, "C-7"), {"1", "1", "1"}, "Registered", "ActionRegistrationSuccess", "RegisteredPhones")
 
         Dim refused As Answer = Ask(Enums.RequestType.RegisterPhone, "machine-B", key, "C-7")
         Assert.Equal({CInt(AutoprovLibs.v2017.Cloud.Exception.ExceptionCode.Max_number_of_licenses_reached)}, refused.Codes)
@@ -117,9 +91,7 @@ Public Class CloudLicensingTests
     Public Sub UnregisterPhoneFreesItsSeat()
         Dim key As String = NewKey(2)
         Ask(Enums.RequestType.RegisterPhone, "machine-A", key, "C-7")
-        Dim done As Answer = Ask(Enums.RequestType.UnregisterPhone, "machine-A", key, "C-7")
-        Assert.Empty(done.Codes)
-        Assert.Equal({"1", "0", "0"}, {done.License("ActionUnregistrationSuccess"), done.License("Registered"), done.License("RegisteredPhones")})
+        AssertDone(Ask(Enums.RequestType.UnregisterPhone, "machine-A", key, "C-7"), {"1", "0", "0"}, "ActionUnregistrationSuccess", "Registered", "RegisteredPhones")
         Assert.Equal("1", CStr(TestDb.Query(Db, String.Format("SELECT PhoneStatus FROM ninja_keys_license_codes_phoneids WHERE LicenseKey='{0}' AND PhoneId='machine-A'", key)).Rows(0)(0)))
 
         ' A phone that the key never had is recorded as unregistered; the registered ones stay counted.
@@ -131,9 +103,7 @@ Public Class CloudLicensingTests
     Public Sub CheckLicenseReportsTheRegisteredPhone()
         Dim key As String = NewKey(3)
         Ask(Enums.RequestType.RegisterPhone, "machine-A", key, "C-7")
-        Dim check As Answer = Ask(Enums.RequestType.CheckLicense, "machine-A", key, "7107-C-7")
-        Assert.Empty(check.Codes)
-        Assert.Equal({"1", "1", "1", "3"}, {check.License("ActionLicenseCheckSuccess"), check.License("Registered"), check.License("RegisteredPhones"), check.License("NumberOfLicenses")})
+        AssertDone(Ask(Enums.RequestType.CheckLicense, "machine-A", key, "7107-C-7"), {"1", "1", "1", "3"}, "ActionLicenseCheckSuccess", "Registered", "RegisteredPhones", "NumberOfLicenses")
         Assert.Equal({CInt(AutoprovLibs.v2017.Cloud.Exception.ExceptionCode.Customer_number_does_not_match)}, Ask(Enums.RequestType.CheckLicense, "machine-A", key, "C-8").Codes)
     End Sub
 

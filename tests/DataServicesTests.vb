@@ -17,14 +17,8 @@ Public Class DataServicesTests
     Private Shared ReadOnly PeerPort As String = If(Environment.GetEnvironmentVariable("SITE2_PORT"), CStr(CInt(Site.Port) + 10))
     Private Shared ReadOnly PeerDb As String = If(Environment.GetEnvironmentVariable("SITE2_DB"), Site.DbName & "_b")
 
-    Private Shared Sub UseDb(db As String)
-        SQL2.FallbackConnections = New List(Of SQL2.DB_Connection) From {New SQL2.DB_Connection(0, db, SQL2.dbTypes.MySql, TestDb.ConnectionString(db))}
-    End Sub
-
     Private Shared Function NewScheme(db As String, phoneId As String, isBrand As Boolean) As String
-        Dim guid As String = Common.NewGUID(32)
-        TestDb.Query(db, String.Format("INSERT INTO ninja_schemes VALUES ('{0}', 'h5', 1, {1}, 0, '{2}', 0, 0, '10', 0, 20, '', 0, '', 5, '2099-01-01', 14, 0, 0, 0, 0, 0, NOW())", guid, If(isBrand, 1, 0), phoneId))
-        Return guid
+        Return TestDb.InsertScheme(db, "h5", isBrand, phoneId, 20)
     End Function
 
     ''' <summary>POSTs the body; the answer's status line text (the services report counts there).</summary>
@@ -41,70 +35,19 @@ Public Class DataServicesTests
 
 #Region "In-process request context"
 
-    ''' <summary>A POST to services.aspx of the site's web root (appPath), with the site's data folder as working folder.</summary>
-    Private Class Worker
-        Inherits Hosting.SimpleWorkerRequest
-        Private ReadOnly body As Byte()
-        Public ReadOnly Output As New IO.MemoryStream
-        Public Sub New(appPath As String, body As Byte())
-            MyBase.New("/", appPath, "services.aspx", "", IO.TextWriter.Null)
-            Me.body = body
-        End Sub
-        Public Overrides Function GetHttpVerbName() As String
-            Return "POST"
-        End Function
-        Public Overrides Function GetPreloadedEntityBody() As Byte()
-            Return body
-        End Function
-        Public Overrides Function IsEntireEntityBodyIsPreloaded() As Boolean
-            Return True
-        End Function
-        Public Overrides Function GetKnownRequestHeader(index As Integer) As String
-            Return If(index = HeaderContentLength, body.Length.ToString, MyBase.GetKnownRequestHeader(index))
-        End Function
-        Public Overrides Function MapPath(virtualPath As String) As String
-            Return IO.Path.Combine(GetAppPathTranslated(), virtualPath.TrimStart("/"c))
-        End Function
-        Public Overrides Sub SendResponseFromMemory(data As Byte(), length As Integer)
-            Output.Write(data, 0, length)
-        End Sub
-    End Class
-
-    Private Shared ReadOnly RunFolder As String = IO.Path.GetFullPath(IO.Path.Combine(Site.DataFolder(), "..", ".."))
-    Private Shared ReadOnly WebRoot As String = IO.Path.Combine(RunFolder, "www") & "/"
+    Private Shared ReadOnly WebRoot As String = IO.Path.Combine(SiteRequest.RunFolder, "www") & "/"
 
     ''' <summary>
-    ''' Runs the action in a request context of the site (its database, data folder and web root)
-    ''' whose application state holds the licence as the site reads it (it has none: the
-    ''' unlicensed defaults) with the fields that setLicence sets.
+    ''' Runs the action in a request context (SiteRequest) of the site: a POST of the body to its
+    ''' services.aspx in its web root (or appPath), with its database and data folder, whose
+    ''' application state holds the licence as the site reads it (it has none: the unlicensed
+    ''' defaults) with the fields that setLicence sets.
     ''' </summary>
     Private Shared Function InSite(setLicence As Action(Of XLicense.Lic), action As Action(Of HttpContext, XLicense.Lic), Optional body As Byte() = Nothing, Optional appPath As String = Nothing) As Byte()
-        ' Outside a hosted application System.Web takes the application's paths from these, and
-        ' the site's web.config settings are not read.
-        AppDomain.CurrentDomain.SetData(".appVPath", "/")
-        AppDomain.CurrentDomain.SetData(".appPath", If(appPath, WebRoot))
+        ' The site's web.config settings are not read outside a hosted application.
         Consts.g_WC_ACS_REQUESTS_LOG_FOLDER = "App_Data/acs_logs"
-        UseDb(Site.DbName)
-        Dim w As New Worker(If(appPath, WebRoot), If(body, New Byte() {}))
-        Dim cwd As String = Environment.CurrentDirectory
-        HttpContext.Current = New HttpContext(w)
-        Dim app As HttpApplicationState = HttpContext.Current.Application
-        Try
-            Environment.CurrentDirectory = RunFolder
-            app("AppDbConnections") = SQL2.FallbackConnections
-            Dim lic As New XLicense.Lic(False, True, "")
-            setLicence(lic)
-            app("AppVarName_License") = lic
-            action(HttpContext.Current, lic)
-            HttpContext.Current.Response.Flush()
-            Return w.Output.ToArray()
-        Finally
-            Environment.CurrentDirectory = cwd
-            For Each key As String In {"AppDbConnections", "AppVarName_License", "Application_Configuration", "Application_NinjaToolsHelper"}
-                app.Remove(key)
-            Next
-            HttpContext.Current = Nothing
-        End Try
+        TestDb.UseDatabase(Site.DbName)
+        Return SiteRequest.Run(setLicence, action, body:=If(body, New Byte() {}), appPath:=If(appPath, WebRoot), siteLicence:=True)
     End Function
 
     ''' <summary>services.aspx as the site runs it, in the request context of InSite.</summary>
@@ -129,7 +72,7 @@ Public Class DataServicesTests
             Dim aprTemplate As String = IO.Path.Combine(IO.Path.GetTempPath(), "autoprov_brand_template.apr")
             IO.File.WriteAllText(aprTemplate, "\System\Version=1" & vbCrLf & "\ProjectSpecial\ACSAuth\Username=" & vbCrLf)
             Dim compiler As String = String.Join(Environment.NewLine, "\CompilerValue\AlternativeSetup=" & SetupTemplate, "\CompilerValue\AlternativeAPR=" & aprTemplate)
-            UseDb(Site.DbName)
+            TestDb.UseDatabase(Site.DbName)
             SQL2.SaveRow("ninja_params", New List(Of SQL2.FieldValue) From {New SQL2.FieldValue("SchemeGUID", scheme), New SQL2.FieldValue("active", 1), New SQL2.FieldValue("paramsType", CInt(AutoprovConsts.ParamsTypes.PT_DeviceParams)), New SQL2.FieldValue("params", compiler), New SQL2.FieldValue("Deleted", 0)}, "GUID", Common.NewGUID(32), True)
         End If
         Return scheme
@@ -327,7 +270,7 @@ Public Class DataServicesTests
         ' The unlicensed sites have no licensing tables: the test makes them (once: every schema
         ' check drops and adds a column of ninja_logs, which MariaDB counts towards its row limit).
         For Each db As String In {Site.DbName, PeerDb}
-            UseDb(db)
+            TestDb.UseDatabase(db)
             If TestDb.Query(db, "SHOW TABLES LIKE 'ninja_keys_license_codes'").Rows.Count = 0 Then Queries.CheckDB.CheckDbTables(XLicense.Enums.ServerType.Fallback, True, True)
         Next
         TestDb.Query(PeerDb, String.Format("INSERT INTO ninja_keys_license_codes (GUID, LicenseKey, SchemeGUID, BrandID, LicenseCounter, Factor, IsActive, IsTestKey, Deleted, CreatedDate) VALUES ('{0}', '{1}', 's', 20, 3, 1, 1, 0, 0, NOW())", code, key))

@@ -18,17 +18,10 @@ Public Class LicenceScreenTests
     Private Shared ReadOnly Scheme As String = PrepareScheme()
 
     Private Shared Function PrepareScheme() As String
-        UseSiteDb()
+        TestDb.UseDatabase(Site.DbName)
         HelpersAutoprov.Queries.CheckDB.CheckDbTables(HelpersAutoprov.XLicense.Enums.ServerType.Fallback, True, True)
-        Dim guid As String = Common.NewGUID(32)
-        Site.Query(String.Format("INSERT INTO ninja_schemes (GUID, Description, active, isBrand, fetchUrlSequence, phoneId, disablePoll, priorPoll, pollTimer, pollIndex, brandId, setupTemplate, ACSActive, ACSServer, maxLicences, validUntil, trialDays, forceDisplayName, forceUsername, forceAuthUsername, forcePassword, Deleted) " &
-                                 "VALUES ('{0}', 'Screen', 1, 0, 0, '', 0, 0, '10', 0, 100, '', 0, '', 0, '2099-01-01', 14, 0, 0, 0, 0, 0)", guid))
-        Return guid
+        Return TestDb.InsertScheme(Site.DbName, "Screen", isBrand:=False, maxLicences:=0)
     End Function
-
-    Private Shared Sub UseSiteDb()
-        SQL2.FallbackConnections = New List(Of SQL2.DB_Connection) From {New SQL2.DB_Connection(0, Site.DbName, SQL2.dbTypes.MySql, TestDb.ConnectionString(Site.DbName))}
-    End Sub
 
     ''' <summary>The query string of the screen for a phone (requ and the encrypted data).</summary>
     Private Shared Function Query(phone As String, Optional schemeGUID As String = Nothing, Optional settingsEditor As Boolean = True) As String
@@ -42,7 +35,7 @@ Public Class LicenceScreenTests
 
     ''' <summary>A stored licence key of the scheme (not a trial) with counter licences.</summary>
     Private Shared Function NewKey(customer As String, counter As Integer) As String
-        UseSiteDb()
+        TestDb.UseDatabase(Site.DbName)
         Dim key As String = New KeysLicense(7, "3800400887653800", "", "", "").GenerateLicenseKey(False, Now, False)
         Assert.True(New KeysLicense.Autoprovisioning().SaveKeyJuggler("", "", "", "", customer, "INV-1", Scheme, 100, key, counter, 1, False, Now, Nothing, False, "", "", "", ""))
         Return key

@@ -15,7 +15,7 @@ Public Class LicenceServicesTests
     Private Shared _licensingTables As Boolean
 
     Public Sub New()
-        SQL2.FallbackConnections = New List(Of SQL2.DB_Connection) From {New SQL2.DB_Connection(0, Site.DbName, SQL2.dbTypes.MySql, TestDb.ConnectionString(Site.DbName))}
+        TestDb.UseDatabase(Site.DbName)
         ' Once only: each schema check drops and adds ninja_logs.reqID, and MariaDB counts the
         ' dropped columns in the row size until the table refuses more.
         If Not _licensingTables Then HelpersAutoprov.Queries.CheckDB.CheckDbTables(HelpersAutoprov.XLicense.Enums.ServerType.Fallback, True, True)
@@ -23,9 +23,7 @@ Public Class LicenceServicesTests
     End Sub
 
     Private Shared Function NewScheme(Optional validUntil As String = "1899-12-31") As String
-        Dim scheme As String = Common.NewGUID(32)
-        Site.Query(String.Format("INSERT INTO ninja_schemes VALUES ('{0}', 'Licences', 1, 1, 0, '', 0, 0, '10', 0, 100, '', 0, '', 5, '{1}', 14, 0, 0, 0, 0, 0, NOW())", scheme, validUntil))
-        Return scheme
+        Return TestDb.InsertScheme(Site.DbName, "Licences", validUntil:=validUntil)
     End Function
 
     ''' <summary>Stores a key of the scheme (as the shop's phone licence request does) and returns it.</summary>
@@ -155,6 +153,13 @@ Public Class LicenceServicesTests
         Site.Query(String.Format("INSERT INTO ninja_keys_license_api_ip_restrictions (GUID, Description, IPAddresses, SchemeGUIDs) VALUES ('{0}', 0, '192.0.2.7;{1}', '{2}')", Common.NewGUID(32), ip, scheme))
     End Sub
 
+    ''' <summary>A new scheme whose licence API the address may use.</summary>
+    Private Shared Function AllowedScheme(Optional validUntil As String = "1899-12-31", Optional ip As String = "127.0.0.1") As String
+        Dim scheme As String = NewScheme(validUntil)
+        AllowLocalhost(scheme, ip)
+        Return scheme
+    End Function
+
     Private Shared Function Api(query As String) As XmlDocument
         Dim doc As New XmlDocument
         doc.LoadXml(Site.GetString("services.aspx?" & query))
@@ -171,9 +176,7 @@ Public Class LicenceServicesTests
 
     <Fact>
     Public Sub ActivatePreparingLicenseRegistersPhonesUpToTheSeats()
-        Dim scheme As String = NewScheme()
-        AllowLocalhost(scheme)
-        Dim key As String = NewKey(scheme, 1)
+        Dim key As String = NewKey(AllowedScheme(), 1)
         Dim first As XmlDocument = Api(String.Format("ActivatePreparingLicense&sessionid=s1&aid={0}&licid=phone-A&oid=x", JugglerLicenser.Formating.FormatCode(key)))
         Assert.Equal("Registered", Value(first, "//PreparingActivateLicense/LicenseStatusStr"))
         Assert.Equal("1", Value(first, "//PreparingActivateLicense/RegisteredItems"))
@@ -187,9 +190,7 @@ Public Class LicenceServicesTests
 
     <Fact>
     Public Sub ActivateAndDeactivateLicenseSwitchTheKey()
-        Dim scheme As String = NewScheme()
-        AllowLocalhost(scheme)
-        Dim key As String = NewKey(scheme, 1)
+        Dim key As String = NewKey(AllowedScheme(), 1)
         Assert.Equal("True", Value(Api("DeactivateLicense&aid=" & key), "//DesactivateLicense/DeactivateLicense"))
         Assert.False(CBool(Scalar("SELECT IsActive FROM ninja_keys_license_codes WHERE LicenseKey='{0}'", key)))
         Assert.Equal("True", Value(Api("ActivateLicense&aid=" & key), "//ActivateLicense/ActivateLicense"))
@@ -198,9 +199,7 @@ Public Class LicenceServicesTests
 
     <Fact>
     Public Sub UnregisterLicenseAndPhoneIDUnregisterPhones()
-        Dim scheme As String = NewScheme()
-        AllowLocalhost(scheme)
-        Dim key As String = NewKey(scheme, 5)
+        Dim key As String = NewKey(AllowedScheme(), 5)
         Dim ap As New KeysLicense.Autoprovisioning
         For Each phone As String In {"p1", "p2", "p3"}
             Assert.True(ap.RegPhone("", key, phone, True))
@@ -221,8 +220,7 @@ Public Class LicenceServicesTests
 
     <Fact>
     Public Sub LicensePhoneIdListAndLicenseKeyListShowTheKeys()
-        Dim scheme As String = NewScheme()
-        AllowLocalhost(scheme)
+        Dim scheme As String = AllowedScheme()
         Dim key As String = NewKey(scheme, 2)
         Dim trial As String = NewKey(scheme, 1, True)
         Dim ap As New KeysLicense.Autoprovisioning
@@ -244,9 +242,7 @@ Public Class LicenceServicesTests
     <Fact>
     Public Sub LicenceApiErrors()
         Dim code As Func(Of String, String) = Function(query) Value(Api(query), "//Errors/ErrorCode")
-        Dim scheme As String = NewScheme()
-        AllowLocalhost(scheme)
-        Dim key As String = NewKey(scheme, 1)
+        Dim key As String = NewKey(AllowedScheme(), 1)
         Assert.Equal("701", code("ActivateLicense&aid="))
         Assert.Equal("705", code("ActivateLicense&aid=0123456789ABCDEF0123"))
         Assert.Equal("703", code("ActivatePreparingLicense&aid=" & key))
@@ -254,8 +250,7 @@ Public Class LicenceServicesTests
         Assert.Equal("697", code("LicenseKeyList&sid="))
 
         ' Only the addresses listed for the key's scheme may call.
-        Dim other As String = NewScheme()
-        AllowLocalhost(other, "127.0.0.2")
+        Dim other As String = AllowedScheme(ip:="127.0.0.2")
         Assert.Equal("505", code("ActivateLicense&aid=" & NewKey(other, 1)))
         Assert.Equal("505", code("LicenseKeyList&sid=" & other))
 
@@ -263,8 +258,7 @@ Public Class LicenceServicesTests
         Dim gone As String = Common.NewGUID(32)
         AllowLocalhost(gone)
         Assert.Equal("707", code(String.Format("ActivatePreparingLicense&aid={0}&licid=p", NewKey(gone, 1))))
-        Dim expired As String = NewScheme("2001-01-01")
-        AllowLocalhost(expired)
+        Dim expired As String = AllowedScheme("2001-01-01")
         Assert.Equal("709", code(String.Format("ActivatePreparingLicense&aid={0}&licid=p", NewKey(expired, 1))))
     End Sub
 

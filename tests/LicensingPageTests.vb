@@ -15,9 +15,6 @@ Public Class LicensingPageTests
     Private ReadOnly Scheme As String
 
     Public Sub New()
-        ' The application's paths, which a hosted site has: the page reads its configuration there.
-        AppDomain.CurrentDomain.SetData(".appVPath", "/")
-        AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
         TestDb.UseFreshSchema(Db)
         Scheme = NewScheme()
     End Sub
@@ -27,7 +24,7 @@ Public Class LicensingPageTests
     ''' (the unlicensed site's own schema check leaves them out).
     ''' </summary>
     Private Shared Sub UseDb(name As String, Optional createLicensingTables As Boolean = False)
-        SQL2.FallbackConnections = New List(Of SQL2.DB_Connection) From {New SQL2.DB_Connection(0, name, SQL2.dbTypes.MySql, TestDb.ConnectionString(name))}
+        TestDb.UseDatabase(name)
         If createLicensingTables Then Queries.CheckDB.CheckDbTables(XLicense.Enums.ServerType.Fallback, True, True)
     End Sub
 
@@ -36,12 +33,9 @@ Public Class LicensingPageTests
         AutoprovLibs.v2.Queries.Licensing.SaveAPI_IP_Restriction(Common.NewGUID(32), "test", "127.0.0.1", scheme)
     End Sub
 
-    ''' <summary>A scheme (profile) that 127.0.0.1 may request keys for.</summary>
-    Private Shared Function NewScheme(Optional active As Integer = 1, Optional validUntil As String = "1899-12-31", Optional brandId As Integer = 20) As String
-        Dim guid As String = Common.NewGUID(32)
-        SQL2.ExecuteCommand("INSERT INTO ninja_schemes (GUID, Description, active, isBrand, brandId, validUntil, fetchUrlSequence, phoneId, disablePoll, priorPoll, pollTimer, pollIndex, ACSActive, ACSServer, maxLicences, trialDays, " &
-                            "forceDisplayName, forceUsername, forceAuthUsername, forcePassword, Deleted) VALUES (@g, 'Keys', @a, 0, @b, @v, 0, '', 0, 0, '10', 0, 0, '', 0, 7, 0, 0, 0, 0, 0)",
-                            New List(Of SQL2.FieldValue) From {New SQL2.FieldValue("g", guid), New SQL2.FieldValue("a", active), New SQL2.FieldValue("b", brandId), New SQL2.FieldValue("v", validUntil)})
+    ''' <summary>A scheme (profile) in the database (default the test's) that 127.0.0.1 may request keys for.</summary>
+    Private Shared Function NewScheme(Optional active As Integer = 1, Optional validUntil As String = "1899-12-31", Optional brandId As Integer = 20, Optional database As String = Nothing) As String
+        Dim guid As String = TestDb.InsertScheme(If(database, Db), "Keys", False, "", brandId, validUntil, active, 0, 7)
         Allow(guid)
         Return guid
     End Function
@@ -61,49 +55,21 @@ Public Class LicensingPageTests
         Return String.Format("type=new&sid={0}&qty=2&invnr={1}&cunr={2}&firstname={3}&lastname={4}&company={5}", If(scheme, Me.Scheme), B64(invoice), B64(customer), B64("Ann"), B64("Lee"), B64("ACME"))
     End Function
 
-    ''' <summary>A request from 127.0.0.1 for licensing.aspx in the test's folder.</summary>
-    Private Class Worker
-        Inherits Hosting.SimpleWorkerRequest
-        Public Sub New(query As String, output As IO.TextWriter)
-            MyBase.New("/", AppDomain.CurrentDomain.BaseDirectory, "licensing.aspx", query, output)
-        End Sub
-        Public Overrides Function GetRemoteAddress() As String
-            Return "127.0.0.1"
-        End Function
-        Public Overrides Function MapPath(path As String) As String
-            Return IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, path.TrimStart("/"c))
-        End Function
-    End Class
-
     ''' <summary>
-    ''' Runs licensing.aspx as ASP.NET does (ProcessRequest) with the test's database and a licence
-    ''' with licensing and intern requests enabled (changed by setLicence); returns the answer's
-    ''' LicenseKeys or Errors element.
+    ''' Runs licensing.aspx as ASP.NET does (ProcessRequest) in a request context of the site's
+    ''' folder (SiteRequest) with the test's database, its profiles and a licence with licensing and
+    ''' intern requests enabled (changed by setLicence); returns the answer's LicenseKeys or Errors
+    ''' element.
     ''' </summary>
     Private Function Run(query As String, Optional setLicence As Action(Of XLicense.LicLicensing) = Nothing, Optional customerGUID As String = "partner-1") As XElement
-        Dim output As New IO.StringWriter
-        Dim folder As String = Environment.CurrentDirectory
-        ' The page works in the site's folder, whose C:/NinjaAutoprovAppData holds the data files.
-        Environment.CurrentDirectory = IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(Site.DataFolder()))
-        HttpContext.Current = New HttpContext(New Worker(query, output))
-        Try
-            HttpContext.Current.Application("AppDbConnections") = SQL2.FallbackConnections
-            Dim lic As New XLicense.Lic With {.customerGUID = customerGUID}
-            lic.Licensing.Enabled = True
-            lic.Licensing.UseInternRequest = True
-            If setLicence IsNot Nothing Then setLicence(lic.Licensing)
-            HttpContext.Current.Application("AppVarName_License") = lic
-            HelpersAutoprov.Application.SetApplicationGlobalVariable("AppVarName_Profiles", True)
-            CType(New licenseRequest, IHttpHandler).ProcessRequest(HttpContext.Current)
-        Finally
-            ' Application state outlives the request: other tests get their own.
-            For Each name As String In {"AppDbConnections", "AppVarName_License", "AppVarName_Profiles", "Application_Configuration"}
-                HttpContext.Current.Application.Remove(name)
-            Next
-            HttpContext.Current = Nothing
-            Environment.CurrentDirectory = folder
-        End Try
-        Return XDocument.Parse(output.ToString).Root.Elements.Single
+        Dim answer As Byte() = SiteRequest.Run(Sub(lic)
+                                                   lic.customerGUID = customerGUID
+                                                   lic.Licensing.Enabled = True
+                                                   lic.Licensing.UseInternRequest = True
+                                                   If setLicence IsNot Nothing Then setLicence(lic.Licensing)
+                                               End Sub,
+                                               Sub(ctx, lic) CType(New licenseRequest, IHttpHandler).ProcessRequest(ctx), "licensing.aspx", query, profiles:=True)
+        Return XDocument.Parse(Text.Encoding.UTF8.GetString(answer)).Root.Elements.Single
     End Function
 
     Private Function Code(query As String, Optional setLicence As Action(Of XLicense.LicLicensing) = Nothing, Optional customerGUID As String = "partner-1") As Integer
@@ -126,7 +92,7 @@ Public Class LicensingPageTests
     <Fact>
     Public Sub AllowListAndServerLicenceAnswerOverHttp()
         UseDb(Site.DbName, True)
-        Dim scheme As String = NewScheme()
+        Dim scheme As String = NewScheme(database:=Site.DbName)
         Dim answer As XElement = XDocument.Parse(Site.GetString("licensing.aspx?type=new&sid=" & Common.NewGUID(32))).Root.Element("Errors")
         Assert.Equal("101", answer.Element("ErrorCode").Value)
         Assert.Contains("IP ""127.0.0.1"" not authorized", answer.Element("ErrorString").Value)
