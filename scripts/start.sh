@@ -19,6 +19,8 @@ for f in "$ROOT"/data/NinjaAutoprovAppData/*; do [ -e "$DATA/$(basename "$f")" ]
 sed -i "s/Database=[^;]*;/Database=$DB_NAME;/" "$DATA/config.ini"
 cp -r "$ROOT"/site/. "$RUN/www/"
 cp /usr/share/javascript/jquery/jquery.min.js "$RUN/www/js/jquery.js"   # Debian's libjs-jquery
+mkdir -p "$RUN/www/licensing/devWELBEVIO/bootstrap"   # Debian's libjs-bootstrap4
+cp /usr/share/javascript/bootstrap4/js/bootstrap.min.js /usr/share/javascript/bootstrap4/css/bootstrap.css "$RUN/www/licensing/devWELBEVIO/bootstrap/"
 cp "${SITE_BIN:-$ROOT/001_ASP/src/bin/Debug/net48}"/*.dll "$RUN/www/bin/"
 # The licence screen (part 003) builds into the folder of the same layout with 003_part for 001_ASP.
 cp "$(echo "${SITE_BIN:-$ROOT/001_ASP/src/bin/Debug/net48}" | sed 's/001_ASP/003_part/')"/AutoprovLicenseForm.dll "$RUN/www/bin/"
