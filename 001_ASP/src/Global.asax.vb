@@ -12,7 +12,7 @@ Public Class GlobalApplication
         HelpersAutoprov.Application.SetApplicationGlobalVariable("AppVarName_License", True)
         Dim lic As XLicense.Lic = Application("AppVarName_License")
         Queries.CheckDB.CheckDbTables(lic.serverType, lic.Licensing.Enabled, lic.Licensing.UseInternRequest)
-        For Each varName As String In {"AppVarName_Profiles", "AppVarName_BrandParamSalts", "AppVarName_PollData"}
+        For Each varName As String In {"AppVarName_Profiles", "AppVarName_BrandParamSalts"}
             HelpersAutoprov.Application.SetApplicationGlobalVariable(varName, True)
         Next
     End Sub
