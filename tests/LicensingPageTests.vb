@@ -5,9 +5,10 @@ Imports HelpersAutoprov
 Imports Common = HelpersObnorelPublic.Common
 
 ''' <summary>
-''' licensing.aspx (class licenseRequest). The started site runs unlicensed, so over HTTP it
-''' answers 100; the paths behind the licence check run the page in a request context of the test
-''' that holds the test's database and an in-memory licence with licensing enabled.
+''' licensing.aspx (class licenseRequest, served as ASP.licensing_aspx). The started site runs
+''' unlicensed, so over HTTP it answers 100; the paths behind the licence check run the page in a
+''' request context of the test that holds the test's database and an in-memory licence with
+''' licensing enabled.
 ''' </summary>
 Public Class LicensingPageTests
 
@@ -68,7 +69,7 @@ Public Class LicensingPageTests
                                                    lic.Licensing.UseInternRequest = True
                                                    If setLicence IsNot Nothing Then setLicence(lic.Licensing)
                                                End Sub,
-                                               Sub(ctx, lic) CType(New licenseRequest, IHttpHandler).ProcessRequest(ctx), "licensing.aspx", query, profiles:=True)
+                                               Sub(ctx, lic) CType(New ASP.licensing_aspx, IHttpHandler).ProcessRequest(ctx), "licensing.aspx", query, profiles:=True)
         Return XDocument.Parse(Text.Encoding.UTF8.GetString(answer)).Root.Elements.Single
     End Function
 
@@ -127,6 +128,7 @@ Public Class LicensingPageTests
         Dim answer As XElement = Run(String.Format("type=update&sid={0}&qty=5&aid={1}", Scheme, AutoprovLibs.v1.JugglerLicenser.Formating.FormatCode(key)))
         Assert.Equal({"update", key, "5", "I-1"}, {"RequestType", "LicenseKey", "Quantity", "InvoiceNumber"}.Select(Function(n) answer.Element(n).Value).ToArray)
         Assert.Equal(5, CInt(Stored(key)("LicenseCounter")))
+        Assert.Equal(1, Convert.ToInt32(TestDb.Query(Db, "SELECT COUNT(*) FROM ninja_keys_request_license_history WHERE LicenseKey=@p0", key).Rows(0)(0)))
     End Sub
 
     <Fact>
