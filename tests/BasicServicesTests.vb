@@ -20,6 +20,10 @@ Public Class BasicServicesTests
         Dim html As String = Site.GetString("services.aspx?ServerVariables")
         Assert.StartsWith("<table>", html)
         Assert.Contains("<td>REQUEST_METHOD</td><td>:</td><td>GET</td>", html)
+        ' A query value named like a variable neither replaces it nor reaches the page as markup.
+        html = Site.GetString("services.aspx?ServerVariables&REQUEST_METHOD=<b>PUT</b>")
+        Assert.Contains("<td>REQUEST_METHOD</td><td>:</td><td>GET</td>", html)
+        Assert.DoesNotContain("<b>", html)
     End Sub
 
     <Fact>

@@ -105,10 +105,11 @@ Public Class DataServicesTests
         Assert.Matches("^\d+ tables affected<br>\d+ inserts done\.<br>0 skip errors\.$", PostForStatus(peer, dump))
         Assert.Equal("dumped", CStr(TestDb.Query(PeerDb, String.Format("SELECT description FROM ninja_groups WHERE SchemeGUID='{0}'", scheme)).Rows(0)(0)))
 
-        ' A second import replaces the rows; data that is no dump imports nothing.
+        ' A second import replaces the rows; data that is no dump imports nothing and is answered as an error.
         PostForStatus(peer, dump)
         Assert.Equal(1, TestDb.Query(PeerDb, String.Format("SELECT * FROM ninja_schemes WHERE GUID='{0}'", scheme)).Rows.Count)
-        Assert.Equal("OK", PostForStatus(peer, Text.Encoding.UTF8.GetBytes("no dump")))
+        Dim refused As WebException = Assert.Throws(Of WebException)(Sub() PostForStatus(peer, Text.Encoding.UTF8.GetBytes("no dump")))
+        Assert.Equal(HttpStatusCode.InternalServerError, CType(refused.Response, HttpWebResponse).StatusCode)
     End Sub
 
     <Fact>

@@ -66,6 +66,7 @@ Friend Class Logging
 
                 Dim sendMailError As String = ""
                 EMail.SendMail(smtpSettings, mailReceivers, mailSubject, strhtml, Nothing, sendMailError)
+                If sendMailError > "" Then Throw New System.Exception(sendMailError)
 
                 Exit For
             Next

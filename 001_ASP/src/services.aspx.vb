@@ -145,6 +145,7 @@ Partial Public Class services
             Case AutoprovSharedLibs.Enums.Services.ServiceType.ActivationKey
 
                 PhoneLicensingX.ResponseActivationKey(_license.Licensing.UseInternRequest)
+                Exit Sub
 
             Case AutoprovSharedLibs.Enums.Services.ServiceType.ActivatePreparingLicense
 
@@ -214,7 +215,7 @@ Partial Public Class services
         b.Append("<table>")
 
         For Each p As String In Request.ServerVariables
-            b.AppendFormat("<tr><td>{0}</td><td>:</td><td>{1}</td></tr>", p, Request.Item(p))
+            b.AppendFormat("<tr><td>{0}</td><td>:</td><td>{1}</td></tr>", HttpUtility.HtmlEncode(p), HttpUtility.HtmlEncode(Request.ServerVariables(p)))
         Next
 
         b.Append("</table>")
@@ -547,7 +548,7 @@ Partial Public Class services
         '/ restituisce tutto il dump come array di byte
         Dim b() As Byte = Queries.Queries2.ImportExport.ExportDatabase(t)
 
-        Dim i As Integer = IIf(b IsNot Nothing, b.Length, "NULL")
+        Dim i As Integer = If(b IsNot Nothing, b.Length, 0)
 
         Call HTTP.ResponseBYTE(b, "data.bin", 2)
 
@@ -823,7 +824,7 @@ Partial Public Class services
         AppendNode(element01, "TimeStamp", Format(Now, "yyyy-MM-ddTHH:mm:ss"))
         AppendNode(element01, "ErrorCode", errorCode)
         AppendNode(element01, "ErrorString", Replace([Enum].GetName(GetType(ResponseErrorType), errorCode), "_", " "))
-        If exceptionMessage > "" Then AppendNode(element01, "Exception", exceptionMessage)
+        If exceptionMessage > "" Then AppendNode(element01, "Exception", System.Security.SecurityElement.Escape(exceptionMessage))
 
         If acsLogSave Then
 
@@ -891,6 +892,9 @@ Partial Public Class services
             Response.StatusDescription = outputStr
 
         Catch ex As Exception
+
+            Response.StatusCode = 500
+            Response.Write(HttpUtility.HtmlEncode(ex.Message))
 
         End Try
 
@@ -1252,6 +1256,9 @@ Partial Public Class services
             Response.StatusDescription = outputStr
 
         Catch ex As Exception
+
+            Response.StatusCode = 500
+            Response.Write(HttpUtility.HtmlEncode(ex.Message))
 
         End Try
 
