@@ -24,11 +24,96 @@ Public Class LibraryRulesTests
         HelpersAutoprov.Queries.CheckDB.CheckDbTables(HelpersAutoprov.XLicense.Enums.ServerType.Fallback, True, True)
         Assert.Equal(1, TestDb.Query(Db, "SHOW COLUMNS FROM ninja_keys_license_codes LIKE 'ValidUntil'").Rows.Count)
 
-        ' Every start drops ninja_logs.reqID and the check adds it again: many starts must not wear the table out.
+        ' Starts drop ninja_logs.reqID and the check does not add it again; many starts must not wear the table out.
         For i As Integer = 1 To 30
             HelpersAutoprov.Queries.CheckDB.CheckDbTables(HelpersAutoprov.XLicense.Enums.ServerType.Fallback, False, False)
         Next
-        Assert.Equal(1, TestDb.Query(Db, "SHOW COLUMNS FROM ninja_logs LIKE 'reqID'").Rows.Count)
+        Assert.Equal(0, TestDb.Query(Db, "SHOW COLUMNS FROM ninja_logs LIKE 'reqID'").Rows.Count)
+    End Sub
+
+    Private Shared Function ColumnBefore(table As String, column As String) As String
+        Dim names As List(Of String) = TestDb.Query(Db, "SHOW COLUMNS FROM " & table).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToList()
+        Return names(names.FindIndex(Function(n) String.Equals(n, column, StringComparison.OrdinalIgnoreCase)) - 1)
+    End Function
+
+    <Fact>
+    Public Sub SchemaCheckPutsMissingColumnsInPlaceAndStoresTheirValues()
+        TestDb.UseFreshSchema(Db)
+        TestDb.Query(Db, "ALTER TABLE ninja_accounts DROP COLUMN intUsername, DROP COLUMN CostUnit; ALTER TABLE ninja_groups DROP COLUMN params; ALTER TABLE ninja_params DROP COLUMN Deleted")
+        HelpersAutoprov.Queries.CheckDB.CheckDbTables(HelpersAutoprov.XLicense.Enums.ServerType.Fallback, False, False)
+        Assert.Equal({"pollIndex", "pcInfo", "pollIndex", "params"}, {ColumnBefore("ninja_accounts", "intUsername"), ColumnBefore("ninja_accounts", "CostUnit"), ColumnBefore("ninja_groups", "params"), ColumnBefore("ninja_params", "Deleted")})
+
+        ' A German locale id and a postal code with a leading zero are stored as they are.
+        TestDb.Query(Db, "INSERT INTO ninja_poll_requests (LICID, LCID, SchemeGUID) VALUES ('lic', 1031, 's'); INSERT INTO ninja_contacts (GUID, Zip) VALUES ('c', '01067')")
+        Assert.Equal(1031, CInt(TestDb.Query(Db, "SELECT LCID FROM ninja_poll_requests").Rows(0)(0)))
+        Assert.Equal("01067", CStr(TestDb.Query(Db, "SELECT Zip FROM ninja_contacts").Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub SchemeReloadAndPollDataLookupsKeepToTheirFilters()
+        TestDb.UseFreshSchema(Db)
+        Dim inactive As String = TestDb.InsertScheme(Db, "off", active:=0)
+        Assert.Equal("", If(AutoprovLibs.v2.Queries.Scheme.GetScheme(inactive, True, False).GUID, ""))
+        Assert.Equal(inactive, AutoprovLibs.v2.Queries.Scheme.GetScheme(inactive, False, False).GUID)
+
+        ' A reload set for one account is not the reload of another account of its group or scheme.
+        Dim scheme As String = TestDb.InsertScheme(Db, "on")
+        AutoprovLibs.v2.Queries.PollReload.SetReloadPoll(scheme, "g1", "acc1", 60)
+        Assert.Equal("acc1", AutoprovLibs.v2.Queries.PollReload.GetPollReload(scheme, "g1", "acc1").AccountGUID)
+        Assert.Equal("", If(AutoprovLibs.v2.Queries.PollReload.GetPollReload(scheme, "g1", "acc2").GUID, ""))
+        AutoprovLibs.v2.Queries.PollReload.SetReloadPoll(scheme, "", "", 60)
+        Assert.Equal({scheme, ""}, {AutoprovLibs.v2.Queries.PollReload.GetPollReload(scheme, "g1", "acc2").SchemeGUID, AutoprovLibs.v2.Queries.PollReload.GetPollReload(scheme, "g1", "acc2").AccountGUID})
+
+        ' The poll snapshot holds the reloads of the polled (active) schemes only.
+        AutoprovLibs.v2.Queries.PollReload.SetReloadPoll(inactive, "", "", 60)
+        Dim reloads As DataTable = HelpersAutoprov.Queries.GlobalQueries.GetPollData().Tables(3)
+        Assert.Equal({scheme, scheme}, reloads.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("SchemeGUID"))).ToArray())
+    End Sub
+
+    ''' <summary>Runs the action in a fresh working folder whose C:/NinjaAutoprovAppData (passed in) holds base_params.xml with the xml.</summary>
+    Private Shared Sub InDataFolder(baseParamsXml As String, action As Action(Of String))
+        Dim cwd As String = Environment.CurrentDirectory
+        Dim folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "autoprov_lib_" & Common.NewGUID(8))
+        IO.Directory.CreateDirectory(IO.Path.Combine(folder, "C:", "NinjaAutoprovAppData", "Templates"))
+        IO.File.WriteAllText(IO.Path.Combine(folder, "C:", "NinjaAutoprovAppData", "base_params.xml"), baseParamsXml)
+        Environment.CurrentDirectory = folder
+        Try
+            action(IO.Path.Combine(folder, "C:", "NinjaAutoprovAppData"))
+        Finally
+            Environment.CurrentDirectory = cwd
+            IO.Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ParameterTemplatesAreReadByWholeNames()
+        InDataFolder("<xwcg><xwcg_param><enabled>1</enabled><value>\A\Name=short</value></xwcg_param><xwcg_param><enabled>1</enabled><value>\A\Name_2=long</value></xwcg_param></xwcg>",
+            Sub(data)
+                Assert.Equal("short", HelpersAutoprov.XmlParams2.getParamValue("\A\Name"))
+
+                ' A skip list as SetSkipValue writes it, ending in "::".
+                Assert.Contains("\SkipList=\A\B=ALWAYS", HelpersAutoprov.Params.getParams("", "\A\B=1" & Environment.NewLine & "\SkipList=\A\B=ALWAYS::", ""))
+
+                ' A template without version information is passed over for one that has it.
+                IO.File.Copy(GetType(HelpersAutoprov.XLicense).Assembly.Location, IO.Path.Combine(data, "Templates", "Zeta1.exe"))
+                IO.File.WriteAllText(IO.Path.Combine(data, "Templates", "Zeta2.exe"), "no version")
+                Assert.EndsWith("Zeta1.exe", HelpersAutoprov.SoftwareNEW.GetVersionInfo("Zeta", "", "", "").FilePath)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ApplicationListsAreKeptOnFirstUse()
+        Dim saved As Web.HttpContext = Web.HttpContext.Current
+        Web.HttpContext.Current = New Web.HttpContext(New Web.HttpRequest("", "http://127.0.0.1/", ""), New Web.HttpResponse(IO.TextWriter.Null))
+        Try
+            Web.HttpContext.Current.Application.Remove("Application_TokenList")
+            Dim tokens As List(Of AutoprovLibs.v2.Structures.Application.Token) = HelpersAutoprov.Application.GetApplicationGlobalVariable("Application_TokenList")
+            tokens.Add(New AutoprovLibs.v2.Structures.Application.Token)
+            Assert.Single(HelpersAutoprov.Application.GetApplicationGlobalVariable("Application_TokenList"))
+        Finally
+            Web.HttpContext.Current.Application.Remove("Application_TokenList")
+            Web.HttpContext.Current = saved
+        End Try
     End Sub
 
     <Fact>

@@ -31,7 +31,8 @@ Public Class Application
 
     ''' <summary>
     ''' Returns the cached value. When the value is missing, the names listed here get a freshly
-    ''' built object, and other names return Nothing.
+    ''' built object (the three lists are stored first and returned as stored), and other names
+    ''' return Nothing.
     ''' </summary>
     Public Shared Function GetApplicationGlobalVariable(ByVal varName As String) As Object
         Dim result As Object = HttpContext.Current.Application(varName)
@@ -60,15 +61,15 @@ Public Class Application
 
                 Case "Application_HTTPIncomingRequests"
                     Application.SetApplicationGlobalVariable("Application_HTTPIncomingRequests", True)
-                    result = New List(Of AutoprovLibs.v2.Structures.Application.HttpIncomingRequest)()
+                    result = HttpContext.Current.Application(varName)
 
                 Case "Application_HTTPIncomingRequests_Page"
                     Application.SetApplicationGlobalVariable("Application_HTTPIncomingRequests_Page", True)
-                    result = New List(Of AutoprovLibs.v2.Structures.Application.HttpIncomingRequest)()
+                    result = HttpContext.Current.Application(varName)
 
                 Case "Application_TokenList"
                     Application.SetApplicationGlobalVariable("Application_TokenList", True)
-                    result = New List(Of AutoprovLibs.v2.Structures.Application.Token)()
+                    result = HttpContext.Current.Application(varName)
 
             End Select
         End If

@@ -57,6 +57,7 @@ Public Class Installer
                 ' Create in Low (IIS Process) mode, and create the application pool if it doesn’t already exist.
                 oEntry.Invoke("AppCreate3", Params)
                 oEntry.Properties("AppIsolated")(0) = "2"
+                oEntry.CommitChanges()
             Else
                 ' Throw a exception to handle the error
                 Throw New Exception("Only virtual directories can be assigned to application pools")

@@ -370,7 +370,8 @@ Public Class Params
                 'try reordering the skiplist     
                 Dim stringSkipList As New Text.StringBuilder
                 Dim skipListElementsWithDefaultValue As New ArrayList
-                Dim skipListElements() As String = Split(newSkipList, "::")
+                ' The empty piece after a trailing "::" (as SetSkipValue writes it) is dropped.
+                Dim skipListElements() As String = newSkipList.Split(New String() {"::"}, StringSplitOptions.RemoveEmptyEntries)
                 For Each p As String In skipListElements
                     ' Each skip list entry must contain "=", because Left with the -1 from IndexOf
                     ' throws.

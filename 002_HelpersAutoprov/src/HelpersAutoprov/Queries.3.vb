@@ -174,7 +174,7 @@ Partial Public Class Queries
 				' prints as at most 20 characters, so any such value fits this column.
 				arGlobal.Add(New HelpersObnorelPublic.SQL2.MySQL.CheckDB.TableField("LICID", HelpersObnorelPublic.SQL2.MySQL.CheckDB.FieldType.varchar_45, "", False, "", False, False, ""))
 				arGlobal.Add(New HelpersObnorelPublic.SQL2.MySQL.CheckDB.TableField("moduleId", HelpersObnorelPublic.SQL2.MySQL.CheckDB.FieldType.int, "", False, "", False, False, ""))
-				arGlobal.Add(New HelpersObnorelPublic.SQL2.MySQL.CheckDB.TableField("moduleName", HelpersObnorelPublic.SQL2.MySQL.CheckDB.FieldType.bigint, "", False, "", False, False, ""))
+				arGlobal.Add(New HelpersObnorelPublic.SQL2.MySQL.CheckDB.TableField("moduleName", HelpersObnorelPublic.SQL2.MySQL.CheckDB.FieldType.varchar_255, "", False, "", False, False, ""))
 				arGlobal.Add(New HelpersObnorelPublic.SQL2.MySQL.CheckDB.TableField("CreatedDate", HelpersObnorelPublic.SQL2.MySQL.CheckDB.FieldType.datetime, "", False, "", False, False, ""))
 
 				arGlobal.Add(New HelpersObnorelPublic.SQL2.MySQL.CheckDB.TableField("RoboTimeStamp", HelpersObnorelPublic.SQL2.MySQL.CheckDB.FieldType.timestamp, "", True, "", False, False, ""))

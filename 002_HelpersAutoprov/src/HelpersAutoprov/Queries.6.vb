@@ -57,9 +57,9 @@ Partial Public Class Queries
 
             'READ only UsersReloads Actions to Execute
             Dim pPollReload_Select As String = "GUID, SchemeGUID, AccountGUID, PollActionID, PollDateLimit"
-            ' This keeps only reload rows with a non-empty PollActionID whose PollDateLimit passes
-            ' FieldDateLimit.
-            Dim pPollReload_WHERE As String = String.Format("PollActionID>'' AND {1}", strArrSchemesGUIDs, Queries.Common.FieldDateLimit("PollDateLimit"))
+            ' This keeps only reload rows of the polled schemes with a non-empty PollActionID whose
+            ' PollDateLimit passes FieldDateLimit.
+            Dim pPollReload_WHERE As String = String.Format("SchemeGUID IN ({0}) AND PollActionID>'' AND {1}", strArrSchemesGUIDs, Queries.Common.FieldDateLimit("PollDateLimit"))
             Dim dtPollReload As DataTable = SQL2.SELECT_FROM_TABLE(dbTables.PollReload, pPollReload_Select, "", 0, pPollReload_WHERE, 0)
 
 

@@ -303,10 +303,10 @@ Partial Public Class Queries
                 fields.Add(New TableField("active", FieldType._Bool, "GroupGUID"))
                 fields.Add(New TableField("description", FieldType._GermanText, "active"))
                 fields.Add(New TableField("pollIndex", FieldType._SmallInt, "description"))
-                fields.Add(New TableField("intUsername", FieldType._GermanText, "AccountCredetialsGUID"))
+                fields.Add(New TableField("intUsername", FieldType._GermanText, "pollIndex"))
                 fields.Add(New TableField("intPassword", FieldType._GermanText, "intUsername"))
                 fields.Add(New TableField("pcInfo", FieldType._Password, "intPassword"))
-                fields.Add(New TableField("CostUnit", FieldType._Password, "intPassword"))
+                fields.Add(New TableField("CostUnit", FieldType._Password, "pcInfo"))
                 fields.Add(New TableField("CRMSecurityToken", FieldType._Text, "CostUnit"))
                 fields.Add(New TableField("Deleted", FieldType._Bool, "CRMSecurityToken"))
                 fields.Add(New TableField("RoboTimeStamp", FieldType._Timestamp, "Deleted", True))
@@ -324,7 +324,7 @@ Partial Public Class Queries
                 fields.Add(New TableField("Username", FieldType._GermanText, "DisplayName"))
                 fields.Add(New TableField("AuthUsername", FieldType._GermanText, "Username"))
                 fields.Add(New TableField("Password", FieldType._GermanText, "AuthUsername"))
-                fields.Add(New TableField("RoboTimeStamp", FieldType._Timestamp, "Deleted"))
+                fields.Add(New TableField("RoboTimeStamp", FieldType._Timestamp, "Password"))
                 SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_account_credentials), fields)
             End Sub
 #End Region

@@ -132,7 +132,7 @@ Namespace HelpersAutoprov
                 '3. Filename Extension: ".exe"
                 '4. Examples: "XTenAutoprov5.8360.exe", "XTenAutoprov6.4833.exe", "XTenAutoprov8.3000.exe"
 
-                If versionInfo IsNot Nothing Then
+                If versionInfo IsNot Nothing AndAlso versionInfo.ProductVersion IsNot Nothing AndAlso versionInfo.FileVersion IsNot Nothing Then
                     Dim result As New AutoprovLibs.v2.Structures.SoftwareTemplateFileInfo
                     result.FileName = filePath.Substring(filePath.LastIndexOf("\") + 1)
                     result.FilePath = filePath

@@ -20,9 +20,8 @@ Public Class XmlParams2
             Dim rows As DataRow() = ds.Tables("xwcg_param").Select("enabled=1 AND value>''")
             For Each row In rows
 
-                ' Case-insensitive prefix match, and the first hit wins, so a name can also match
-                ' a longer key that begins with it.
-                If CType(row("value"), String).ToLower.StartsWith(paramName.ToLower) Then
+                ' Case-insensitive match of the name followed by "=", and the first hit wins.
+                If CType(row("value"), String).ToLower.StartsWith(paramName.ToLower & "=") Then
                     ret = row("value")
                     Exit For
                 End If

@@ -30,9 +30,9 @@ Namespace HelpersObnorelPublic
                     If Not present.Contains(f.Name) Then
                         Dim sql As String = String.Format("ALTER TABLE {0} ADD COLUMN {1}", table, f.ColumnDefinition())
                         If f.AfterColumn > "" AndAlso present.Contains(f.AfterColumn) Then sql &= " AFTER " & Q(f.AfterColumn)
-                        ' A copying ALTER rebuilds the table: columns dropped instantly before (logs()
-                        ' drops reqID at every start) would otherwise stay hidden in the row format
-                        ' until the row size limit refuses further columns.
+                        ' A copying ALTER rebuilds the table: columns dropped instantly before would
+                        ' otherwise stay hidden in the row format until the row size limit refuses
+                        ' further columns.
                         ExecuteCommand(sql & ", ALGORITHM=COPY")
                         present.Add(f.Name)
                     End If
@@ -147,7 +147,7 @@ Namespace HelpersObnorelPublic
                             Dim t As String
                             Select Case Type
                                 Case FieldType._Bool, FieldType.BLEANO, FieldType.tinyint_1, FieldType.TYPE_BOOLEAN : t = "TINYINT(1)"
-                                Case FieldType.BYTE : t = "SMALLINT UNSIGNED" ' holds LCIDs such as 1033 (poll_requests.LCID)
+                                Case FieldType.BYTE : t = "TINYINT UNSIGNED"
                                 Case FieldType._SmallInt, FieldType.SMALLINT, FieldType.TYPE_SMALLINT : t = "SMALLINT"
                                 Case FieldType.SMALLINT_UN : t = "SMALLINT UNSIGNED"
                                 Case FieldType._Int, FieldType.INTEGER, FieldType.int, FieldType.TYPE_INTEGER : t = "INT"

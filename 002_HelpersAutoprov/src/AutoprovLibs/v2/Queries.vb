@@ -50,7 +50,7 @@ Public Class Queries
             Dim where As New ArrayList
             ' The same value is tested against both GUID and phoneId, so either identifier finds
             ' the scheme.
-            where.Add(String.Format("GUID='{0}' OR phoneId='{0}'",SqlText(phoneId)))
+            where.Add(String.Format("(GUID='{0}' OR phoneId='{0}')",SqlText(phoneId)))
             If (mustBeActive) Then
                 where.Add("active=1")
             End If
@@ -159,13 +159,13 @@ Public Class Queries
             sblast.AppendFormat("(SELECT * FROM {0} WHERE SchemeGUID='{1}' AND GroupGUID='{2}' AND AccountGUID='{3}' AND PollDateLimit>=NOW() ORDER BY CreatedDate DESC LIMIT 1)", dbTable, SqlText(schemeGUID), SqlText(groupGUID), SqlText(accountGUID))
             sblast.Append(" UNION ALL")
             'Reload all Accounts of the Group
-            sblast.AppendFormat(" (SELECT * FROM {0} WHERE SchemeGUID='{1}' AND GroupGUID='{2}' AND PollDateLimit>=NOW() ORDER BY CreatedDate DESC LIMIT 1)", dbTable, SqlText(schemeGUID), SqlText(groupGUID))
+            sblast.AppendFormat(" (SELECT * FROM {0} WHERE SchemeGUID='{1}' AND GroupGUID='{2}' AND COALESCE(AccountGUID,'')='' AND PollDateLimit>=NOW() ORDER BY CreatedDate DESC LIMIT 1)", dbTable, SqlText(schemeGUID), SqlText(groupGUID))
             sblast.Append(" UNION ALL")
             'Reload all Accounts of the Scheme
-            sblast.AppendFormat(" (SELECT * FROM {0} WHERE SchemeGUID='{1}' AND PollDateLimit>=NOW() ORDER BY CreatedDate DESC LIMIT 1)", dbTable, SqlText(schemeGUID))
-            ' The scheme-level subquery has no group or account filter, so the outer sort returns
-            ' the newest unexpired reload of the whole scheme. A newer scheme-wide reload
-            ' therefore wins over an older account reload.
+            sblast.AppendFormat(" (SELECT * FROM {0} WHERE SchemeGUID='{1}' AND COALESCE(GroupGUID,'')='' AND COALESCE(AccountGUID,'')='' AND PollDateLimit>=NOW() ORDER BY CreatedDate DESC LIMIT 1)", dbTable, SqlText(schemeGUID))
+            ' The group and scheme subqueries take only reloads set for the whole group or scheme,
+            ' so the outer sort returns the newest unexpired reload that applies to this account. A
+            ' newer scheme-wide reload therefore wins over an older account reload.
             sblast.Append(" ORDER BY CreatedDate DESC")
             sblast.Append(" LIMIT 1")
             Dim rz As DataRow = SQL2.GetDataRow(sblast.ToString)

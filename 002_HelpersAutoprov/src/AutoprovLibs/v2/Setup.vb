@@ -258,6 +258,11 @@ Namespace AutoprovLibs.v2
                 ex = New Exception("Cannot create MSI package for versions below 8.5.0")
                 Return False
             End If
+            ' One build makes either the EXE or the MSI package (see the branches below).
+            If packageType = SoftwarePackageType.BothEXEandMSI Then
+                ex = New Exception("Cannot create EXE and MSI packages in one build")
+                Return False
+            End If
 
             If apr Is Nothing OrElse apr.Length = 0 Then
                 ex = New Exception("Empty APR buffer")
@@ -490,7 +495,7 @@ Namespace AutoprovLibs.v2
                     Dim needToCreateTempFolder As New IO.DirectoryInfo(tempFolderPath_Orig)
                     Try
                         needToCreateTempFolder.Create()
-                        zip.WriteExe(newSfxSavePath)
+                        If Not zip.WriteExe(newSfxSavePath) Then Throw New Exception("Cannot write: " & newSfxSavePath)
                         zip.Dispose()
                         ' The version resource is patched before signing, because editing a signed
                         ' file afterwards would invalidate its signature. The same order applies
@@ -550,10 +555,10 @@ Namespace AutoprovLibs.v2
                             tempfile.MoveTo(filename)
                         End If
 
-                        zip.WriteExe(newSfxSavePath)
+                        If Not zip.WriteExe(newSfxSavePath) Then ex = New Exception("Cannot write: " & newSfxSavePath)
                         zip.Dispose()
-                        PatchSoftwareInfo(newSfxSavePath, softwareTemplateFileInfo.ProductVersion, softwareTemplateFileInfo.BuildNumber, brandDesktop, brandDesktop, brandDesktop)
-                        If doSignSoftware Then SignSoftware(newSfxSavePath)
+                        If ex Is Nothing Then PatchSoftwareInfo(newSfxSavePath, softwareTemplateFileInfo.ProductVersion, softwareTemplateFileInfo.BuildNumber, brandDesktop, brandDesktop, brandDesktop)
+                        If ex Is Nothing AndAlso doSignSoftware Then SignSoftware(newSfxSavePath)
 
                     ElseIf packageType = SoftwarePackageType.MSI Then
                         ' Only the newest MSI is kept per scheme, unlike exes, which are renamed.
@@ -565,15 +570,15 @@ Namespace AutoprovLibs.v2
                         ' The exe goes to the per-call temp folder, which is deleted below, so
                         ' only the MSI persists.
                         Dim newSfxSavePath As String = IO.Path.Combine(tempFolderPath, filenameBrandedSfx)
-                        zip.WriteExe(newSfxSavePath)
+                        If Not zip.WriteExe(newSfxSavePath) Then ex = New Exception("Cannot write: " & newSfxSavePath)
                         zip.Dispose()
-                        PatchSoftwareInfo(newSfxSavePath, softwareTemplateFileInfo.ProductVersion, softwareTemplateFileInfo.BuildNumber, brandDesktop, brandDesktop, brandDesktop)
-                        If doSignSoftware Then SignSoftware(newSfxSavePath)
+                        If ex Is Nothing Then PatchSoftwareInfo(newSfxSavePath, softwareTemplateFileInfo.ProductVersion, softwareTemplateFileInfo.BuildNumber, brandDesktop, brandDesktop, brandDesktop)
+                        If ex Is Nothing AndAlso doSignSoftware Then SignSoftware(newSfxSavePath)
 
                         filenameMsi = String.Format("{0}___{1}___{2}.msi", softwareTemplateFileInfo.ProductVersion, softwareTemplateFileInfo.BuildNumber, archiveName)
                         Dim msiSavePath As String = IO.Path.Combine(needToCreateTempFolder.FullName, filenameMsi)
                         ' The return value is not used; ex decides the result.
-                        BuildMSI(ex, msiSavePath, newSfxSavePath, appIdBrandValue_WithoutCurlyBraces, productVersion, params, doSignSoftware)
+                        If ex Is Nothing Then BuildMSI(ex, msiSavePath, newSfxSavePath, appIdBrandValue_WithoutCurlyBraces, productVersion, params, doSignSoftware)
 
                     End If
 
@@ -669,13 +674,13 @@ Namespace AutoprovLibs.v2
                 pathCert = tempCertPath
             End If
 
-            Dim pfx As String = String.Format("/f {0}", pathCert)
+            Dim pfx As String = String.Format("/f {0}", QuoteArgument(pathCert))
             Dim pw As String = String.Format("/p {0}", "CODE_SIGNING_PASSWORD")
             Dim tr As String = String.Format("/tr {0}", "http://timestamp.comodoca.com")
             Dim pathToSign As String = pathFileToSign
 
             Dim filenameSignTool As String = IO.Path.Combine("C:/NinjaAutoprovAppData/", "signtool.exe")
-            Dim processArgs As String = String.Format("sign /v {0} {1} {2} {3}", pfx, pw, tr, pathToSign)
+            Dim processArgs As String = String.Format("sign /v {0} {1} {2} {3}", pfx, pw, tr, QuoteArgument(pathToSign))
             Dim err As Exception = Nothing
             ExecuteCMD(err, filenameSignTool, processArgs)
 

@@ -268,10 +268,6 @@ Namespace AutoprovLibs.Sandbox.WelbevioProvisioing
 
             Dim _paramPartnerID As HelpersAutoprov.PhoneParams.AprParam = apr.AprParams.Find(Function(x) x.Name = "\Brand\PartnerID")
 
-            If _paramPartnerID IsNot Nothing AndAlso Me.Params IsNot Nothing Then
-                Me.Params.partnerID = _paramPartnerID.Value
-            End If
-
             Try
                 ' Query-string decoding turns "+" into a space, so spaces are put back as "+"
                 ' before the Base64 ciphertext is decrypted. Any decryption failure leaves the
@@ -283,6 +279,10 @@ Namespace AutoprovLibs.Sandbox.WelbevioProvisioing
 
             ' The decrypted text is split on ";" into the qsParams fields.
             Me.Params = HelpersObnorelPublic.Data.QueryStringToObject(Of qsParams)(qs_download_params, ";")
+
+            If _paramPartnerID IsNot Nothing AndAlso Me.Params IsNot Nothing Then
+                Me.Params.partnerID = _paramPartnerID.Value
+            End If
 
             If String.IsNullOrEmpty(Me.Params.schemeguid) Then
                 Exceptions.Add(New qsException() With {.exCode = ExceptionCode.scheme_guid_not_defined_in_encrypted_data})
