@@ -102,6 +102,49 @@ Public Class LibraryRulesTests
     End Sub
 
     <Fact>
+    Public Sub DownloadQueryStringTakesThePartnerOfTheProfile()
+        Dim profile As New AutoprovLibs.v2.Structures.AutoprovProfile
+        profile.Scheme.GUID = "scheme1"
+        profile.AprParams.AddRange({New HelpersAutoprov.PhoneParams.AprParam("\Brand\BrandID", "7"), New HelpersAutoprov.PhoneParams.AprParam("\WebApp\ParamSalt", "salt"), New HelpersAutoprov.PhoneParams.AprParam("\Brand\PartnerID", "P-9")})
+        Dim str As String = AutoprovLibs.v2017.Cloud.AESCrypto.Encryption.String2String("schemeguid=scheme1;brandid=7;phoneid=ph1", "salt")
+        Dim saved As Web.HttpContext = Web.HttpContext.Current
+        Web.HttpContext.Current = New Web.HttpContext(New Web.HttpRequest("", "http://127.0.0.1/", "schemeguid=scheme1&str=" & Web.HttpUtility.UrlEncode(str)), New Web.HttpResponse(IO.TextWriter.Null))
+        Try
+            Web.HttpContext.Current.Application("AppVarName_Profiles") = New List(Of AutoprovLibs.v2.Structures.AutoprovProfile) From {profile}
+            Dim qs As New AutoprovLibs.Sandbox.WelbevioProvisioing.QueryString()
+            Assert.Equal({"ph1", "P-9"}, {qs.Params.phoneid, qs.Params.partnerID})
+        Finally
+            Web.HttpContext.Current.Application.Remove("AppVarName_Profiles")
+            Web.HttpContext.Current = saved
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PackageBuildMakesOnePackageTypeAtATime()
+        TestDb.UseFreshSchema(Db)
+        Dim setups As String = IO.Path.Combine(IO.Path.GetTempPath(), "autoprov_setups_" & Common.NewGUID(8))
+        Dim template As New AutoprovLibs.v2.Structures.SoftwareTemplateFileInfo With {.FilePath = GetType(HelpersAutoprov.XLicense).Assembly.Location, .MSIEnabled = True}
+        Dim bytes As Byte() = Nothing
+        Dim build As Func(Of AutoprovLibs.v2.Setup.SoftwarePackageType, Boolean) =
+            Function(type)
+                Dim done As Boolean
+                bytes = Nothing
+                SiteRequest.Run(Sub(lic)
+                                End Sub,
+                    Sub(ctx, lic)
+                        Dim name As String = Nothing, ex As Exception = Nothing
+                        done = AutoprovLibs.v2.Setup.BuildSoftwarePackage(type, Common.NewGUID(32), True, "Acme", "Acme", "Acme", setups, template, {1, 2, 3}, "", False,
+                                                                                         AutoprovLibs.v2.Setup.OutputType.BytesBuffer, name, bytes, ex)
+                        Assert.Equal(done, ex Is Nothing)
+                    End Sub)
+                Return done
+            End Function
+        Assert.True(build(AutoprovLibs.v2.Setup.SoftwarePackageType.EXE))
+        Assert.NotEmpty(bytes)
+        Assert.False(build(AutoprovLibs.v2.Setup.SoftwarePackageType.BothEXEandMSI))
+    End Sub
+
+    <Fact>
     Public Sub ApplicationListsAreKeptOnFirstUse()
         Dim saved As Web.HttpContext = Web.HttpContext.Current
         Web.HttpContext.Current = New Web.HttpContext(New Web.HttpRequest("", "http://127.0.0.1/", ""), New Web.HttpResponse(IO.TextWriter.Null))
