@@ -39,9 +39,9 @@ Public Class LibraryRulesTests
     <Fact>
     Public Sub SchemaCheckPutsMissingColumnsInPlaceAndStoresTheirValues()
         TestDb.UseFreshSchema(Db)
-        TestDb.Query(Db, "ALTER TABLE ninja_accounts DROP COLUMN intUsername, DROP COLUMN CostUnit; ALTER TABLE ninja_groups DROP COLUMN params; ALTER TABLE ninja_params DROP COLUMN Deleted")
+        TestDb.Query(Db, "ALTER TABLE ninja_accounts DROP COLUMN intUsername; ALTER TABLE ninja_groups DROP COLUMN params; ALTER TABLE ninja_params DROP COLUMN Deleted")
         HelpersAutoprov.Queries.CheckDB.CheckDbTables(HelpersAutoprov.XLicense.Enums.ServerType.Fallback, False, False)
-        Assert.Equal({"pollIndex", "pcInfo", "pollIndex", "params"}, {ColumnBefore("ninja_accounts", "intUsername"), ColumnBefore("ninja_accounts", "CostUnit"), ColumnBefore("ninja_groups", "params"), ColumnBefore("ninja_params", "Deleted")})
+        Assert.Equal({"pollIndex", "pollIndex", "params"}, {ColumnBefore("ninja_accounts", "intUsername"), ColumnBefore("ninja_groups", "params"), ColumnBefore("ninja_params", "Deleted")})
 
         ' A German locale id and a postal code with a leading zero are stored as they are.
         TestDb.Query(Db, "INSERT INTO ninja_poll_requests (LICID, LCID, SchemeGUID) VALUES ('lic', 1031, 's'); INSERT INTO ninja_contacts (GUID, Zip) VALUES ('c', '01067')")

@@ -30,7 +30,7 @@ Namespace HelpersAutoprov
                 If dt.Columns.Contains("id") And dt.Columns.Contains("value") Then
                     ret = True
                     For Each dr As DataRow In dt.Rows
-                        Dim [er] As String = CStr(dr("value"))
+                        Dim [er] As String = CStr(HelpersObnorelPublic.Common.NotNullValue(dr("value"), GetType(String)))
                         ' A string compared with "" using > is true for any non-empty text.
                         If [er] > "" Then
                             Select Case CStr(dr("id"))

@@ -193,7 +193,7 @@ Public Class PhoneParams
         Dim aprSkipParams As List(Of AprSkipParam) = PhoneParams.StringToAprSkipParams(PhoneParams.GetAprParamValue(aprParams, "\SkipList"))
         Dim tempListValue As New System.Text.StringBuilder
 		For Each apr_sparam As AprSkipParam In aprSkipParams
-			If apr_sparam.Name = paramName Then
+			If String.Equals(apr_sparam.Name, paramName, StringComparison.OrdinalIgnoreCase) Then
 				' The value is stored as the upper-case enum name, which the constructor parses
 				' back regardless of case.
 				apr_sparam.SkipValueString = [Enum].GetName(GetType(Enums.SkipListValue), skipValue).ToUpper

@@ -63,7 +63,7 @@ Namespace HelpersAutoprov
                     st.Add(New TableField("GUID", FieldType.IDENTITY, "", True))
                     st.Add(New TableField("SchemeGUID", FieldType.IDENTITY, "", False))
                     st.Add(New TableField("active", FieldType.BOOL, "0", False))
-                    st.Add(New TableField("description", FieldType.TEXT, "0", False))
+                    st.Add(New TableField("description", FieldType.TEXT, "", False))
                     st.Add(New TableField("priorPoll", FieldType.BOOL, "0", False))
                     st.Add(New TableField("pollIndex", FieldType.NUMERIC, "0", False))
                     st.Add(New TableField("params", FieldType.MEMO, "", False))

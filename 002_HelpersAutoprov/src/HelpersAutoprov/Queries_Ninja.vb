@@ -294,7 +294,7 @@ Namespace HelpersAutoprov
                     n.Add(New TableField("SchemeGUID", FieldType.Ftext, "", False, False))
 
                     n.Add(New TableField("active", FieldType.Finteger, "0", False, False))
-                    n.Add(New TableField("description", FieldType.Ftext, "0", False, False))
+                    n.Add(New TableField("description", FieldType.Ftext, "", False, False))
                     n.Add(New TableField("priorPoll", FieldType.Finteger, "0", False, False))
                     n.Add(New TableField("pollIndex", FieldType.Finteger, "0", False, False))
                     n.Add(New TableField("params", FieldType.Ftext, "", False, False))

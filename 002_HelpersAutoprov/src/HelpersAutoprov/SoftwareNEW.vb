@@ -201,7 +201,7 @@ Namespace HelpersAutoprov
                     ' empty list gives an empty structure.
                     If list.Count > 0 Then
                         'Retuns latest file found in the list
-                        Return (From x As AutoprovLibs.v2.Structures.SoftwareTemplateFileInfo In list Order By x.SoftwareVersionInt Descending, x.BuildNumber Descending).ElementAtOrDefault(0)
+                        Return (From x As AutoprovLibs.v2.Structures.SoftwareTemplateFileInfo In list Order By x.SoftwareVersionInt Descending, Val(x.BuildNumber) Descending).ElementAtOrDefault(0)
                     Else
                         Return New AutoprovLibs.v2.Structures.SoftwareTemplateFileInfo
                     End If

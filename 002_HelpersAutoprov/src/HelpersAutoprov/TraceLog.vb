@@ -20,10 +20,10 @@ Public Class TraceLog
             If config.Logging.Find(Function(x As AutoprovLibs.v2.Structures.Config.Log) (Replace(x.LicenseKey, "-", "") = licenseKey) And (String.IsNullOrEmpty(phoneId) Or x.PhoneID = phoneId Or x.PhoneID = HelpersObnorelPublic.Crypt.MD5.MD5Hash(phoneId, HelpersObnorelPublic.Crypt.MD5.MD5Format.Hex))) Is Nothing Then Return
 
             Dim sbData As New Text.StringBuilder()
-            sbData.Append(Current.Request.Url.ToString())
-            sbData.Append("License key:" & vbTab & licenseKey)
-            If Not String.IsNullOrEmpty(phoneId) Then sbData.Append("Phone id:" & vbTab & phoneId)
-            If Not String.IsNullOrEmpty(comment) Then sbData.Append("Comment:" & vbTab & comment)
+            sbData.AppendLine(Current.Request.Url.ToString())
+            sbData.AppendLine("License key:" & vbTab & licenseKey)
+            If Not String.IsNullOrEmpty(phoneId) Then sbData.AppendLine("Phone id:" & vbTab & phoneId)
+            If Not String.IsNullOrEmpty(comment) Then sbData.AppendLine("Comment:" & vbTab & comment)
 
             Dim stackTrace As New System.Diagnostics.StackTrace
             Dim i = 0

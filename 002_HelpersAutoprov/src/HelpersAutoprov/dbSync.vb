@@ -81,8 +81,7 @@ Public Class dbSync
 
 
         ''' <summary>
-        ''' Exceptions inside the outer Try are only written to the log file, not added to Errors.
-        ''' So a result with no errors and zero counts can also come from an exchange that threw.
+        ''' Exceptions inside the outer Try are written to the log file and added to Errors.
         ''' </summary>
         Public Shared Function SendSyncRequest(config As AutoprovLibs.v2.Structures.Config, requestTimeout As Integer, licensingUseInternRequest As Boolean, requestServerGUID As String, targetServerGUID As String, requestType As Enums.Sync.RequestType, timeStamp As Date, licenseKey As String, saltKey As String, targetServerBaseURL As String) As AutoprovLibs.v2.Structures.Sync.SyncResult
 
@@ -202,6 +201,7 @@ Public Class dbSync
                 End If
             Catch ex As Exception
                 dbSync.Log.WriteSyncErrorLog(config, ex)
+                syncResult.Errors.Add(New AutoprovLibs.v2.Structures.Sync.Error(AutoprovLibs.v2.Structures.Sync.ErrorType.Exception, ex.Message))
             End Try
 
             Return syncResult

@@ -90,6 +90,7 @@ Public Class libParams
         Dim xmlString As String = HelpersObnorelPublic.InOut.ReadTextData(filePath, readError)
         Dim xmlError As Exception = Nothing
         Dim xwcg As Structures.BaseParams = HelpersObnorelPublic.Data.XMLtoGeneric(Of Structures.BaseParams)(xmlString, "xwcg", xmlError)
+        If xwcg Is Nothing Then Throw New System.Exception("Cannot read " & filePath, If(readError, xmlError))
         For Each radionBox As Structures.BaseParams.xwcg_baseparams_radiobox In xwcg.Params.RadioBoxes
             Dim tempType As String = CStr(radionBox.tempType)
             ' The XML attribute holds the raw number, and Type is filled from it. If parsing
@@ -431,6 +432,8 @@ Public Class libParams
         Dim newSkipList As New List(Of AprSkip)()
         For Each group As Structures.BaseParams.xwcg_group In BaseParams.Params.Groups
             For Each param As Structures.BaseParams.xwcg_group.xwcg_param In group.Params
+                ' Cloned account groups share their params: each name is taken once.
+                If newAprParams.Exists(Function(x) StringsEqual(x.Name, param.ParamName)) Then Continue For
                 Dim p As AprParam = AprParams.Find(Function(x) StringsEqual(x.Name, param.ParamName))
                 If p Is Nothing Then
                     newAprParams.Add(New AprParam() With {.Name = param.ParamName, .Value = param.ParamValue})

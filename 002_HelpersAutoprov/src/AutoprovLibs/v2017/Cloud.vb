@@ -74,7 +74,7 @@ Partial Public Class Cloud
                 Return AESCrypto.ToBase64(AESEncrypt(inBytes, key))
             End Function
             Public Shared Function String2Bytes(ByVal inString As String, ByVal key As String) As Byte()
-                Return AESEncrypt(System.Text.Encoding.ASCII.GetBytes(inString), key)
+                Return AESEncrypt(System.Text.Encoding.UTF8.GetBytes(inString), key)
             End Function
             Public Shared Function String2String(ByVal inString As String, ByVal key As String) As String
                 Return AESCrypto.ToBase64(String2Bytes(inString, key))
@@ -105,7 +105,7 @@ Partial Public Class Cloud
 
             Public Shared Function Bytes2String(ByVal inBytes As Byte(), ByVal key As String) As String
                 Dim tmp As Byte() = AESDecrypt(inBytes, key)
-                Dim tmpString As String = InOut.ByteArrayToString(tmp, System.Text.Encoding.ASCII)
+                Dim tmpString As String = InOut.ByteArrayToString(tmp, System.Text.Encoding.UTF8)
                 tmpString = Replace(tmpString, Chr(0), "")
                 Return tmpString
             End Function

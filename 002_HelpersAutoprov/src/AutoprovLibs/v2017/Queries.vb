@@ -424,7 +424,7 @@ Namespace AutoprovLibs.v2017
             sqlWheres.Append(" ON ACC.GUID=CRE.AccountGUID")
             sqlWheres.Append(" WHERE ACC.active=1")
             sqlWheres.Append(" AND ACC.Deleted=0")
-            sqlWheres.Append(" AND CRE.CredentialsIndex=0")
+            sqlWheres.Append(" AND (CRE.CredentialsIndex=0 OR CRE.AccountGUID IS NULL)")
             sqlWheres.AppendFormat(" AND ACC.schemeGUID='{0}'", SqlText(schemeGUID))
             sqlWheres.AppendFormat(" AND ACC.pcInfo>''")
             sqlWheres.AppendFormat(" ORDER BY CredentialsIndex ASC")
@@ -519,6 +519,7 @@ Namespace AutoprovLibs.v2017
                     strSIPDisplayName = DT("strSIPDisplayName")
                 End If
             Catch ex As Exception
+                bOK = False
             End Try
 
             Return bOK

@@ -212,7 +212,7 @@ Namespace AutoprovLibs.Sandbox.WelbevioProvisioing
             brand_id_not_defined_in_encrypted_data = 3471
             phone_id_not_defined_in_encrypted_data = 3482
             scheme_guid_in_qs_does_not_match_with_encrypted_data = 3581
-            brand_id_in_qs_does_not_match_with_encrypted_data = 3581
+            brand_id_in_qs_does_not_match_with_encrypted_data = 3583
         End Enum
 
         Public Property Exceptions As List(Of qsException)
