@@ -145,6 +145,18 @@ Public Class LibraryRulesTests
     End Sub
 
     <Fact>
+    Public Sub ConfigurationCountsReachTheCaller()
+        InDataFolder("<xwcg />",
+            Sub(data)
+                IO.File.WriteAllText(IO.Path.Combine(data, "system.config"), "<NinjaAutoprov><field><id>software_folder_path</id><value>C:/NinjaAutoprovAppData/Setups/</value></field>" &
+                                     "<field><id>recordset_count_groups</id><value>25</value></field></NinjaAutoprov>")
+                Dim folder As String = "", title As String = "", accounts, agents, allLogs, groups, logs, schemes As Integer
+                Assert.True(HelpersAutoprov.Config.GetAppConfiguration(folder, title, accounts, agents, allLogs, groups, logs, schemes))
+                Assert.Equal(25, groups)
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub ApplicationListsAreKeptOnFirstUse()
         Dim saved As Web.HttpContext = Web.HttpContext.Current
         Web.HttpContext.Current = New Web.HttpContext(New Web.HttpRequest("", "http://127.0.0.1/", ""), New Web.HttpResponse(IO.TextWriter.Null))
