@@ -1,3 +1,4 @@
+Imports System.Web
 Imports Xunit
 Imports HelpersObnorelPublic
 Imports AutoprovLibs.v2017.Cloud
@@ -52,6 +53,29 @@ Public Class BasicServicesTests
         TestDb.UseDatabase(Site.DbName)
         Dim salts As List(Of AutoprovLibs.v2.Structures.BrandParamSalt) = HelpersAutoprov.Queries.GlobalQueries.GetBrandsParamSalts()
         Assert.Equal("salt-" & scheme, salts.Find(Function(x) x.SchemeGUID = scheme).SaltKey)
+    End Sub
+
+    <Fact>
+    Public Sub AReloadThatFailsLeavesApplicationStateUsable()
+        ' ?ReloadProfiles while the database cannot be reached.
+        SQL2.FallbackConnections = New List(Of SQL2.DB_Connection) From {New SQL2.DB_Connection(0, "none", SQL2.dbTypes.MySql, "Server=127.0.0.1;Port=1;Database=none;Uid=none;Pwd=none")}
+        Try
+            SiteRequest.Run(Sub(lic)
+                            End Sub,
+                Sub(ctx, lic)
+                    Try
+                        CType(New ASP.services_aspx, IHttpHandler).ProcessRequest(ctx)
+                    Catch
+                    End Try
+                    Dim app As HttpApplicationState = ctx.Application
+                    Assert.True(Threading.Tasks.Task.Run(Sub()
+                                                             app.Lock()
+                                                             app.UnLock()
+                                                         End Sub).Wait(5000))
+                End Sub, query:="ReloadProfiles")
+        Finally
+            TestDb.UseDatabase(Site.DbName)
+        End Try
     End Sub
 
     <Fact>

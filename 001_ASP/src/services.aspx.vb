@@ -237,8 +237,11 @@ Partial Public Class services
     Private Sub ReloadBrandParamSalts()
 
         Application.Lock()
-        Application("AppVarName_BrandParamSalts") = GlobalQueries.GetBrandsParamSalts()
-        Application.UnLock()
+        Try
+            Application("AppVarName_BrandParamSalts") = GlobalQueries.GetBrandsParamSalts()
+        Finally
+            Application.UnLock()
+        End Try
 
         HTTP.ResponseString("1")
 
@@ -247,8 +250,11 @@ Partial Public Class services
     Private Sub ReloadProfiles()
 
         Application.Lock()
-        Application("AppVarName_Profiles") = GlobalQueries.GetAllProfiles()
-        Application.UnLock()
+        Try
+            Application("AppVarName_Profiles") = GlobalQueries.GetAllProfiles()
+        Finally
+            Application.UnLock()
+        End Try
 
         HTTP.ResponseString("1")
 
