@@ -107,16 +107,13 @@ Public Class LibraryRulesTests
         profile.Scheme.GUID = "scheme1"
         profile.AprParams.AddRange({New HelpersAutoprov.PhoneParams.AprParam("\Brand\BrandID", "7"), New HelpersAutoprov.PhoneParams.AprParam("\WebApp\ParamSalt", "salt"), New HelpersAutoprov.PhoneParams.AprParam("\Brand\PartnerID", "P-9")})
         Dim str As String = AutoprovLibs.v2017.Cloud.AESCrypto.Encryption.String2String("schemeguid=scheme1;brandid=7;phoneid=ph1", "salt")
-        Dim saved As Web.HttpContext = Web.HttpContext.Current
-        Web.HttpContext.Current = New Web.HttpContext(New Web.HttpRequest("", "http://127.0.0.1/", "schemeguid=scheme1&str=" & Web.HttpUtility.UrlEncode(str)), New Web.HttpResponse(IO.TextWriter.Null))
-        Try
-            Web.HttpContext.Current.Application("AppVarName_Profiles") = New List(Of AutoprovLibs.v2.Structures.AutoprovProfile) From {profile}
-            Dim qs As New AutoprovLibs.Sandbox.WelbevioProvisioing.QueryString()
-            Assert.Equal({"ph1", "P-9"}, {qs.Params.phoneid, qs.Params.partnerID})
-        Finally
-            Web.HttpContext.Current.Application.Remove("AppVarName_Profiles")
-            Web.HttpContext.Current = saved
-        End Try
+        SiteRequest.Run(Sub(lic)
+                        End Sub,
+            Sub(ctx, lic)
+                ctx.Application("AppVarName_Profiles") = New List(Of AutoprovLibs.v2.Structures.AutoprovProfile) From {profile}
+                Dim qs As New AutoprovLibs.Sandbox.WelbevioProvisioing.QueryString()
+                Assert.Equal({"ph1", "P-9"}, {qs.Params.phoneid, qs.Params.partnerID})
+            End Sub, query:="schemeguid=scheme1&str=" & Web.HttpUtility.UrlEncode(str))
     End Sub
 
     <Fact>
@@ -158,17 +155,13 @@ Public Class LibraryRulesTests
 
     <Fact>
     Public Sub ApplicationListsAreKeptOnFirstUse()
-        Dim saved As Web.HttpContext = Web.HttpContext.Current
-        Web.HttpContext.Current = New Web.HttpContext(New Web.HttpRequest("", "http://127.0.0.1/", ""), New Web.HttpResponse(IO.TextWriter.Null))
-        Try
-            Web.HttpContext.Current.Application.Remove("Application_TokenList")
-            Dim tokens As List(Of AutoprovLibs.v2.Structures.Application.Token) = HelpersAutoprov.Application.GetApplicationGlobalVariable("Application_TokenList")
-            tokens.Add(New AutoprovLibs.v2.Structures.Application.Token)
-            Assert.Single(HelpersAutoprov.Application.GetApplicationGlobalVariable("Application_TokenList"))
-        Finally
-            Web.HttpContext.Current.Application.Remove("Application_TokenList")
-            Web.HttpContext.Current = saved
-        End Try
+        SiteRequest.Run(Sub(lic)
+                        End Sub,
+            Sub(ctx, lic)
+                Dim tokens As List(Of AutoprovLibs.v2.Structures.Application.Token) = HelpersAutoprov.Application.GetApplicationGlobalVariable("Application_TokenList")
+                tokens.Add(New AutoprovLibs.v2.Structures.Application.Token)
+                Assert.Single(HelpersAutoprov.Application.GetApplicationGlobalVariable("Application_TokenList"))
+            End Sub)
     End Sub
 
     <Fact>
