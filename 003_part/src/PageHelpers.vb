@@ -117,7 +117,7 @@ Public Module LicenseForm
     ''' \CompilerValue\AlternativeAPR template, else the standard one (a relative template path is
     ''' taken from appPath). license is Nothing and errMsg says why on failure.
     ''' </summary>
-    Public Sub GenarateDemoAPR(ByVal appPath As String, ByVal customerNumber As String, ByVal licenseKey As String, ByVal brandID As Integer, ByVal schemeGUID As String,
+    Public Sub GenerateDemoAPR(ByVal appPath As String, ByVal customerNumber As String, ByVal licenseKey As String, ByVal brandID As Integer, ByVal schemeGUID As String,
                                ByVal autoprovURL As String, ByVal schemeParams As List(Of PhoneParams.AprParam), ByRef license As Byte(), ByRef errMsg As String)
         Dim params As New List(Of PhoneParams.AprParam)
         If schemeParams IsNot Nothing Then params.AddRange(schemeParams)

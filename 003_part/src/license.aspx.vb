@@ -40,7 +40,7 @@ Partial Public Class licensing_devWELBEVIO_license
     ''' Handler paths are relative to this page's folder. Each call appends the current query
     ''' string, so the handlers receive the same request parameters as this page.
     ''' </summary>
-    Private Const pURL_ASHX_ActivateNewLicense As String = "../handlers/license_activate_new_trial.ashx"
+    Private Const pURL_ASHX_ActivateNewTrial As String = "../handlers/license_activate_new_trial.ashx"
     Private Const pURL_ASHX_RegisterPhone As String = "../handlers/license_register_phone.ashx"
     Private Const pURL_ASHX_UnregisterPhone As String = "../handlers/license_unregister_phone.ashx"
     Private Const pURL_ASHX_GenerateDemo As String = "../handlers/license_generate_demo.ashx"
@@ -144,9 +144,6 @@ Partial Public Class licensing_devWELBEVIO_license
 
     Private Const css_i_ok As String = "fa-check-circle"
     Private Const css_i_nok As String = "fa-times-circle"
-
-    Private Sub ImportIT()
-    End Sub
 
     ''' <summary>
     ''' Order matters here. The resource manager must exist before CheckQueryString builds its error
@@ -356,7 +353,7 @@ Partial Public Class licensing_devWELBEVIO_license
         tbox_customerNumber.Attributes.Add("placeholder", lbl_customerNumber.InnerText)
         tbox_licenseKey.Attributes.Add("placeholder", lbl_licenseKey.InnerText)
 
-        ' Hidden on every request. No code path shown makes it visible again.
+        ' Hidden on every request; nothing makes it visible again.
         lnk_infoActivateLicense.Visible = False
     End Sub
 
@@ -380,7 +377,7 @@ Partial Public Class licensing_devWELBEVIO_license
     ''' The checks run in order: decryption error, session id, license id, scheme GUID, brand.
     ''' </summary>
     Private Function CheckQueryString() As Boolean
-        'test if license is deleted or not active
+        'test the request parameters
         Dim bTrue_OK As Boolean = True
         Dim pt_error As String = ""
         If Not String.IsNullOrEmpty(pRequest.AESDecryptionException) Then
@@ -419,18 +416,18 @@ Partial Public Class licensing_devWELBEVIO_license
             HTML.AddCssClass(git_TfrmLicenseSplash_footer, "fixed-bottom")
             git_TfrmLicenseSplash_footer.Style.Add("z-index", "2003")
 
-            Dim script_location As New System.Text.StringBuilder
+            Dim script_errorOverlay As New System.Text.StringBuilder
             Dim CRLF As String = Environment.NewLine
-            script_location.Append(CRLF & "$(function(){")
-            script_location.Append(CRLF & "        $('<div />').addClass('error_overlay w-100 h-100 fixed-top').appendTo($('body'));")
-            script_location.Append(CRLF & "        $('<div />').addClass('error_infobox git_common_center').appendTo($('body'))")
-            script_location.Append(CRLF & "            .append( $('<i />').addClass('fal fa-2x fa-exclamation-triangle') )")
+            script_errorOverlay.Append(CRLF & "$(function(){")
+            script_errorOverlay.Append(CRLF & "        $('<div />').addClass('error_overlay w-100 h-100 fixed-top').appendTo($('body'));")
+            script_errorOverlay.Append(CRLF & "        $('<div />').addClass('error_infobox git_common_center').appendTo($('body'))")
+            script_errorOverlay.Append(CRLF & "            .append( $('<i />').addClass('fal fa-2x fa-exclamation-triangle') )")
             ' JavaScriptStringEncode keeps quotes and line breaks in the message from ending the
             ' single-quoted literal. The text is then inserted with .html(), so the <br> tags
             ' render.
-            script_location.AppendFormat(CRLF & "      .append( $('<span />').html('{0}') )", System.Web.HttpUtility.JavaScriptStringEncode(pt_error))
-            script_location.Append(CRLF & "});")
-            Page.ClientScript.RegisterClientScriptBlock(Me.GetType(), "js_licensing_license_check_query_string", script_location.ToString(), True)
+            script_errorOverlay.AppendFormat(CRLF & "      .append( $('<span />').html('{0}') )", System.Web.HttpUtility.JavaScriptStringEncode(pt_error))
+            script_errorOverlay.Append(CRLF & "});")
+            Page.ClientScript.RegisterClientScriptBlock(Me.GetType(), "js_licensing_license_check_query_string", script_errorOverlay.ToString(), True)
         End If
         Return bTrue_OK
     End Function
@@ -600,7 +597,7 @@ Partial Public Class licensing_devWELBEVIO_license
     ''' softphone API response.
     ''' </summary>
     Private Sub SetSoftphoneAPI_Demo(customerNumber As String, licenseKey As String)
-        Dim DoActionn As New HelpersLicensing_2015.DoAction(pPageSettings.TrialDays)
+        Dim action As New HelpersLicensing_2015.DoAction(pPageSettings.TrialDays)
         Dim ExitCode As Enums.ResponseStatus = 0
         Dim pLicense() As Byte = Nothing
         Dim GenerateDemoAPR_ErrorMessage As String = ""
@@ -610,7 +607,7 @@ Partial Public Class licensing_devWELBEVIO_license
             customerNumber = "00000000"
             licenseKey = "00000000000000000000"
         End If
-        HelpersLicensing_2015.GenarateDemoAPR(Request.PhysicalApplicationPath, customerNumber, licenseKey, pRequest.BrandID, pRequest.scheme.GUID, pXLicense.autoprovURL, pRequest.schemeParams, pLicense, GenerateDemoAPR_ErrorMessage)
+        HelpersLicensing_2015.GenerateDemoAPR(Request.PhysicalApplicationPath, customerNumber, licenseKey, pRequest.BrandID, pRequest.scheme.GUID, pXLicense.autoprovURL, pRequest.schemeParams, pLicense, GenerateDemoAPR_ErrorMessage)
         Me.hid_License.Value = System.Convert.ToBase64String(pLicense, Base64FormattingOptions.None)
         Me.hid_SoftphoneApi.Value = HelpersLicensing_2015.BuildXmlSoftphoneApi(pRequest.SessionID, SoftphoneApiResponses.LICENSE_APPLIED_SUCCESSFULLY, True, True)
         hid_disableSoftphoneApiStart.Value = 1
@@ -630,8 +627,7 @@ Partial Public Class licensing_devWELBEVIO_license
 
         ' The default keeps all six format arguments ({0}..{5}) filled when there is no trial
         ' date. The trial text then reads with zeros.
-        Dim trialDaysFormatted_Temp() As String = {0, pt_pluralDays, 0, pt_pluralHours, 0, pt_pluralMinutes}
-        Dim trialDaysFormatted As String() = trialDaysFormatted_Temp
+        Dim trialDaysFormatted As String() = {0, pt_pluralDays, 0, pt_pluralHours, 0, pt_pluralMinutes}
 
         If pPageSettings.LicenseKey_TRIAL IsNot Nothing Then
 
@@ -655,14 +651,9 @@ Partial Public Class licensing_devWELBEVIO_license
                 Dim RemainingHours As Integer = IIf(restDays.Hours < 0, 0 - restDays.Hours, restDays.Hours)
                 Dim RemainingMinutes As Integer = IIf(restDays.Minutes < 0, 0 - restDays.Minutes, restDays.Minutes)
 
-                trialDaysFormatted_Temp = {RemainingDays, pluralDays, RemainingHours, pluralHours, RemainingMinutes, pluralMinutes}
-                trialDaysFormatted = trialDaysFormatted_Temp
+                trialDaysFormatted = {RemainingDays, pluralDays, RemainingHours, pluralHours, RemainingMinutes, pluralMinutes}
             End If
         End If
-
-        lnk_startInDemoMode.Visible = False
-        git_license_summary.Visible = False
-        git_license_info.Visible = False
 
         ' Demo mode is offered only when neither a real nor a trial key is registered to this
         ' phone.
@@ -783,17 +774,17 @@ Partial Public Class licensing_devWELBEVIO_license
     ''' deactivation sends.
     ''' </summary>
     Private Sub SetDiv_license_summary()
-        Dim registeredPhones(2) As Integer
-        registeredPhones(0) = pPageSettings.LicenseKey_REAL.PhoneIDs.FindAll(Function(x) x.PhoneStatus = Enums.PhoneStatus.Registered).Count
-        registeredPhones(1) = pPageSettings.LicenseKey_REAL.PhoneIDs.FindAll(Function(x) x.PhoneStatus = Enums.PhoneStatus.Unregistered).Count
-        registeredPhones(2) = pPageSettings.LicenseKey_REAL.PhoneIDs.FindAll(Function(x) x.PhoneStatus = Enums.PhoneStatus.Banned).Count
+        Dim phoneCounts(2) As Integer
+        phoneCounts(0) = pPageSettings.LicenseKey_REAL.PhoneIDs.FindAll(Function(x) x.PhoneStatus = Enums.PhoneStatus.Registered).Count
+        phoneCounts(1) = pPageSettings.LicenseKey_REAL.PhoneIDs.FindAll(Function(x) x.PhoneStatus = Enums.PhoneStatus.Unregistered).Count
+        phoneCounts(2) = pPageSettings.LicenseKey_REAL.PhoneIDs.FindAll(Function(x) x.PhoneStatus = Enums.PhoneStatus.Banned).Count
 
 
         val_summary_cnt_licenseCounter.Text = pPageSettings.LicenseKey_REAL.LicenseCounterOrig
-        val_summary_cnt_registeredPhones.Text = registeredPhones(0)
-        ' Available = counter − found − deleted, never below 0. A counter of 5 with 3 found and 1
-        ' deleted gives 1. A counter of 2 with 2 found and 1 deleted gives 0.
-        val_summary_cnt_available.Text = Max(0, pPageSettings.LicenseKey_REAL.LicenseCounterOrig - registeredPhones(0) - registeredPhones(2))
+        val_summary_cnt_registeredPhones.Text = phoneCounts(0)
+        ' Available = counter − registered − banned, never below 0. A counter of 5 with 3 registered and 1
+        ' banned gives 1. A counter of 2 with 2 registered and 1 banned gives 0.
+        val_summary_cnt_available.Text = Max(0, pPageSettings.LicenseKey_REAL.LicenseCounterOrig - phoneCounts(0) - phoneCounts(2))
 
         Me.hid_customerNumber.Value = pPageSettings.LicenseKey_REAL.CustomerNumber
         Me.hid_licenseKey.Value = pPageSettings.LicenseKey_REAL.LicenseKey
@@ -854,7 +845,7 @@ Partial Public Class licensing_devWELBEVIO_license
         jqx_ajaxSuccess_status_report.Append(CRLF & "     }")
         jqx_ajaxSuccess_status_report.AppendFormat(CRLF & "$('#{0}').AK_AjaxCheckOK( {{ html:check_message, addClass:check_class }} );", span_check.ClientID)
 
-        Return HelpersTerziusPublic.jQuery.jQueryAjax(pURL_ASHX_ActivateNewLicense & Request.Url.Query, pJS_ajax_timeout, "", jqx_ajaxSuccess_status_report.ToString, jQueryAjax_OnError(), jQueryAjax_OnComplete())
+        Return HelpersTerziusPublic.jQuery.jQueryAjax(pURL_ASHX_ActivateNewTrial & Request.Url.Query, pJS_ajax_timeout, "", jqx_ajaxSuccess_status_report.ToString, jQueryAjax_OnError(), jQueryAjax_OnComplete())
     End Function
 
     ''' <summary>
@@ -885,7 +876,7 @@ Partial Public Class licensing_devWELBEVIO_license
         jqx_ajaxSuccess_status_report.Append(CRLF & "             check_message = data.Error;")
         ' For response status 3061, a help link in the page language is added under the error
         ' message.
-        jqx_ajaxSuccess_status_report.AppendFormat(CRLF & "       if ((data.ResponseStatus)=={0}) {{", 3061)
+        jqx_ajaxSuccess_status_report.AppendFormat(CRLF & "       if ((data.ResponseStatus)=={0}) {{", CInt(Enums.ResponseStatus.Max_number_of_licenses_reached))
         jqx_ajaxSuccess_status_report.Append(CRLF & "                 $('.div_check_wrapper').append(")
         jqx_ajaxSuccess_status_report.AppendFormat(CRLF & "               $('<a/>').addClass('help').html('{0}').attr('href', '{1}').attr('target', '_blank')", pt_help, IIf(pRequest.LangCode = 1031, pURI_help_1031, pURI_help_1033))
         jqx_ajaxSuccess_status_report.Append(CRLF & "                 );")
@@ -903,7 +894,7 @@ Partial Public Class licensing_devWELBEVIO_license
     ''' Sends the credentials from the hidden fields, which ShowDivs2 and SetDiv_license_summary
     ''' fill only for a registered key. Without a registration they stay empty.
     ''' </summary>
-    Private Function jQueryAjax_UnegisterPhone() As System.Text.StringBuilder
+    Private Function jQueryAjax_UnregisterPhone() As System.Text.StringBuilder
 
         Dim CRLF As String = Environment.NewLine
 
@@ -1120,7 +1111,7 @@ Partial Public Class licensing_devWELBEVIO_license
         script_vars_js.AppendLine("         $('#git_section_dialog_deactivate').modal('hide');")
         script_vars_js.AppendFormat(CRLF & "  $('#{0}').html('{1}');", preloader_text.ClientID, pa_deactivation)
         script_vars_js.AppendLine("         showPreloader();")
-        script_vars_js.Append(jQueryAjax_UnegisterPhone)
+        script_vars_js.Append(jQueryAjax_UnregisterPhone)
         script_vars_js.AppendLine("     });")
         script_vars_js.AppendLine("});")
         Page.ClientScript.RegisterClientScriptBlock(Me.GetType(), "js_licensing_license", script_vars_js.ToString, True)
