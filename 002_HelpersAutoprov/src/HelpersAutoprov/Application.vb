@@ -16,8 +16,7 @@ Public Class Application
     ''' </summary>
     Public Shared Sub SetDbConnectionsII(ByVal forceReset As Boolean)
         Try
-            Dim curContext As HttpContext = HttpContext.Current
-            Dim curApp As HttpApplicationState = curContext.Application
+            Dim curApp As HttpApplicationState = HttpContext.Current.Application
 
             If curApp("AppDbConnections") Is Nothing Or forceReset Then
                 Dim AppDbConnections As List(Of SQL2.DB_Connection) = AutoprovLibs.v2.Config.GenericConverters.ConvertDbConnections(forceReset)
@@ -82,8 +81,7 @@ Public Class Application
     ''' that has no columns, so it is reloaded.
     ''' </summary>
     Public Shared Sub SetApplicationGlobalVariable(ByVal varName As String, ByVal reloadValue As Boolean)
-        Dim curContext As HttpContext = HttpContext.Current
-        Dim curApp As HttpApplicationState = curContext.Application
+        Dim curApp As HttpApplicationState = HttpContext.Current.Application
 
         Try
 
@@ -119,13 +117,13 @@ Public Class Application
                         result = New NinjaTools.NinjaComTools()
 
                     Case "Application_HTTPIncomingRequests"
-                        If result Is Nothing Then result = New List(Of AutoprovLibs.v2.Structures.Application.HttpIncomingRequest)()
+                        result = New List(Of AutoprovLibs.v2.Structures.Application.HttpIncomingRequest)()
 
                     Case "Application_HTTPIncomingRequests_Page"
-                        If result Is Nothing Then result = New List(Of AutoprovLibs.v2.Structures.Application.HttpIncomingRequest)()
+                        result = New List(Of AutoprovLibs.v2.Structures.Application.HttpIncomingRequest)()
 
                     Case "Application_TokenList"
-                        If result Is Nothing Then result = New List(Of AutoprovLibs.v2.Structures.Application.Token)()
+                        result = New List(Of AutoprovLibs.v2.Structures.Application.Token)()
 
 
                     Case "AppVarName_License"
@@ -275,9 +273,9 @@ Public Class Application
                     .Type = interactionType,
                     .TimeStamp = Date.Now
                 }
-                Dim usrInteractionIndex As AutoprovLibs.v2.Structures.Config.Interaction = appConfig.Interactions.Find(Function(x) x.Type = interactionType)
-                If usrInteractionIndex IsNot Nothing Then
-                    appConfig.Interactions.Remove(usrInteractionIndex)
+                Dim existingInteraction As AutoprovLibs.v2.Structures.Config.Interaction = appConfig.Interactions.Find(Function(x) x.Type = interactionType)
+                If existingInteraction IsNot Nothing Then
+                    appConfig.Interactions.Remove(existingInteraction)
                 End If
                 appConfig.Interactions.Add(configInteraction)
                 doSaveConfig = True

@@ -30,12 +30,12 @@ Namespace HelpersAutoprov
                 If dt.Columns.Contains("id") And dt.Columns.Contains("value") Then
                     ret = True
                     For Each dr As DataRow In dt.Rows
-                        Dim [er] As String = CStr(HelpersObnorelPublic.Common.NotNullValue(dr("value"), GetType(String)))
+                        Dim value As String = CStr(HelpersObnorelPublic.Common.NotNullValue(dr("value"), GetType(String)))
                         ' A string compared with "" using > is true for any non-empty text.
-                        If [er] > "" Then
+                        If value > "" Then
                             Select Case CStr(dr("id"))
                                 Case "software_folder_path"
-                                    softwareFolder = [er]
+                                    softwareFolder = value
                             End Select
                         End If
                     Next

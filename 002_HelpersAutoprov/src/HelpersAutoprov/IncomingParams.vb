@@ -129,9 +129,9 @@ Public Class IncomingParams
 				If IsNumeric(queryString("lcid")) Then LCID = CInt(queryString("lcid"))
 
 				Dim brandParamSalts As List(Of AutoprovLibs.v2.Structures.BrandParamSalt) = CType(HttpContext.Current.Application("AppVarName_BrandParamSalts"), List(Of AutoprovLibs.v2.Structures.BrandParamSalt))
-				Dim payload As AutoprovLibs.v2.Structures.BrandParamSalt = brandParamSalts.Find(Function(x) x.SchemeGUID = SchemeGUID)
+				Dim brandParamSalt As AutoprovLibs.v2.Structures.BrandParamSalt = brandParamSalts.Find(Function(x) x.SchemeGUID = SchemeGUID)
 
-				If payload IsNot Nothing Then SaltKey = payload.SaltKey
+				If brandParamSalt IsNot Nothing Then SaltKey = brandParamSalt.SaltKey
 
 				If LICID > "" Then
 					If Not HelpersObnorelPublic.Common.CheckInput(LICID, HelpersObnorelPublic.Enums.CheckInputType.MD5) Then

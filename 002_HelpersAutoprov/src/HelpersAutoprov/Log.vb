@@ -36,7 +36,6 @@ Public Class Log
         Try
             Dim LogPath As String = String.Format("C:/NinjaAutoprovAppData/NinjaAutoprovPolls.log", Current.Request.PhysicalApplicationPath)
             DeleteFileIfTooBig(LogPath, 2097152)
-            Dim length As Integer = 0
             ' The URI goes on the first line and the response on the second with its line breaks
             ' removed. For example "a" CRLF "b" is written as "ab".
             Dim logMsg As String = String.Format("{1}{0}{2}{0}", System.Environment.NewLine, URI, Replace(respPoll, System.Environment.NewLine, ""))
@@ -170,7 +169,6 @@ Public Class Log
             sb.Append(System.Environment.NewLine)
             ' Append mode creates the file if it is missing.
             Using w As New StreamWriter(LogPath, True)
-                w.Write("")
                 w.Write(sb.ToString())
             End Using
         Catch ex As Exception

@@ -548,12 +548,12 @@ Public Class Params
         Dim filterGroupParams As String = String.Format("type={0} OR type={1} OR type={2} OR type={3} OR type={4}", paramTypes)
         Dim filterParams As String = String.Format("type={0}", 9)
 
-        Dim enabledOnly As Boolean = False
-        Dim availableOnly As Boolean = False
+        Dim brandingIsEnabled As Boolean = False
+        Dim createXmlIfNotFound As Boolean = False
 
-        Dim dtGroups As DataTable = XmlParams.getGroups(enabledOnly, availableOnly, "")
+        Dim dtGroups As DataTable = XmlParams.getGroups(brandingIsEnabled, createXmlIfNotFound, "")
         If dtGroups IsNot Nothing Then
-            ' Groups are fetched without the enabled/available filters and then restricted here to
+            ' Groups are read from the template without branding and then restricted here to
             ' rows with enabled=1.
             For Each rwGroup As DataRow In dtGroups.Select("enabled=1")
                 'legge tutti i parametri dei gruppi
@@ -617,26 +617,26 @@ Public Class Params
     Public Shared Function ConcatSkipList(origSkipList As String, newSkipList As String) As String
         'parameters = \inpname=skipPar1::\inpname2=skipPar2::...
         'concatena le stringhe della skiplist
-        Dim paramsNewSkipList As ArrayList = GetParamsArray(origSkipList, "::")
-        Dim paramsOrigSkipList As ArrayList = GetParamsArray(newSkipList, "::")
+        Dim origSkipListParams As ArrayList = GetParamsArray(origSkipList, "::")
+        Dim newSkipListParams As ArrayList = GetParamsArray(newSkipList, "::")
 
         ' Entries from newSkipList come first and win on a duplicate name. An entry from
         ' origSkipList is appended only when its name is not already there.
-        For Each p1 As STRUCT_PARAM In paramsNewSkipList
+        For Each p1 As STRUCT_PARAM In origSkipListParams
             Dim paramFounded As Boolean = False
-            For Each p2 As STRUCT_PARAM In paramsOrigSkipList
+            For Each p2 As STRUCT_PARAM In newSkipListParams
                 If p1.paramName = p2.paramName Then
                     paramFounded = True
                 End If
             Next
             If paramFounded = False Then
-                paramsOrigSkipList.Add(p1)
+                newSkipListParams.Add(p1)
             End If
         Next
 
         Dim strSkipList As New Text.StringBuilder
         strSkipList.Append("\SkipList=")
-        For Each p As STRUCT_PARAM In paramsOrigSkipList
+        For Each p As STRUCT_PARAM In newSkipListParams
             strSkipList.AppendFormat("{0}={1}{2}", p.paramName, p.paramValue, "::")
         Next
         strSkipList.Remove(strSkipList.ToString.LastIndexOf("::"), "::".Length)  'tolgo l'ultimo delimitatore finale

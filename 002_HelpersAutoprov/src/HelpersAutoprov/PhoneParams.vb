@@ -19,7 +19,7 @@ Public Class PhoneParams
             Name = _name
             Value = _value
             ' A trailing "=" is dropped, so "Volume=" and "Volume" name the same setting.
-            If Name > "" AndAlso Name.EndsWith("=") = True Then
+            If Name > "" AndAlso Name.EndsWith("=") Then
                 Name = Name.Substring(0, Name.Length - 1)
             End If
         End Sub
@@ -31,15 +31,15 @@ Public Class PhoneParams
 
 		Sub New(ByVal _name As String, ByVal _value As String)
 			Name = _name
-            If Name > "" AndAlso Name.EndsWith("=") = True Then Name = Name.Substring(0, Name.Length - 1)
+            If Name > "" AndAlso Name.EndsWith("=") Then Name = Name.Substring(0, Name.Length - 1)
 
             SkipValueString = _value
             ' The value is matched against the enum names regardless of case. With no match, or an
             ' empty value, SkipValueType keeps its default.
             If SkipValueString > "" Then
-				For Each dm As Enums.SkipListValue In [Enum].GetValues(GetType(Enums.SkipListValue))
-					If SkipValueString.ToUpper = [Enum].GetName(GetType(Enums.SkipListValue), dm).ToUpper Then
-                        SkipValueType = dm
+				For Each skipValue As Enums.SkipListValue In [Enum].GetValues(GetType(Enums.SkipListValue))
+					If SkipValueString.ToUpper = [Enum].GetName(GetType(Enums.SkipListValue), skipValue).ToUpper Then
+                        SkipValueType = skipValue
                         Exit For
                     End If
                 Next

@@ -16,8 +16,8 @@ Public Class Profiles
             Dim structCustomParms As String = ""
             Dim structPhoneParms As String = ""
 
-            Dim rowsCustomParms As DataRow() = dtParams.Select(String.Format("Active=1 AND SchemeGUID='{0}' AND ParamsType={1}", rowScheme("GUID"), 9))
-            Dim rowsPhoneParams As DataRow() = dtParams.Select(String.Format("Active=1 AND SchemeGUID='{0}' AND ParamsType={1}", rowScheme("GUID"), 0))
+            Dim rowsCustomParms As DataRow() = dtParams.Select(String.Format("Active=1 AND SchemeGUID='{0}' AND ParamsType={1}", rowScheme("GUID"), CInt(AutoprovConsts.ParamsTypes.EditorCustomParams)))
+            Dim rowsPhoneParams As DataRow() = dtParams.Select(String.Format("Active=1 AND SchemeGUID='{0}' AND ParamsType={1}", rowScheme("GUID"), CInt(AutoprovConsts.ParamsTypes.Params)))
 
             If rowsCustomParms.Length > 0 Then
                 structCustomParms = rowsCustomParms(0)("Params")
@@ -46,7 +46,7 @@ Public Class Profiles
                 Return selectedProfile
             End If
 
-            If reloadProfiles = True Then
+            If reloadProfiles Then
                 Exit While
             Else
                 Dim config As AutoprovLibs.v2.Structures.Config = AutoprovLibs.v2.Config.GetConfig(False, 0)
@@ -64,8 +64,8 @@ Public Class Profiles
     ''' triggers a reload.
     ''' </summary>
     Public Shared Function GetSchemes() As List(Of AutoprovLibs.v2.Structures.DB.Scheme)
-        Dim Application As System.Web.HttpApplicationState = System.Web.HttpContext.Current.Application
-        Dim lst As List(Of AutoprovLibs.v2.Structures.AutoprovProfile) = Application("AppVarName_Profiles")
+        Dim appState As System.Web.HttpApplicationState = System.Web.HttpContext.Current.Application
+        Dim lst As List(Of AutoprovLibs.v2.Structures.AutoprovProfile) = appState("AppVarName_Profiles")
         Dim lstSchemes As New List(Of AutoprovLibs.v2.Structures.DB.Scheme)
         If lst IsNot Nothing Then
             For Each profile As AutoprovLibs.v2.Structures.AutoprovProfile In lst

@@ -22,9 +22,9 @@ Public Class Service
     ''' </summary>
     Public Shared Function GetServiceType() As AutoprovSharedLibs.Enums.Services.ServiceType
         Dim res As AutoprovSharedLibs.Enums.Services.ServiceType = AutoprovSharedLibs.Enums.Services.ServiceType.NotSet
-        Dim allRequests As System.Collections.Specialized.NameValueCollection = HttpContext.Current.Request.QueryString
-        If allRequests.Count > 0 Then
-            If [Enum].TryParse(allRequests.Item(0), True, res) = False Then
+        Dim queryString As System.Collections.Specialized.NameValueCollection = HttpContext.Current.Request.QueryString
+        If queryString.Count > 0 Then
+            If [Enum].TryParse(queryString.Item(0), True, res) = False Then
                 res = AutoprovSharedLibs.Enums.Services.ServiceType.UnknownService
             End If
         End If

@@ -55,19 +55,17 @@ Public Class XmlParams
         Dim ret As DataTable = Nothing
         Dim ds As System.Data.DataSet = XmlParamsReader.ReadTemplateXml(False, False, err)
         If Not (ds Is Nothing) AndAlso ds.Tables.Contains("xwcg_baseparams_radiobox") Then
-            Dim dt As DataTable = ds.Tables("xwcg_baseparams_radiobox")
-            ret = dt
+            ret = ds.Tables("xwcg_baseparams_radiobox")
         End If
         Return ret
     End Function
 
-    Public Shared Function getGroups(ByVal brandingIsEnabled As Boolean, ByVal creatXmlIfNotFound As Boolean, ByRef err As String) As System.Data.DataTable
+    Public Shared Function getGroups(ByVal brandingIsEnabled As Boolean, ByVal createXmlIfNotFound As Boolean, ByRef err As String) As System.Data.DataTable
         Dim ret As DataTable = Nothing
-        Dim ds As System.Data.DataSet = XmlParamsReader.ReadTemplateXml(brandingIsEnabled, creatXmlIfNotFound, err)
+        Dim ds As System.Data.DataSet = XmlParamsReader.ReadTemplateXml(brandingIsEnabled, createXmlIfNotFound, err)
 
         If ds IsNot Nothing AndAlso ds.Tables.Contains("xwcg_group") Then
-            Dim dt As DataTable = ds.Tables("xwcg_group")
-            ret = dt
+            ret = ds.Tables("xwcg_group")
         End If
 
         If ret IsNot Nothing Then

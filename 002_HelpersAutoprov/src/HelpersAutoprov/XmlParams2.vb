@@ -10,10 +10,10 @@ Public Class XmlParams2
     Public Shared Function getParamValue(paramName As String) As String
         Dim ret As String = ""
 
-        Dim templateXmlIsEmpty As Boolean = False
+        Dim createXmlIfNotFound As Boolean = False
         Dim err As String = ""
 
-        Dim ds As DataSet = XmlParamsReader.ReadTemplateXml(False, templateXmlIsEmpty, err)
+        Dim ds As DataSet = XmlParamsReader.ReadTemplateXml(False, createXmlIfNotFound, err)
         If Not ds Is Nothing AndAlso ds.Tables.Contains("xwcg_param") Then
             ' Only enabled rows with a non-empty value are searched; each value holds a whole
             ' "name=value" text.
@@ -45,11 +45,11 @@ Public Class XmlParams2
         Return dt
     End Function
 
-    Public Shared Function getGroups(ByVal brandingIsEnabled As Boolean, ByVal creatXmlIfNotFound As Boolean, ByRef err As String) As DataTable
+    Public Shared Function getGroups(ByVal brandingIsEnabled As Boolean, ByVal createXmlIfNotFound As Boolean, ByRef err As String) As DataTable
 
         Dim dt As DataTable = Nothing
 
-        Dim ds As DataSet = XmlParamsReader.ReadTemplateXml(brandingIsEnabled, creatXmlIfNotFound, err)
+        Dim ds As DataSet = XmlParamsReader.ReadTemplateXml(brandingIsEnabled, createXmlIfNotFound, err)
         If Not ds Is Nothing AndAlso ds.Tables.Contains("xwcg_group") Then dt = ds.Tables("xwcg_group")
 
         If Not dt Is Nothing Then
@@ -81,7 +81,6 @@ Public Class XmlParams2
         If Not ds Is Nothing AndAlso ds.Tables.Contains("xwcg_param") Then dt = ds.Tables("xwcg_param")
 
         Dim dt_groups As DataTable = getGroups(False, False, "")
-        Dim dt_params As DataTable = Nothing
 
         If Not dt_groups Is Nothing Then
             Dim index As Integer = -1
@@ -107,10 +106,10 @@ Public Class XmlParams2
                 ' template.
                 Dim columns As String() = New String() {"enabled", "type", "value", "label", "xwcg_list"}
 
-                For Each col__1 In columns
-                    If Not dt_Temp.Columns.Contains(col__1) Then
+                For Each columnName In columns
+                    If Not dt_Temp.Columns.Contains(columnName) Then
                         Try
-                            dt_Temp.Columns.Add(New DataColumn(col__1, GetType(String)))
+                            dt_Temp.Columns.Add(New DataColumn(columnName, GetType(String)))
                         Catch ex As Exception
                         End Try
                     End If

@@ -9,7 +9,7 @@ Public Class dbSync
         ''' The folder is the XmlResultsFolder of the PhoneLicenses sync entry when one exists, else
         ''' the default path. Errors logged within the same second share one file name.
         ''' </summary>
-        Friend Shared Sub WriteSyncErrorLog(config As AutoprovLibs.v2.Structures.Config, exep As Exception)
+        Friend Shared Sub WriteSyncErrorLog(config As AutoprovLibs.v2.Structures.Config, ex As Exception)
             Dim logsFolder As String = "C:/NinjaAutoprovAppData/logs/sync_phone_licenses"
             If config IsNot Nothing Then
                 Dim server As AutoprovLibs.v2.Structures.Config.ServerSync = config.ServerSyncs.Find(Function(x) x.Type = Enums.Sync.SyncType.PhoneLicenses)
@@ -20,17 +20,15 @@ Public Class dbSync
             Dim sbErr As New Text.StringBuilder
             ' Writes messages from the outer to the innermost exception, one per line. Stack
             ' traces are not written.
-            Do Until exep Is Nothing
-                sbErr.AppendLine(exep.Message)
-                exep = exep.InnerException
+            Do Until ex Is Nothing
+                sbErr.AppendLine(ex.Message)
+                ex = ex.InnerException
             Loop
 
-            Dim err As Exception
             Dim dirInfo As New System.IO.DirectoryInfo(logsFolder)
             ' The folder must exist before the write, since a configured XmlResultsFolder may not
             ' have been created yet.
             If dirInfo.Exists = False Then dirInfo.Create()
-            err = Nothing
             HelpersObnorelPublic.InOut.WriteTextData(fileName, sbErr.ToString)
         End Sub
     End Class
@@ -140,14 +138,14 @@ Public Class dbSync
 
                 If responseSync IsNot Nothing AndAlso responseSync.Length > 0 Then
                     ' The response is decrypted with the same saltKey used for the request.
-                    Dim sp2 As AutoprovLibs.v2.Structures.Sync.SyncResponse = HelpersObnorelPublic.Data.DeserializeObject(Of AutoprovLibs.v2.Structures.Sync.SyncResponse)(responseSync, True, saltKey)
-                    If sp2 Is Nothing Then
+                    Dim syncResponse As AutoprovLibs.v2.Structures.Sync.SyncResponse = HelpersObnorelPublic.Data.DeserializeObject(Of AutoprovLibs.v2.Structures.Sync.SyncResponse)(responseSync, True, saltKey)
+                    If syncResponse Is Nothing Then
                         syncResult.Errors.Add(New AutoprovLibs.v2.Structures.Sync.Error(AutoprovLibs.v2.Structures.Sync.ErrorType.Sync_response_is_null, ""))
                     Else
                         ' Errors reported by the target replace the local list. Nothing is stored
                         ' and the sync time is not advanced.
-                        If sp2.Errors.Count > 0 Then
-                            syncResult.Errors = sp2.Errors
+                        If syncResponse.Errors.Count > 0 Then
+                            syncResult.Errors = syncResponse.Errors
                         Else
                             Dim countUpdateErrors As Integer = 0
 
@@ -160,12 +158,12 @@ Public Class dbSync
 
                             ' Deletes run only after all saves. Any exception in these calls skips
                             ' the counters and the sync-time update below.
-                            Queries.Sync.UpdatePhoneIDs(sp2.PhoneIdsUpdates)
-                            Queries.Sync.SaveLicenseCodes(licensingUseInternRequest, sp2.LicenseCodes, countUpdateErrors, 0, countLicenseCodes)
-                            Queries.Sync.SaveLicenseCodesParams(sp2.LicenseCodesParams, countUpdateErrors, 0, countLicenseCodesParams)
-                            Queries.Sync.SaveLicenseCodesPhoneIDs(sp2.LicenseCodesPhoneIDs, countUpdateErrors, 0, countLicenseCodesPhonesIDs)
+                            Queries.Sync.UpdatePhoneIDs(syncResponse.PhoneIdsUpdates)
+                            Queries.Sync.SaveLicenseCodes(licensingUseInternRequest, syncResponse.LicenseCodes, countUpdateErrors, 0, countLicenseCodes)
+                            Queries.Sync.SaveLicenseCodesParams(syncResponse.LicenseCodesParams, countUpdateErrors, 0, countLicenseCodesParams)
+                            Queries.Sync.SaveLicenseCodesPhoneIDs(syncResponse.LicenseCodesPhoneIDs, countUpdateErrors, 0, countLicenseCodesPhonesIDs)
                             'LicenseCodesLogs done by target server
-                            Queries.Sync.DeletePhoneIDs(sp2.PhoneIdsDeletes, countUpdateErrors, countLicenseCodesPhonesIDsDeletes)
+                            Queries.Sync.DeletePhoneIDs(syncResponse.PhoneIdsDeletes, countUpdateErrors, countLicenseCodesPhonesIDsDeletes)
 
                             syncResult.CountLicenseCodes = countLicenseCodes
                             syncResult.CountLicenseCodesParams = countLicenseCodesParams
