@@ -13,7 +13,6 @@ Imports HelpersAutoprov.XLicense
 Imports AutoprovLibs.v2.Structures
 Imports HelpersObnorelPublic.XML.XmlBuilder
 Imports HelpersObnorelPublic.XML
-Imports AutoprovLibs.v1.Controllers
 Imports AutoprovLibs.v2.Enums
 Imports Common = HelpersObnorelPublic.Common
 Imports DB = AutoprovLibs.v2.Structures.DB
@@ -55,14 +54,14 @@ Friend Class API_v_1_8
       Dim _request As HttpRequest = HttpContext.Current.Request
       Dim _remoteAddr As String = _request.ServerVariables("REMOTE_ADDR")
       '-----------------------------------------
-      Dim APIIPRestricitons As List(Of DB.ninja_keys_license_API_IP_restrictions)
+      Dim apiIpRestrictions As List(Of DB.ninja_keys_license_API_IP_restrictions)
       '-----------------------------------------
       If mustSetLicenseKey And String.IsNullOrEmpty(licenseKey) Then
-         XmlResponseError(701, "Empty license key")
+         XmlResponseError(Global.services.ResponseErrorType.Empty_license_key, "Empty license key")
          Return False
       End If
       If mustSetSchemeGUID And String.IsNullOrEmpty(schemeGUID) Then
-         XmlResponseError(697, "Empty Scheme GUID")
+         XmlResponseError(Global.services.ResponseErrorType.Empty_scheme_guid, "Empty Scheme GUID")
          Return False
       End If
       '-----------------------------------------
@@ -76,11 +75,11 @@ Friend Class API_v_1_8
          schemeGUID = LicKey.SchemeGUID
       End If
       '-----------------------------------------
-      APIIPRestricitons = Queries.Licensing.Get_API_IP_Restrictions(False, schemeGUID)
+      apiIpRestrictions = Queries.Licensing.Get_API_IP_Restrictions(False, schemeGUID)
       '-----------------------------------------
 
 
-      For Each item In APIIPRestricitons
+      For Each item In apiIpRestrictions
          For Each ip_byStr In item.IPs
             If Not IsNumeric(Replace(ip_byStr, ".", "")) Then
                '--------------------------
@@ -101,8 +100,8 @@ Friend Class API_v_1_8
          Next
       Next
 
-      If ret = False Then
-         XmlResponseError(505, String.Format("Not allowed to use this service. IP ""{0}"" not authorized!", _remoteAddr))
+      If Not ret Then
+         XmlResponseError(Global.services.ResponseErrorType.You_are_not_allowed_to_use_this_service, String.Format("Not allowed to use this service. IP ""{0}"" not authorized!", _remoteAddr))
       End If
       Return ret
    End Function
@@ -128,8 +127,7 @@ Friend Class API_v_1_8
 
 
    Friend Shared Sub ResponseActivatePreparingLicense(licLicensing As LicLicensing)
-      Dim _context As HttpContext = HttpContext.Current
-      Dim _request As HttpRequest = _context.Request
+      Dim _request As HttpRequest = HttpContext.Current.Request
       '-----------------------------------------
       Dim sessionid As String = _request.QueryString.Item("sessionid")
       Dim LicenseKey As String = v1.JugglerLicenser.GetClearCode(_request.QueryString.Item("aid"))
@@ -140,12 +138,12 @@ Friend Class API_v_1_8
       End If
       '-----------------------------------------
       If LicenseKey = "" Then
-         XmlResponseError(701, "License key ""aid"" is empty")
+         XmlResponseError(Global.services.ResponseErrorType.Empty_license_key, "License key ""aid"" is empty")
          Exit Sub
       End If
       '-----------------------------------------
       If PhoneID = "" Then
-         XmlResponseError(703, "Phone ID ""licid"" is empty")
+         XmlResponseError(Global.services.ResponseErrorType.Empty_phone_id, "Phone ID ""licid"" is empty")
          Exit Sub
       End If
       '-----------------------------------------
@@ -154,7 +152,7 @@ Friend Class API_v_1_8
       '----------------------------------------- 28.11.2018
       Dim autoprovProfile As Structures.AutoprovProfile = Profiles.GetProfile(paOut.SchemeGUID)
       If autoprovProfile Is Nothing OrElse autoprovProfile.Scheme Is Nothing OrElse autoprovProfile.Scheme.GUID = "" Then
-         XmlResponseError(707, "Profile not found")
+         XmlResponseError(Global.services.ResponseErrorType.ProfileNotFound, "Profile not found")
          Exit Sub
       End If
       If autoprovProfile.Scheme.validUntil.Year > 1899 And autoprovProfile.Scheme.validUntil < Today Then
@@ -201,8 +199,7 @@ Friend Class API_v_1_8
    End Sub
 
    Friend Shared Sub ResponseActivateLicense(licLicensing As HelpersAutoprov.XLicense.LicLicensing)
-      Dim _context As HttpContext = HttpContext.Current
-      Dim _request As HttpRequest = _context.Request
+      Dim _request As HttpRequest = HttpContext.Current.Request
       '-----------------------------------------
       Dim LicenseKey As String = v1.JugglerLicenser.GetClearCode(_request.QueryString.Item("aid"))
       If Not IsAllowedToUseThisService(LicenseKey, True, "", False) Then
@@ -210,7 +207,7 @@ Friend Class API_v_1_8
       End If
       '-----------------------------------------
       If LicenseKey = "" Then
-         XmlResponseError(701, "License key ""aid"" is empty")
+         XmlResponseError(Global.services.ResponseErrorType.Empty_license_key, "License key ""aid"" is empty")
          Exit Sub
       End If
       '-----------------------------------------
@@ -225,8 +222,7 @@ Friend Class API_v_1_8
 
 
    Friend Shared Sub ResponseDeactivateLicense(licLicensing As HelpersAutoprov.XLicense.LicLicensing)
-      Dim _context As HttpContext = HttpContext.Current
-      Dim _request As HttpRequest = _context.Request
+      Dim _request As HttpRequest = HttpContext.Current.Request
       '-----------------------------------------
       Dim LicenseKey As String = v1.JugglerLicenser.GetClearCode(_request.QueryString.Item("aid"))
       If Not IsAllowedToUseThisService(LicenseKey, True, "", False) Then
@@ -234,7 +230,7 @@ Friend Class API_v_1_8
       End If
       '-----------------------------------------
       If LicenseKey = "" Then
-         XmlResponseError(701, "License key ""aid"" is empty")
+         XmlResponseError(Global.services.ResponseErrorType.Empty_license_key, "License key ""aid"" is empty")
          Exit Sub
       End If
       '-----------------------------------------
@@ -249,8 +245,7 @@ Friend Class API_v_1_8
    End Sub
 
    Friend Shared Sub ResponseUnregisterLicense(licLicensing As HelpersAutoprov.XLicense.LicLicensing)
-      Dim _context As HttpContext = HttpContext.Current
-      Dim _request As HttpRequest = _context.Request
+      Dim _request As HttpRequest = HttpContext.Current.Request
       '-----------------------------------------
       Dim LicenseKey As String = v1.JugglerLicenser.GetClearCode(_request.QueryString.Item("aid"))
       If Not IsAllowedToUseThisService(LicenseKey, True, "", False) Then
@@ -258,7 +253,7 @@ Friend Class API_v_1_8
       End If
       '-----------------------------------------
       If LicenseKey = "" Then
-         XmlResponseError(701, "License key ""aid"" is empty")
+         XmlResponseError(Global.services.ResponseErrorType.Empty_license_key, "License key ""aid"" is empty")
          Exit Sub
       End If
 
@@ -274,8 +269,7 @@ Friend Class API_v_1_8
    End Sub
 
    Friend Shared Sub ResponseUnregisterPhoneID(licLicensing As HelpersAutoprov.XLicense.LicLicensing)
-      Dim _context As HttpContext = HttpContext.Current
-      Dim _request As HttpRequest = _context.Request
+      Dim _request As HttpRequest = HttpContext.Current.Request
       '-----------------------------------------
       Dim str As String = _request.QueryString.Item("str")
       Dim sessionid As String = _request.QueryString.Item("sessionid")
@@ -298,12 +292,12 @@ Friend Class API_v_1_8
          HelpersAutoprov.LICID.ParseLICID(PhoneID, LICID)
       Else
          If LicenseKey = "" Then
-            XmlResponseError(701, "License key ""aid"" is empty")
+            XmlResponseError(Global.services.ResponseErrorType.Empty_license_key, "License key ""aid"" is empty")
             Exit Sub
          End If
          '-----------------------------------------
          If PhoneID = "" Then
-            XmlResponseError(703, "Phone ID ""licid"" is empty")
+            XmlResponseError(Global.services.ResponseErrorType.Empty_phone_id, "Phone ID ""licid"" is empty")
             Exit Sub
          End If
       End If
@@ -329,8 +323,7 @@ Friend Class API_v_1_8
    End Sub
 
    Friend Shared Sub ResponseLicensePhoneIdList(licLicensing As HelpersAutoprov.XLicense.LicLicensing)
-      Dim _context As HttpContext = HttpContext.Current
-      Dim _request As HttpRequest = _context.Request
+      Dim _request As HttpRequest = HttpContext.Current.Request
       '-----------------------------------------
       Dim LicenseKey As String = v1.JugglerLicenser.GetClearCode(_request.QueryString.Item("aid"))
       If Not IsAllowedToUseThisService(LicenseKey, True, "", False) Then
@@ -338,7 +331,7 @@ Friend Class API_v_1_8
       End If
       '-----------------------------------------
       If LicenseKey = "" Then
-         XmlResponseError(701, "License key ""aid"" is empty")
+         XmlResponseError(Global.services.ResponseErrorType.Empty_license_key, "License key ""aid"" is empty")
          Exit Sub
       End If
       '-----------------------------------------
@@ -371,8 +364,7 @@ Friend Class API_v_1_8
    End Sub
 
    Friend Shared Sub ResponseLicenseKeyList(licLicensing As HelpersAutoprov.XLicense.LicLicensing)
-      Dim _context As HttpContext = HttpContext.Current
-      Dim _request As HttpRequest = _context.Request
+      Dim _request As HttpRequest = HttpContext.Current.Request
       '-----------------------------------------
       Dim SchemeGUID As String = _request.QueryString.Item("sid")
 
@@ -386,21 +378,18 @@ Friend Class API_v_1_8
       End If
       '-----------------------------------------
       Dim displayDeletedKeys As v1.KeysLicense.Autoprovisioning.LicenseKeyListFilter.DeletedKeys
-      displayDeletedKeys = -1
-      If System.Enum.TryParse(Of v1.KeysLicense.Autoprovisioning.LicenseKeyListFilter.DeletedKeys)(_request.Params.Item("deleted_keys"), True, displayDeletedKeys) = False Then
-         displayDeletedKeys = -1
+      If Not System.Enum.TryParse(Of v1.KeysLicense.Autoprovisioning.LicenseKeyListFilter.DeletedKeys)(_request.Params.Item("deleted_keys"), True, displayDeletedKeys) Then
+         displayDeletedKeys = v1.KeysLicense.Autoprovisioning.LicenseKeyListFilter.DeletedKeys.All
       End If
       '-----------------------------------------
       Dim displayActiveKeys As v1.KeysLicense.Autoprovisioning.LicenseKeyListFilter.ActiveKeys
-      displayActiveKeys = -1
-      If System.Enum.TryParse(Of v1.KeysLicense.Autoprovisioning.LicenseKeyListFilter.ActiveKeys)(_request.Params.Item("active_keys"), True, displayActiveKeys) = False Then
-         displayActiveKeys = -1
+      If Not System.Enum.TryParse(Of v1.KeysLicense.Autoprovisioning.LicenseKeyListFilter.ActiveKeys)(_request.Params.Item("active_keys"), True, displayActiveKeys) Then
+         displayActiveKeys = v1.KeysLicense.Autoprovisioning.LicenseKeyListFilter.ActiveKeys.All
       End If
 
       Dim displayTrialKeys As v1.KeysLicense.Autoprovisioning.LicenseKeyListFilter.TrialKeys
-      displayTrialKeys = -1
-      If System.Enum.TryParse(Of v1.KeysLicense.Autoprovisioning.LicenseKeyListFilter.TrialKeys)(_request.Params.Item("trial_keys"), True, displayTrialKeys) = False Then
-         displayTrialKeys = -1
+      If Not System.Enum.TryParse(Of v1.KeysLicense.Autoprovisioning.LicenseKeyListFilter.TrialKeys)(_request.Params.Item("trial_keys"), True, displayTrialKeys) Then
+         displayTrialKeys = v1.KeysLicense.Autoprovisioning.LicenseKeyListFilter.TrialKeys.All
       End If
 
       Dim autoprovFilter As New v1.KeysLicense.Autoprovisioning.LicenseKeyListFilter With {

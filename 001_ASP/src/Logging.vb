@@ -15,16 +15,15 @@ Friend Class Logging
         Dim request As System.Web.HttpRequest = System.Web.HttpContext.Current.Request
 
         Dim logType As LogFileType = LogFileType.NotSet : [Enum].TryParse(request.QueryString("log_type"), logType)
-        If logType > 0 Then
+        If logType > LogFileType.NotSet Then
             Dim logDate As Date = Today : If Not Date.TryParse(request.QueryString("log_date"), logDate) Then logDate = Today
             Dim diLogDir As New DirectoryInfo(Path.Combine("C:/NinjaAutoprovAppData/", "logs"))
 
             Dim str As String, strhtml As String
             Dim ctrlFile As HtmlGenericControl
             For Each fiLogfile As FileInfo In diLogDir.GetFiles(String.Format("{0:yyyyMMdd}_{1}*.log", logDate, CInt(logType)), SearchOption.AllDirectories)
-                str = ""
                 Using srLogFile As New StreamReader(fiLogfile.FullName)
-                    str = srLogFile.ReadToEnd : srLogFile.Close() : srLogFile.Dispose()
+                    str = srLogFile.ReadToEnd
                 End Using
 
                 '[1] - reverse logdata

@@ -2,8 +2,6 @@ Imports System.Web
 Imports System.Web.HttpContext
 Imports Microsoft.VisualBasic
 Imports HelpersAutoprov.Enums
-Imports DBDayTrigger
-Imports DBHourTrigger
 Imports Queries2 = HelpersAutoprov.Queries.Queries2
 Imports Common = HelpersObnorelPublic.Common
 Imports AutoprovLibs
@@ -24,7 +22,7 @@ Friend Class PhoneLicensing
 
 #End Region
 
-    Friend Shared Sub ResponseRequestLicense(useInternRequest As Boolean, licensingTrialDays As Integer) ' [2086(data)]
+    Friend Shared Sub ResponseRequestLicense(useInternRequest As Boolean, licensingTrialDays As Integer)
         'create automatic license based on web cart info and key generation method:
         'regarding web cart license, fix customer fields
 
@@ -44,9 +42,9 @@ Friend Class PhoneLicensing
         Dim strResponse As String = ""
 
         Dim strSessionID As String = request.QueryString("sessionid")
-        Dim byteself() As Byte = InOut.StreamToByteArray(request.InputStream, request.ContentLength)
-        If byteself IsNot Nothing AndAlso byteself.Length > 0 Then
-            Dim ds As DataSet = Data.DeserializeDataset(byteself, True, strSessionID)
+        Dim requestBytes() As Byte = InOut.StreamToByteArray(request.InputStream, request.ContentLength)
+        If requestBytes IsNot Nothing AndAlso requestBytes.Length > 0 Then
+            Dim ds As DataSet = Data.DeserializeDataset(requestBytes, True, strSessionID)
             If ds.Tables.Contains("Data") Then
                 Dim dataTable As DataTable = ds.Tables("Data")
                 Try
@@ -87,7 +85,7 @@ Friend Class PhoneLicensing
 
                     Select Case requestType
                         Case ServiceRequestType.REQUEST_NEW
-                            strResponse = Queries2.ShopLicenses.RequestLicense(useInternRequest, strCustomerGUID, strSchemeGUID, strSessionID, licenseKeyBrandID, strInvoiceNumber, strCustomerNumber, licenseKeyQuantity, 1, strShopFirstname, strShopLastname, strShopCompany, False, False, licensekeyIsTest <> 0)
+                            strResponse = Queries2.ShopLicenses.RequestLicense(useInternRequest, strCustomerGUID, strSchemeGUID, strSessionID, licenseKeyBrandID, strInvoiceNumber, strCustomerNumber, licenseKeyQuantity, LicenseTypes.Licensing, strShopFirstname, strShopLastname, strShopCompany, False, False, licensekeyIsTest <> 0)
 
                         Case ServiceRequestType.REQUEST_UPDATE
                             'automatic change of key data as in web cart

@@ -155,11 +155,11 @@ Partial Public Class licenseRequest
         ElseIf QS.RequestType = Enums.ServiceRequestType.UPDATE Then
             ' UPDATE and DELETE use the key record loaded and checked in the QueryString
             ' constructor, not a key from the remote answer.
-            NinjaLicensing.UpdateLicense(CType(QS.JugglerKey, v2.Structures.DB.ninja_keys_license_codes).LicenseKey, QS.Quantity)
-            ResponseXML(QS, CType(QS.JugglerKey, v2.Structures.DB.ninja_keys_license_codes).LicenseKey, CType(QS.JugglerKey, v2.Structures.DB.ninja_keys_license_codes).LicenseDate)
+            NinjaLicensing.UpdateLicense(QS.JugglerKey.LicenseKey, QS.Quantity)
+            ResponseXML(QS, QS.JugglerKey.LicenseKey, QS.JugglerKey.LicenseDate)
         ElseIf QS.RequestType = Enums.ServiceRequestType.DELETE Then
-            NinjaLicensing.RemoveLicense(QS.SchemeGUID, CType(QS.JugglerKey, v2.Structures.DB.ninja_keys_license_codes).LicenseKey)
-            ResponseXML(QS, CType(QS.JugglerKey, v2.Structures.DB.ninja_keys_license_codes).LicenseKey, CType(QS.JugglerKey, v2.Structures.DB.ninja_keys_license_codes).LicenseDate)
+            NinjaLicensing.RemoveLicense(QS.SchemeGUID, QS.JugglerKey.LicenseKey)
+            ResponseXML(QS, QS.JugglerKey.LicenseKey, QS.JugglerKey.LicenseDate)
         End If
 
     End Sub
@@ -176,9 +176,9 @@ Partial Public Class licenseRequest
                 ' with the stored key.
                 rv = ShopLicenses.RequestLicense(_lic.Licensing.UseInternRequest, QS.CustomerGUID, QS.SchemeGUID, _lic.saltKey, QS.BrandID, QS.InvoiceNumber, QS.CustomerNumber, QS.Quantity, Enums.LicenseTypes.Licensing, QS.Firstname, QS.Lastname, QS.Company, False, False, QS.IsTestRequest)
             Case Enums.ServiceRequestType.UPDATE
-                ShopLicenses.UpdateLicense(_lic.Licensing.UseInternRequest, QS.CustomerGUID, QS.SchemeGUID, QS.CustomerNumber, QS.InvoiceNumber, CType(QS.JugglerKey, v2.Structures.DB.ninja_keys_license_codes).LicenseKey, QS.Quantity)
+                ShopLicenses.UpdateLicense(_lic.Licensing.UseInternRequest, QS.CustomerGUID, QS.SchemeGUID, QS.CustomerNumber, QS.InvoiceNumber, QS.JugglerKey.LicenseKey, QS.Quantity)
             Case Enums.ServiceRequestType.DELETE
-                ShopLicenses.RemoveLicense(_lic.Licensing.UseInternRequest, QS.CustomerGUID, QS.SchemeGUID, QS.CustomerNumber, QS.InvoiceNumber, CType(QS.JugglerKey, v2.Structures.DB.ninja_keys_license_codes).LicenseKey)
+                ShopLicenses.RemoveLicense(_lic.Licensing.UseInternRequest, QS.CustomerGUID, QS.SchemeGUID, QS.CustomerNumber, QS.InvoiceNumber, QS.JugglerKey.LicenseKey)
             Case Else
                 'Do nothing
         End Select
@@ -270,7 +270,7 @@ Partial Public Class licenseRequest
         End With
         Dim dr As DataRow = dt.NewRow
         dr.Item("RequestType") = CInt(QS.RequestType)
-        dr.Item("LicenseKey") = CType(QS.JugglerKey, v2.Structures.DB.ninja_keys_license_codes).LicenseKey
+        dr.Item("LicenseKey") = QS.JugglerKey.LicenseKey
         dr.Item("SaltKey") = saltKey
         dr.Item("CustomerGUID") = QS.CustomerGUID
         dr.Item("SchemeGUID") = QS.SchemeGUID
@@ -284,9 +284,7 @@ Partial Public Class licenseRequest
 
         ds.Tables.Add(dt)
 
-        Dim rv As Byte() = Data.SerializeDataset(ds, True, saltKey)
-
-        Return rv
+        Return Data.SerializeDataset(ds, True, saltKey)
 
     End Function
 

@@ -1,11 +1,7 @@
 Imports System.Web
 Imports System.Web.SessionState
-Imports LibsGlobalCms
-Imports LibsHandshake
 Imports HelpersObnorelPublic.Common
 Imports HelpersObnorelPublic
-Imports TPBSharedLibrary
-Imports HelpersAutoprov.Config.Enums
 Imports HelpersAutoprov.XLicense
 Imports System.IO
 Imports System.Xml
@@ -31,7 +27,7 @@ Partial Public Class services
     Private _softwareFolder As String
     Friend _license As Lic
 
-    Private Sub initSession()
+    Private Sub LoadAppConfiguration()
 
         HelpersAutoprov.Config.GetAppConfiguration(_softwareFolder)
 
@@ -63,7 +59,7 @@ Partial Public Class services
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
-        Call initSession()
+        Call LoadAppConfiguration()
         _license = DirectCast(Application("AppVarName_License"), Lic)
 
         Dim requestedService As AutoprovSharedLibs.Enums.Services.ServiceType = Service.GetServiceType()
@@ -262,13 +258,13 @@ Partial Public Class services
 
     Private Sub ResponseProfiles()
 
-        Dim profilesSource As cls_temp.LoadFrom = cls_temp.LoadFrom.AppVar
+        Dim profilesSource As ProfilesHtml.LoadFrom = ProfilesHtml.LoadFrom.AppVar
         [Enum].TryParse(Request.QueryString.Item("loadfrom"), profilesSource)
 
         Dim showparams As Boolean = False
         Boolean.TryParse(Request.QueryString.Item("showparams"), showparams)
 
-        Response.Write(cls_temp.ProfilesToHtmlTable(profilesSource, showparams))
+        Response.Write(ProfilesHtml.ProfilesToHtmlTable(profilesSource, showparams))
 
     End Sub
 
@@ -511,15 +507,15 @@ Partial Public Class services
 
                 If fileName > "" Then
 
-                    Dim resultData As String = ""
+                    Dim readError As String = ""
                     Dim outFile() As Byte
-                    outFile = InOut.FileToByteArray(resultData, fileName)
+                    outFile = InOut.FileToByteArray(readError, fileName)
 
-                    If resultData = "" Then
+                    If readError = "" Then
 
                         downloaded = True
 
-                        Call HTTP.ResponseBYTE(outFile, archiveName, 2)
+                        Call HTTP.ResponseBYTE(outFile, archiveName, HTTP.ResponseType.Binary)
 
                     End If
 
@@ -554,9 +550,7 @@ Partial Public Class services
         '/ restituisce tutto il dump come array di byte
         Dim b() As Byte = Queries.Queries2.ImportExport.ExportDatabase(t)
 
-        Dim i As Integer = If(b IsNot Nothing, b.Length, 0)
-
-        Call HTTP.ResponseBYTE(b, "data.bin", 2)
+        Call HTTP.ResponseBYTE(b, "data.bin", HTTP.ResponseType.Binary)
 
     End Sub
 
@@ -601,9 +595,6 @@ Partial Public Class services
                         ds.WriteXml(logFileName, XmlWriteMode.IgnoreSchema)
 
                     Catch ex As Exception
-
-                        Dim dummy As String = ex.Message
-
                     End Try
 
                 End If
@@ -612,9 +603,6 @@ Partial Public Class services
 
                 Call ResponseErrorXML(ResponseErrorType.Empty_input_stream, logResponse, logFolder, ex.Message)
                 Exit Sub
-
-            Finally
-
 
             End Try
 
@@ -736,9 +724,7 @@ Partial Public Class services
             If lookASideDR IsNot Nothing Then paramsLookASideStr = lookASideDR.Item("Params")
             If compilerDR IsNot Nothing Then paramsCompilerStr = compilerDR.Item("Params")
 
-            Dim SoftwareFolder As String = _softwareFolder
-
-            If SoftwareFolder = "" Then
+            If _softwareFolder = "" Then
 
                 '/ errore
                 Call ResponseErrorXML(ResponseErrorType.Can_not_read_the_configuration_data, logResponse, logFolder)
@@ -759,15 +745,15 @@ Partial Public Class services
 
             Next
 
-            Dim customSetupNEWFolder As Byte() = Nothing
+            Dim packageBytes As Byte() = Nothing
             Dim fileOutName As String = ""
 
             Dim enableCustomBrand As Boolean = phoneScheme.isBrand And _license.enableBranding
-            Dim HPPayPageLink As String = ""
-            Dim HPPayISOCurrency As String = ""
-            Dim HPPayPageSalt As String = ""
-            Dim HPPayPageEnabled As Boolean = False
-            SoftwareNEW.SetValues(_license, enableCustomBrand, phoneScheme.brandId, paramsCompilerStr, HPPayPageLink, HPPayISOCurrency, HPPayPageSalt, HPPayPageEnabled)
+            Dim brandFileName As String = ""
+            Dim archiveName As String = ""
+            Dim checkExeName As String = ""
+            Dim licenseValidation As Boolean = False
+            SoftwareNEW.SetValues(_license, enableCustomBrand, phoneScheme.brandId, paramsCompilerStr, brandFileName, archiveName, checkExeName, licenseValidation)
 
             Dim paramAlternativeSetup As String = Params.GetParamValue(paramsCompilerStr, "\CompilerValue\AlternativeSetup")
             Dim outSetupTemplate As String = IIf(enableCustomBrand, Params.GetParamValue(paramsCompilerStr, "\CompilerValue\SetupTemplate"), "")
@@ -775,8 +761,8 @@ Partial Public Class services
             Dim packageType As SoftwarePackageType = SoftwarePackageType.EXE
             Dim MSIEnabled As Boolean = SoftwareVersionInfo.MSIEnabled
 
-            Dim customSetupAPRFolder() As Byte = SoftwareNEW.GenerateAPR(_license, packageType, SoftwareVersionInfo.SoftwareVersionInt, MSIEnabled, phoneScheme, paramsCompilerStr, paramsLookASideStr, acs_log.ToString, True)
-            If customSetupAPRFolder Is Nothing OrElse customSetupAPRFolder.Length = 0 Then
+            Dim aprBytes() As Byte = SoftwareNEW.GenerateAPR(_license, packageType, SoftwareVersionInfo.SoftwareVersionInt, MSIEnabled, phoneScheme, paramsCompilerStr, paramsLookASideStr, acs_log.ToString, True)
+            If aprBytes Is Nothing OrElse aprBytes.Length = 0 Then
 
                 '/ errore
                 Call ResponseErrorXML(ResponseErrorType.APR_buffer_is_empty, logResponse, logFolder)
@@ -789,8 +775,8 @@ Partial Public Class services
             Dim e As Exception = Nothing
 
             '/ build setup custom_setup
-            AutoprovLibs.v2.Setup.BuildSoftwarePackage(packageType, phoneScheme.GUID, enableCustomBrand, brandname, HPPayPageLink, HPPayISOCurrency, SoftwareFolder _
-                                                          , SoftwareVersionInfo, customSetupAPRFolder, paramsCompilerStr, enableSignSoftware, OutputType.BytesBuffer, fileOutName, customSetupNEWFolder, e)
+            AutoprovLibs.v2.Setup.BuildSoftwarePackage(packageType, phoneScheme.GUID, enableCustomBrand, brandname, brandFileName, archiveName, _softwareFolder _
+                                                          , SoftwareVersionInfo, aprBytes, paramsCompilerStr, enableSignSoftware, OutputType.BytesBuffer, fileOutName, packageBytes, e)
 
             If e IsNot Nothing Then
 
@@ -801,14 +787,14 @@ Partial Public Class services
             End If
 
             '/ check buffer
-            If customSetupNEWFolder Is Nothing OrElse customSetupNEWFolder.Length = 0 Then
+            If packageBytes Is Nothing OrElse packageBytes.Length = 0 Then
 
                 Call ResponseErrorXML(ResponseErrorType.Software_buffer_is_empty, logResponse, logFolder)
                 Exit Sub
 
             End If
 
-            Call HTTP.ResponseBYTE(customSetupNEWFolder, fileOutName, 2)
+            Call HTTP.ResponseBYTE(packageBytes, fileOutName, HTTP.ResponseType.Binary)
 
         Catch ex As Exception
 
@@ -824,13 +810,13 @@ Partial Public Class services
         Dim root As XmlElement = xmlDoc.CreateElement("NinjaAutoprov")
         xmlDoc.AppendChild(root)
 
-        Dim element01 As XmlElement = xmlDoc.CreateElement("Error")
-        root.AppendChild(element01)
+        Dim errorElement As XmlElement = xmlDoc.CreateElement("Error")
+        root.AppendChild(errorElement)
 
-        AppendNode(element01, "TimeStamp", Format(Now, "yyyy-MM-ddTHH:mm:ss"))
-        AppendNode(element01, "ErrorCode", errorCode)
-        AppendNode(element01, "ErrorString", Replace([Enum].GetName(GetType(ResponseErrorType), errorCode), "_", " "))
-        If exceptionMessage > "" Then AppendNode(element01, "Exception", System.Security.SecurityElement.Escape(exceptionMessage))
+        AppendNode(errorElement, "TimeStamp", Format(Now, "yyyy-MM-ddTHH:mm:ss"))
+        AppendNode(errorElement, "ErrorCode", errorCode)
+        AppendNode(errorElement, "ErrorString", Replace([Enum].GetName(GetType(ResponseErrorType), errorCode), "_", " "))
+        If exceptionMessage > "" Then AppendNode(errorElement, "Exception", System.Security.SecurityElement.Escape(exceptionMessage))
 
         If acsLogSave Then
 
@@ -875,9 +861,9 @@ Partial Public Class services
 
         Try
 
-            Dim bl1 As Integer
-            Dim bl2 As Integer
-            Dim bl3 As Integer
+            Dim tablesAffected As Integer
+            Dim rowsInserted As Integer
+            Dim rowsSkipped As Integer
 
             Dim input As Stream = Me.Request.InputStream
 
@@ -890,12 +876,10 @@ Partial Public Class services
             input.Close()
 
 
-            Queries.Queries2.ImportExport.ImportData(binary, True, bl1, bl2, bl3)
+            Queries.Queries2.ImportExport.ImportData(binary, True, tablesAffected, rowsInserted, rowsSkipped)
 
             '/ crea una lista contenente gli argomenti in ingresso
-            Dim outputStr As String = String.Format("{0} tables affected<br>{1} inserts done.<br>{2} skip errors.", bl1, bl2, bl3)
-
-            Response.StatusDescription = outputStr
+            Response.StatusDescription = String.Format("{0} tables affected<br>{1} inserts done.<br>{2} skip errors.", tablesAffected, rowsInserted, rowsSkipped)
 
         Catch ex As Exception
 
@@ -915,7 +899,7 @@ Partial Public Class services
 
             Dim buffer() As Byte = Queries.Queries2.TEMP.GetFile(phone_id, file_name)
 
-            Call HTTP.ResponseBYTE(buffer, file_name, 2)
+            Call HTTP.ResponseBYTE(buffer, file_name, HTTP.ResponseType.Binary)
 
         End If
 
@@ -941,7 +925,7 @@ Partial Public Class services
             '/ elimina InnerException
             err = err.InnerException
 
-            importResponse.Exceptions.Add(New XmlAccountsImporter_Response.Exception With {.ExceptionType = 1011, .ExceptionMessage = errMsg})
+            importResponse.Exceptions.Add(New XmlAccountsImporter_Response.Exception With {.ExceptionType = XmlAccountsImporter_Response.ExType.ReadXmlException, .ExceptionMessage = errMsg})
 
         End While
 
@@ -958,7 +942,7 @@ Partial Public Class services
 
             For Each task As XmlAccountsImporter.Tree.Task In xmlTree.Tasks
 
-                If task.Type = 3011 Then
+                If task.Type = XmlAccountsImporter.Enums.TaskType.InsertAccounts Then
 
                     '/ Ottieni dal database schemes -> groups -> accounts
                     schemes = SQL2.SELECT_FROM_TABLE("ninja_schemes")
@@ -971,11 +955,11 @@ Partial Public Class services
                     Dim dbGroups As List(Of DB.Groups) = Data.DataTableToList(Of DB.Groups)(groups)
                     Dim dbAccounts As List(Of DB.Accounts) = Data.DataTableToList(Of DB.Accounts)(accounts)
 
-                    Dim sList As New ArrayList
-                    Dim tList As New ArrayList
-                    Dim aList As New ArrayList
+                    Dim missingSchemeGUIDs As New ArrayList
+                    Dim missingGroupGUIDs As New ArrayList
+                    Dim updatedAccountGUIDs As New ArrayList
 
-                    Dim aListCredentials As New List(Of List(Of SQL2.FieldValue))
+                    Dim valuesCredentials As New List(Of List(Of SQL2.FieldValue))
 
                     Dim valuesGroups As New List(Of List(Of SQL2.FieldValue))
                     Dim valuesAccounts As New List(Of List(Of SQL2.FieldValue))
@@ -988,8 +972,8 @@ Partial Public Class services
                         Dim dbScheme As DB.Scheme = dbSchemes.Find(Function(x) x.GUID = agent.SchemeGUID)
 
                         If dbScheme Is Nothing Then
-                            If Not sList.Contains(agent.SchemeGUID) Then
-                                sList.Add(agent.SchemeGUID)
+                            If Not missingSchemeGUIDs.Contains(agent.SchemeGUID) Then
+                                missingSchemeGUIDs.Add(agent.SchemeGUID)
                             End If
                             Continue For
                         End If
@@ -1025,8 +1009,8 @@ Partial Public Class services
                             Dim dbGroup As DB.Groups = dbGroups.Find(Function(x) x.GUID = agent.GroupGUID And x.SchemeGUID = agent.SchemeGUID)
 
                             If dbGroup Is Nothing Then
-                                If Not tList.Contains(agent.GroupGUID) Then
-                                    tList.Add(agent.GroupGUID)
+                                If Not missingGroupGUIDs.Contains(agent.GroupGUID) Then
+                                    missingGroupGUIDs.Add(agent.GroupGUID)
                                 End If
                                 Continue For
                             End If
@@ -1107,7 +1091,7 @@ Partial Public Class services
                             If dbAccount.RoboTimeStamp < agent.LastModified Then
                                 agentGUID = dbAccount.GUID
                                 '/ elimina eventuali credenziali precedentemente inserite
-                                aList.Add(agentGUID)
+                                updatedAccountGUIDs.Add(agentGUID)
                             Else
                                 '/ skip this
                                 importResponse.Skips.Add(New XmlAccountsImporter_Response.Skip With {.CRMAgentGUID = agent.CRMAgentGUID, .Reason = XmlAccountsImporter_Response.SkipReason.TimeStampSkip})
@@ -1152,7 +1136,7 @@ Partial Public Class services
                                 .Add(New SQL2.FieldValue("Password", credential.Password))
                             End With
 
-                            aListCredentials.Add(credentialValues)
+                            valuesCredentials.Add(credentialValues)
 
                         Next
 
@@ -1160,22 +1144,22 @@ Partial Public Class services
 
                     '/ queries
 
-                    SQL2.DELETE_FROM_TABLE("ninja_account_credentials", aList, "AccountGUID")
+                    SQL2.DELETE_FROM_TABLE("ninja_account_credentials", updatedAccountGUIDs, "AccountGUID")
 
                     SQL2.SaveMultiRows("ninja_groups", valuesGroups, "GUID", GetType(String), importResponse.CountInsertsGroups)
 
                     SQL2.UpdateMultiRows("ninja_accounts", valuesAccounts, "GUID", GetType(String), importResponse.CountInsertsAccounts)
 
-                    SQL2.SaveMultiRows("ninja_account_credentials", aListCredentials, "GUID", GetType(String), importResponse.CountInsertsAccountCredentials)
+                    SQL2.SaveMultiRows("ninja_account_credentials", valuesCredentials, "GUID", GetType(String), importResponse.CountInsertsAccountCredentials)
 
                     '/ costruisci la risposta
 
-                    If sList.Count > 0 Then
-                        importResponse.Exceptions.Add(New XmlAccountsImporter_Response.Exception With {.ExceptionType = 3011, .ExceptionMessage = "Following schemes could not be found:", .GUIDs = sList.Cast(Of String).ToList})
+                    If missingSchemeGUIDs.Count > 0 Then
+                        importResponse.Exceptions.Add(New XmlAccountsImporter_Response.Exception With {.ExceptionType = XmlAccountsImporter_Response.ExType.SchemeNotFound, .ExceptionMessage = "Following schemes could not be found:", .GUIDs = missingSchemeGUIDs.Cast(Of String).ToList})
                     End If
 
-                    If tList.Count > 0 Then
-                        importResponse.Exceptions.Add(New XmlAccountsImporter_Response.Exception With {.ExceptionType = 3013, .ExceptionMessage = "Following groups could not be found:", .GUIDs = tList.Cast(Of String).ToList})
+                    If missingGroupGUIDs.Count > 0 Then
+                        importResponse.Exceptions.Add(New XmlAccountsImporter_Response.Exception With {.ExceptionType = XmlAccountsImporter_Response.ExType.GroupNotFound, .ExceptionMessage = "Following groups could not be found:", .GUIDs = missingGroupGUIDs.Cast(Of String).ToList})
                     End If
                 End If
 
@@ -1205,7 +1189,6 @@ Partial Public Class services
             Dim input As New DataSet
             Dim reader As New XmlTextReader(Me.Request.InputStream)
 
-            input = New DataSet
             input.ReadXml(reader)
             reader.Close()
 
@@ -1232,20 +1215,20 @@ Partial Public Class services
             '/ 2. GroupGUID
             '/ 3. RemoveExistingAccounts
 
-            If dtAccountsImport.Columns.Contains("SchemeGUID") = False Then Exit Sub
-            If dtAccountsImport.Columns.Contains("GroupGUID") = False Then Exit Sub
-            If dtAccountsImport.Columns.Contains("RemoveExistingAccounts") = False Then Exit Sub
+            If Not dtAccountsImport.Columns.Contains("SchemeGUID") Then Exit Sub
+            If Not dtAccountsImport.Columns.Contains("GroupGUID") Then Exit Sub
+            If Not dtAccountsImport.Columns.Contains("RemoveExistingAccounts") Then Exit Sub
 
             Dim schemeGUID As String = dtAccountsImport.Rows(0).Item("SchemeGUID")
             Dim groupGUID As String = dtAccountsImport.Rows(0).Item("GroupGUID")
             Dim strRemoveExistingAccounts As String = dtAccountsImport.Rows(0).Item("RemoveExistingAccounts")
-            Dim removeExistingAccounts As Boolean = If(IsNumeric(strRemoveExistingAccounts) AndAlso strRemoveExistingAccounts = 1, 1, 0)
+            Dim removeExistingAccounts As Boolean = IsNumeric(strRemoveExistingAccounts) AndAlso strRemoveExistingAccounts = 1
 
             If schemeGUID = "" OrElse schemeGUID.Length <> 32 Then Exit Sub
             If groupGUID = "" OrElse groupGUID.Length <> 32 Then Exit Sub
 
             '/ check if schemeGUID and groupGUID exists
-            If Queries2.ImportAccounts.GroupExists(schemeGUID, groupGUID) = False Then Exit Sub
+            If Not Queries2.ImportAccounts.GroupExists(schemeGUID, groupGUID) Then Exit Sub
 
             '/ rimuove eventuali account esistenti senza modificare/cancellare il gruppo
             If removeExistingAccounts Then
@@ -1257,9 +1240,7 @@ Partial Public Class services
             Queries2.ImportAccounts.ImportAccounts(rowsAffected, schemeGUID, groupGUID, dtAccount, dtPcInfo, dtCredentials)
 
             '/ crea una lista contenente gli argomenti in ingresso
-            Dim outputStr As String = String.Format("{0} inserts done.", rowsAffected)
-
-            Response.StatusDescription = outputStr
+            Response.StatusDescription = String.Format("{0} inserts done.", rowsAffected)
 
         Catch ex As Exception
 

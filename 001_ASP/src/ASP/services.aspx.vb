@@ -28,8 +28,7 @@ Namespace ASP
         ''' </summary>
         Protected Overrides ReadOnly Property SupportAutoEvents As Boolean
             Get
-                Dim result As Boolean = False
-                Return result
+                Return False
             End Get
         End Property
 
@@ -49,8 +48,7 @@ Namespace ASP
 
         <DebuggerNonUserCode()>
         Public Overrides Function GetTypeHashCode() As Integer
-            Dim hashCode As Integer = 5381
-            Return hashCode
+            Return 5381
         End Function
 
         <DebuggerNonUserCode()>

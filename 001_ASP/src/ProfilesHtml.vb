@@ -4,7 +4,7 @@ Imports HelpersAutoprov
 ''' <summary>
 ''' Renders the auto-provisioning profiles (?CheckProfiles) as an HTML table.
 ''' </summary>
-Public Class cls_temp
+Public Class ProfilesHtml
 
     ''' <summary>AppVar reads the profiles the application keeps; Database loads them anew.</summary>
     Public Enum LoadFrom
