@@ -1232,7 +1232,7 @@ Partial Public Class services
 
             '/ rimuove eventuali account esistenti senza modificare/cancellare il gruppo
             If removeExistingAccounts Then
-                Queries2.ImportAccounts.RemoveExstingAccounts(groupGUID)
+                Queries2.ImportAccounts.RemoveExistingAccounts(groupGUID)
             End If
 
             Dim rowsAffected As Integer = 0

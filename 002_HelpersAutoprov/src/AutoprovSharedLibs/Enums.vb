@@ -11,7 +11,7 @@ Namespace AutoprovSharedLibs
             ''' HelpersAutoprov.Services.BuildServiceURL writes the name back. No query string
             ''' gives NotSet, an unknown name UnknownService. Values are positional, so add new
             ''' services at the end of the first block.
-            ''' The last block holds the older names that URLs built in 002 still send. Each one is
+            ''' The last block holds the older names that URLs built by this helper library still send. Each one is
             ''' an alias with the value of the service that answers it, so it lands in the same
             ''' Case of services.aspx:
             '''   sync_lic             = DataSyncManage   (dbSync.SendSyncRequest POSTs a SyncRequest;

@@ -54,10 +54,6 @@ Partial Public Class Queries
 
             '-------------------------------------------------------------------------------------------------------------------------------
             Private Shared Sub poll_counter()
-                ' The table name is read into a variable first and is used only in the
-                ' CheckDBTable call at the end.
-                Dim sTableName = DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_counter)
-
                 Dim oTableColumns As New ArrayList
                 oTableColumns.Add(New TableField("GUID", FieldType.TYPE_VARCHAR_255, "", False, "", True))
                 oTableColumns.Add(New TableField("SchemeGUID", FieldType.TYPE_VARCHAR_255, "GUID"))
@@ -66,7 +62,7 @@ Partial Public Class Queries
                 oTableColumns.Add(New TableField("PollCount", FieldType.TYPE_BIGINT_UNSIGNED, "SchemeGUID", , 0))
                 oTableColumns.Add(New TableField("CreatedDate", FieldType.TYPE_DATETIME, "PollCount"))
                 oTableColumns.Add(New TableField("RoboTimeStamp", FieldType.TYPE_TIMESTAMP, "CreatedDate"))
-                CheckDBTable(sTableName, oTableColumns)
+                CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_counter), oTableColumns)
             End Sub
 
             '-------------------------------------------------------------------------------------------------------------------------------

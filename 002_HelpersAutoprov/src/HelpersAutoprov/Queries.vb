@@ -96,8 +96,8 @@ Partial Public Class Queries
         Private Shared Function UpdateAccountCredentials() As Boolean
             Dim result As Boolean = False
 
-            Dim tableName As String = String.Format(DB.GetTableName(AutoprovConsts.dbTables.ninja_accounts))
-            Dim tableName_cred As String = String.Format(DB.GetTableName(AutoprovConsts.dbTables.ninja_account_credentials))
+            Dim tableName As String = DB.GetTableName(AutoprovConsts.dbTables.ninja_accounts)
+            Dim tableName_cred As String = DB.GetTableName(AutoprovConsts.dbTables.ninja_account_credentials)
 
             ' Both tables are read in full with no filter, so memory use grows with the number of
             ' accounts.
@@ -263,7 +263,7 @@ Partial Public Class Queries
 #Region "ninja_app_settings"
             Private Shared Sub app_settings()
                 Dim fields As New ArrayList
-                fields.Add(New TableField("SettingType", FieldType._Int, "", , CStr(0), True))
+                fields.Add(New TableField("SettingType", FieldType._Int, "", , "0", True))
                 fields.Add(New TableField("SettingName", FieldType._Text, "SettingType"))
                 fields.Add(New TableField("SettingValue", FieldType._Password, "SettingName"))
                 fields.Add(New TableField("SettingData", FieldType._Binary, "SettingValue", True))

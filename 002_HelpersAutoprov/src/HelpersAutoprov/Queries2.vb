@@ -716,7 +716,7 @@ Public Class Queries2
         ''' Removes the accounts of the group and their credentials from the database; the group
         ''' stays. Returns the number of accounts removed.
         ''' </summary>
-        Public Shared Function RemoveExstingAccounts(ByVal groupGUID As String) As Integer
+        Public Shared Function RemoveExistingAccounts(ByVal groupGUID As String) As Integer
             If String.IsNullOrEmpty(groupGUID) Then Return 0
             Execute(String.Format("DELETE FROM {0} WHERE AccountGUID IN (SELECT GUID FROM {1} WHERE GroupGUID=@group)", CredentialsTable, AccountsTable), Params("group", groupGUID))
             Return Execute(String.Format("DELETE FROM {0} WHERE GroupGUID=@group", AccountsTable), Params("group", groupGUID))

@@ -16,293 +16,291 @@ Namespace HelpersAutoprov
                     ' ArrayList is untyped, so the compiler does not check that only TableField
                     ' items are added. CheckDBTable receives the fields in the order they are
                     ' added here.
-                    Dim n As New ArrayList
+                    Dim fields As New ArrayList
 
                     ' In every table in this file, only the first field passes True as the fourth
                     ' argument, and the fifth argument is always False. Defaults are passed as
                     ' strings even for integer and real columns.
-                    n.Add(New TableField("GUID", FieldType.Ftext, "", True, False))
+                    fields.Add(New TableField("GUID", FieldType.Ftext, "", True, False))
                     ' Integer flag columns in this table pass "0" as their default string.
-                    n.Add(New TableField("Active", FieldType.Finteger, "0", False, False))
-                    n.Add(New TableField("AprTemplatePath", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("DownloadContentType", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("DownloadFileName", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("UseCryptedParams", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("Deleted", FieldType.Finteger, "0", False, False))
+                    fields.Add(New TableField("Active", FieldType.Finteger, "0", False, False))
+                    fields.Add(New TableField("AprTemplatePath", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("DownloadContentType", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("DownloadFileName", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("UseCryptedParams", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("Deleted", FieldType.Finteger, "0", False, False))
                     ' Every table except autobackup has RoboTimeStamp as its last field, a real
                     ' with an empty default string.
-                    n.Add(New TableField("RoboTimeStamp", FieldType.Freal, "", False, False))
+                    fields.Add(New TableField("RoboTimeStamp", FieldType.Freal, "", False, False))
 
                     ' The physical table name comes from DB.GetTableName for the enum member, so
                     ' it never appears as a literal in this file. Each method checks exactly one
                     ' table.
-                    SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_configuration), n)
+                    SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_configuration), fields)
 
                 End Sub
 
                 Private Shared Sub app_settings()
 
-                    Dim n As New ArrayList
+                    Dim fields As New ArrayList
 
                     ' Unlike every other table here, the field flagged True in the fourth argument
                     ' is the integer SettingType, not a text GUID.
-                    n.Add(New TableField("SettingType", FieldType.Finteger, "0", True, False))
+                    fields.Add(New TableField("SettingType", FieldType.Finteger, "0", True, False))
 
-                    n.Add(New TableField("SettingName", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("SettingValue", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("SettingName", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("SettingValue", FieldType.Ftext, "", False, False))
 
                     ' SettingData is a blob alongside the text SettingValue, so one row can carry
                     ' both a text and a binary value.
-                    n.Add(New TableField("SettingData", FieldType.Fblob, "", False, False))
+                    fields.Add(New TableField("SettingData", FieldType.Fblob, "", False, False))
 
-                    n.Add(New TableField("RoboTimeStamp", FieldType.Freal, "", False, False))
+                    fields.Add(New TableField("RoboTimeStamp", FieldType.Freal, "", False, False))
 
-                    SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_app_settings), n)
+                    SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_app_settings), fields)
 
                 End Sub
 
                 Private Shared Sub agents()
 
-                    Dim n As New ArrayList
+                    Dim fields As New ArrayList
 
-                    n.Add(New TableField("GUID", FieldType.Ftext, "", True, False))
-                    n.Add(New TableField("Active", FieldType.Finteger, "0", False, False))
-                    n.Add(New TableField("IsSuperAdmin", FieldType.Finteger, "0", False, False))
-                    n.Add(New TableField("Rights", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("Schemes", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("GUID", FieldType.Ftext, "", True, False))
+                    fields.Add(New TableField("Active", FieldType.Finteger, "0", False, False))
+                    fields.Add(New TableField("IsSuperAdmin", FieldType.Finteger, "0", False, False))
+                    fields.Add(New TableField("Rights", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("Schemes", FieldType.Ftext, "", False, False))
 
-                    n.Add(New TableField("LoginName", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("LoginPsw", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("LoginName", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("LoginPsw", FieldType.Ftext, "", False, False))
 
-                    n.Add(New TableField("Salutation", FieldType.Finteger, "0", False, False))
-                    n.Add(New TableField("Firstname", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("Lastname", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("Email", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("Salutation", FieldType.Finteger, "0", False, False))
+                    fields.Add(New TableField("Firstname", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("Lastname", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("Email", FieldType.Ftext, "", False, False))
 
-                    ' #12:00:00 AM# has no date part, so VB reads it as midnight on 1 January
-                    ' 0001, the minimum Date. The CreatedDate default is whatever Common.OleDbDate
-                    ' returns for that value. It is computed each time this method runs, not
-                    ' written out as fixed text.
-                    n.Add(New TableField("CreatedDate", FieldType.Freal, HelpersObnorelPublic.Common.OleDbDate(#12:00:00 AM#, True), False, False))
-                    n.Add(New TableField("Deleted", FieldType.Finteger, "0", False, False))
-                    n.Add(New TableField("RoboTimeStamp", FieldType.Freal, "", False, False))
+                    ' The CreatedDate default is whatever Common.OleDbDate returns for the minimum
+                    ' Date. It is computed each time this method runs, not written out as fixed text.
+                    fields.Add(New TableField("CreatedDate", FieldType.Freal, HelpersObnorelPublic.Common.OleDbDate(Date.MinValue, True), False, False))
+                    fields.Add(New TableField("Deleted", FieldType.Finteger, "0", False, False))
+                    fields.Add(New TableField("RoboTimeStamp", FieldType.Freal, "", False, False))
 
-                    SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_agents), n)
+                    SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_agents), fields)
 
                 End Sub
 
                 Private Shared Sub accounts()
 
-                    Dim n As New ArrayList
+                    Dim fields As New ArrayList
 
-                    n.Add(New TableField("GUID", FieldType.Ftext, "", True, False))
-                    n.Add(New TableField("SchemeGUID", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("GroupGUID", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("GUID", FieldType.Ftext, "", True, False))
+                    fields.Add(New TableField("SchemeGUID", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("GroupGUID", FieldType.Ftext, "", False, False))
                     ' SQLite compares column names without regard to case. "active" and
                     ' "description" here name the same columns as "Active" and "Description"
                     ' would, so changing only the case does not rename a column.
-                    n.Add(New TableField("active", FieldType.Finteger, "0", False, False))
-                    n.Add(New TableField("description", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("pollIndex", FieldType.Finteger, "0", False, False))
+                    fields.Add(New TableField("active", FieldType.Finteger, "0", False, False))
+                    fields.Add(New TableField("description", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("pollIndex", FieldType.Finteger, "0", False, False))
 
-                    n.Add(New TableField("intUsername", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("intPassword", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("intUsername", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("intPassword", FieldType.Ftext, "", False, False))
 
-                    n.Add(New TableField("pcInfo", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("pcInfo", FieldType.Ftext, "", False, False))
 
-                    n.Add(New TableField("CostUnit", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("CostUnit", FieldType.Ftext, "", False, False))
 
-                    n.Add(New TableField("Deleted", FieldType.Finteger, "0", False, False))
-                    n.Add(New TableField("RoboTimeStamp", FieldType.Freal, "", False, False))
+                    fields.Add(New TableField("Deleted", FieldType.Finteger, "0", False, False))
+                    fields.Add(New TableField("RoboTimeStamp", FieldType.Freal, "", False, False))
 
-                    SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_accounts), n)
+                    SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_accounts), fields)
 
                 End Sub
 
                 Private Shared Sub account_credentials()
 
-                    Dim n As New ArrayList
+                    Dim fields As New ArrayList
 
-                    n.Add(New TableField("GUID", FieldType.Ftext, "", True, False))
+                    fields.Add(New TableField("GUID", FieldType.Ftext, "", True, False))
                     ' AccountGUID is a plain text field. This check declares no link to the
                     ' accounts table.
-                    n.Add(New TableField("AccountGUID", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("AccountGUID", FieldType.Ftext, "", False, False))
 
-                    n.Add(New TableField("CredentialsIndex", FieldType.Finteger, "0", False, False))
-                    n.Add(New TableField("DisplayName", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("Username", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("AuthUsername", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("Password", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("CredentialsIndex", FieldType.Finteger, "0", False, False))
+                    fields.Add(New TableField("DisplayName", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("Username", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("AuthUsername", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("Password", FieldType.Ftext, "", False, False))
 
-                    n.Add(New TableField("RoboTimeStamp", FieldType.Freal, "", False, False))
+                    fields.Add(New TableField("RoboTimeStamp", FieldType.Freal, "", False, False))
 
-                    SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_account_credentials), n)
+                    SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_account_credentials), fields)
 
                 End Sub
 
                 Private Shared Sub autobackup()
 
-                    Dim n As New ArrayList
+                    Dim fields As New ArrayList
 
                     ' autobackup has neither a RoboTimeStamp nor a Deleted column, unlike most
                     ' tables in this file. Its four count fields pass an empty default string
                     ' despite being integers.
-                    n.Add(New TableField("GUID", FieldType.Ftext, "", True, False))
+                    fields.Add(New TableField("GUID", FieldType.Ftext, "", True, False))
 
-                    n.Add(New TableField("DataLength", FieldType.Finteger, "", False, False))
-                    n.Add(New TableField("CntTables", FieldType.Finteger, "", False, False))
-                    n.Add(New TableField("CntRows", FieldType.Finteger, "", False, False))
-                    n.Add(New TableField("CntErrors", FieldType.Finteger, "", False, False))
+                    fields.Add(New TableField("DataLength", FieldType.Finteger, "", False, False))
+                    fields.Add(New TableField("CntTables", FieldType.Finteger, "", False, False))
+                    fields.Add(New TableField("CntRows", FieldType.Finteger, "", False, False))
+                    fields.Add(New TableField("CntErrors", FieldType.Finteger, "", False, False))
 
                     ' Same CreatedDate default as in agents: the OleDbDate value for the minimum
                     ' Date, computed on each run.
-                    n.Add(New TableField("CreatedDate", FieldType.Freal, HelpersObnorelPublic.Common.OleDbDate(#12:00:00 AM#, True), False, False))
+                    fields.Add(New TableField("CreatedDate", FieldType.Freal, HelpersObnorelPublic.Common.OleDbDate(Date.MinValue, True), False, False))
 
-                    SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_autobackup), n)
+                    SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_autobackup), fields)
 
                 End Sub
 
                 Private Shared Sub contact_groups()
 
-                    Dim n As New ArrayList
+                    Dim fields As New ArrayList
 
-                    n.Add(New TableField("GUID", FieldType.Ftext, "", True, False))
-                    n.Add(New TableField("ExternGUID", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("SchemeGUID", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("GUID", FieldType.Ftext, "", True, False))
+                    fields.Add(New TableField("ExternGUID", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("SchemeGUID", FieldType.Ftext, "", False, False))
 
                     ' These three integer fields pass an empty default string, not "0" as the flag
                     ' columns in agents or forms do.
-                    n.Add(New TableField("Persistent", FieldType.Finteger, "", False, False))
-                    n.Add(New TableField("ReadOnly", FieldType.Finteger, "", False, False))
-                    n.Add(New TableField("Expanded", FieldType.Finteger, "", False, False))
+                    fields.Add(New TableField("Persistent", FieldType.Finteger, "", False, False))
+                    fields.Add(New TableField("ReadOnly", FieldType.Finteger, "", False, False))
+                    fields.Add(New TableField("Expanded", FieldType.Finteger, "", False, False))
 
-                    n.Add(New TableField("Designation", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("Designation", FieldType.Ftext, "", False, False))
 
                     ' CreatedDate here passes an empty default string, where agents, autobackup
                     ' and files pass the OleDbDate value for the minimum Date.
-                    n.Add(New TableField("CreatedDate", FieldType.Freal, "", False, False))
+                    fields.Add(New TableField("CreatedDate", FieldType.Freal, "", False, False))
 
-                    n.Add(New TableField("RoboTimeStamp", FieldType.Freal, "", False, False))
+                    fields.Add(New TableField("RoboTimeStamp", FieldType.Freal, "", False, False))
 
-                    SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_contact_groups), n)
+                    SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_contact_groups), fields)
 
                 End Sub
 
                 Private Shared Sub contacts()
 
-                    Dim n As New ArrayList
+                    Dim fields As New ArrayList
 
-                    n.Add(New TableField("GUID", FieldType.Ftext, "", True, False))
-                    n.Add(New TableField("ExternGUID", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("SchemeGUID", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("GroupGUID", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("GUID", FieldType.Ftext, "", True, False))
+                    fields.Add(New TableField("ExternGUID", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("SchemeGUID", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("GroupGUID", FieldType.Ftext, "", False, False))
 
                     ' As in contact_groups, these integer fields pass an empty default string.
-                    n.Add(New TableField("Persistent", FieldType.Finteger, "", False, False))
-                    n.Add(New TableField("ReadOnly", FieldType.Finteger, "", False, False))
+                    fields.Add(New TableField("Persistent", FieldType.Finteger, "", False, False))
+                    fields.Add(New TableField("ReadOnly", FieldType.Finteger, "", False, False))
 
-                    n.Add(New TableField("Firstname", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("Lastname", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("Company", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("Position", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("Email", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("WebSite", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("Firstname", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("Lastname", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("Company", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("Position", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("Email", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("WebSite", FieldType.Ftext, "", False, False))
 
-                    n.Add(New TableField("Street", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("Street", FieldType.Ftext, "", False, False))
 
-                    n.Add(New TableField("Zip", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("City", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("Country", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("Zip", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("City", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("Country", FieldType.Ftext, "", False, False))
 
-                    n.Add(New TableField("SDI", FieldType.Finteger, "", False, False))
+                    fields.Add(New TableField("SDI", FieldType.Finteger, "", False, False))
 
-                    n.Add(New TableField("Phone1", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("Phone2", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("Phone3", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("Phone4", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("Phone1", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("Phone2", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("Phone3", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("Phone4", FieldType.Ftext, "", False, False))
 
-                    n.Add(New TableField("Entity", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("AccountSlot", FieldType.Finteger, "", False, False))
-                    n.Add(New TableField("IsPresenceRelevant", FieldType.Finteger, "", False, False))
+                    fields.Add(New TableField("Entity", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("AccountSlot", FieldType.Finteger, "", False, False))
+                    fields.Add(New TableField("IsPresenceRelevant", FieldType.Finteger, "", False, False))
 
-                    n.Add(New TableField("Remark", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("Remark", FieldType.Ftext, "", False, False))
 
                     ' As in contact_groups, CreatedDate passes an empty default string rather than
                     ' the OleDbDate value used by agents, autobackup and files.
-                    n.Add(New TableField("CreatedDate", FieldType.Freal, "", False, False))
+                    fields.Add(New TableField("CreatedDate", FieldType.Freal, "", False, False))
 
-                    n.Add(New TableField("RoboTimeStamp", FieldType.Freal, "", False, False))
+                    fields.Add(New TableField("RoboTimeStamp", FieldType.Freal, "", False, False))
 
-                    SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_contacts), n)
+                    SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_contacts), fields)
 
                 End Sub
 
                 Private Shared Sub files()
 
-                    Dim n As New ArrayList
+                    Dim fields As New ArrayList
 
-                    n.Add(New TableField("GUID", FieldType.Ftext, "", True, False))
-                    n.Add(New TableField("SchemeGUID", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("GUID", FieldType.Ftext, "", True, False))
+                    fields.Add(New TableField("SchemeGUID", FieldType.Ftext, "", False, False))
 
-                    n.Add(New TableField("FileName", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("FileName", FieldType.Ftext, "", False, False))
                     ' FileSize is a real, not an integer. SQLite stores reals as 8-byte doubles,
                     ' which hold whole numbers exactly only up to 2^53 (9,007,199,254,740,992).
                     ' Byte counts stay exact up to that size.
-                    n.Add(New TableField("FileSize", FieldType.Freal, "0", False, False))
+                    fields.Add(New TableField("FileSize", FieldType.Freal, "0", False, False))
                     ' FileBytes holds the file content as a blob, and FileSize is a separate
                     ' column. Nothing in this check ties one to the other.
-                    n.Add(New TableField("FileBytes", FieldType.Fblob, "", False, False))
+                    fields.Add(New TableField("FileBytes", FieldType.Fblob, "", False, False))
 
                     ' Same CreatedDate default as in agents and autobackup.
-                    n.Add(New TableField("CreatedDate", FieldType.Freal, HelpersObnorelPublic.Common.OleDbDate(#12:00:00 AM#, True), False, False))
-                    n.Add(New TableField("RoboTimeStamp", FieldType.Freal, "", False, False))
+                    fields.Add(New TableField("CreatedDate", FieldType.Freal, HelpersObnorelPublic.Common.OleDbDate(Date.MinValue, True), False, False))
+                    fields.Add(New TableField("RoboTimeStamp", FieldType.Freal, "", False, False))
 
-                    SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_files), n)
+                    SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_files), fields)
 
                 End Sub
 
                 Private Shared Sub forms()
 
-                    Dim n As New ArrayList
+                    Dim fields As New ArrayList
 
-                    n.Add(New TableField("GUID", FieldType.Ftext, "", True, False))
+                    fields.Add(New TableField("GUID", FieldType.Ftext, "", True, False))
 
 
-                    n.Add(New TableField("isActive", FieldType.Finteger, "0", False, False))
-                    n.Add(New TableField("formType", FieldType.Finteger, "0", False, False))
+                    fields.Add(New TableField("isActive", FieldType.Finteger, "0", False, False))
+                    fields.Add(New TableField("formType", FieldType.Finteger, "0", False, False))
 
-                    n.Add(New TableField("description", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("content", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("description", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("content", FieldType.Ftext, "", False, False))
 
-                    n.Add(New TableField("width", FieldType.Finteger, "0", False, False))
-                    n.Add(New TableField("height", FieldType.Finteger, "0", False, False))
-                    n.Add(New TableField("positioning", FieldType.Finteger, "0", False, False))
+                    fields.Add(New TableField("width", FieldType.Finteger, "0", False, False))
+                    fields.Add(New TableField("height", FieldType.Finteger, "0", False, False))
+                    fields.Add(New TableField("positioning", FieldType.Finteger, "0", False, False))
 
-                    n.Add(New TableField("Deleted", FieldType.Finteger, "0", False, False))
-                    n.Add(New TableField("RoboTimeStamp", FieldType.Freal, "", False, False))
+                    fields.Add(New TableField("Deleted", FieldType.Finteger, "0", False, False))
+                    fields.Add(New TableField("RoboTimeStamp", FieldType.Freal, "", False, False))
 
-                    SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_forms), n)
+                    SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_forms), fields)
 
                 End Sub
 
                 Private Shared Sub groups()
 
-                    Dim n As New ArrayList
+                    Dim fields As New ArrayList
 
-                    n.Add(New TableField("GUID", FieldType.Ftext, "", True, False))
+                    fields.Add(New TableField("GUID", FieldType.Ftext, "", True, False))
 
-                    n.Add(New TableField("SchemeGUID", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("SchemeGUID", FieldType.Ftext, "", False, False))
 
-                    n.Add(New TableField("active", FieldType.Finteger, "0", False, False))
-                    n.Add(New TableField("description", FieldType.Ftext, "", False, False))
-                    n.Add(New TableField("priorPoll", FieldType.Finteger, "0", False, False))
-                    n.Add(New TableField("pollIndex", FieldType.Finteger, "0", False, False))
-                    n.Add(New TableField("params", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("active", FieldType.Finteger, "0", False, False))
+                    fields.Add(New TableField("description", FieldType.Ftext, "", False, False))
+                    fields.Add(New TableField("priorPoll", FieldType.Finteger, "0", False, False))
+                    fields.Add(New TableField("pollIndex", FieldType.Finteger, "0", False, False))
+                    fields.Add(New TableField("params", FieldType.Ftext, "", False, False))
 
-                    n.Add(New TableField("Deleted", FieldType.Finteger, "0", False, False))
-                    n.Add(New TableField("RoboTimeStamp", FieldType.Freal, "", False, False))
+                    fields.Add(New TableField("Deleted", FieldType.Finteger, "0", False, False))
+                    fields.Add(New TableField("RoboTimeStamp", FieldType.Freal, "", False, False))
 
-                    SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_groups), n)
+                    SQL2.CheckDBTable(DB.GetTableName(AutoprovConsts.dbTables.ninja_groups), fields)
 
                 End Sub
 

@@ -118,7 +118,7 @@ Namespace HelpersObnorelPublic
         End Function
 
         ''' <summary>A random string of letters (A-Z, a-z) and digits from a cryptographic source.</summary>
-        Public Shared Function GetRandomString(ByVal length As Integer, Optional ByVal type As Enums.RamdomType = Enums.RamdomType.AlphaNumeric) As String
+        Public Shared Function GetRandomString(ByVal length As Integer, Optional ByVal type As Enums.RandomType = Enums.RandomType.AlphaNumeric) As String
             Const chars As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz0123456789"
             If length <= 0 Then Return ""
             Dim buffer(length - 1) As Byte

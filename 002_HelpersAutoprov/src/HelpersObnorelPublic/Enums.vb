@@ -15,7 +15,7 @@ Namespace HelpersObnorelPublic.Enums
         MD5
     End Enum
 
-    Public Enum RamdomType
+    Public Enum RandomType
         AlphaNumeric
     End Enum
 

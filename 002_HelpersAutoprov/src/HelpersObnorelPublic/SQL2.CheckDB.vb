@@ -64,7 +64,7 @@ Namespace HelpersObnorelPublic
                     _SmallInt
                     _Text
                     _Timestamp
-                    ' Queries.2.vb (TEXT, TIMESTAMP, DATETIME, CHAR also serve Queries.3.vb and CheckDB.vb)
+                    ' Queries.CheckDB.MySQL.Provisioning.vb (TEXT, TIMESTAMP, DATETIME, CHAR also serve Queries.CheckDB.MySQL.LicenseLogsAndRequests.vb and CheckDB.vb)
                     BIGINT
                     BIGINT_UN
                     BLEANO
@@ -80,7 +80,7 @@ Namespace HelpersObnorelPublic
                     TIMESTAMP
                     UNIQUEIDENTIFIER
                     VARCHAR
-                    ' Queries.3.vb
+                    ' Queries.CheckDB.MySQL.LicenseLogsAndRequests.vb
                     [date]
                     [decimal]
                     decimal_10_2
@@ -250,7 +250,7 @@ Namespace HelpersObnorelPublic
             Public Class CheckDB
 
                 Public Enum FieldType
-                    ' Queries.4.vb
+                    ' Queries.CheckDB.OleDB.ProvisioningAndPoll.vb
                     BIGINT
                     BLOB
                     BOOL
@@ -299,7 +299,7 @@ Namespace HelpersObnorelPublic
             Public Class CheckDB
 
                 Public Enum FieldType
-                    ' Queries.5.vb
+                    ' Queries.CheckDB.SQLite.ProvisioningAndPoll.vb
                     [Date]
                     Int32
                     Text

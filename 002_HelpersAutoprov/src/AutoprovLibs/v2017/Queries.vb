@@ -52,7 +52,7 @@ Namespace AutoprovLibs.v2017
 
                     Dim kl As New v1.KeysLicense(xio.Licensing.TrialDays, "LICENSE_SECRET_PLACEHOLDER", dbTables.LicenseCodes, dbTables.LicenseCodesPhoneIDs, dbTables.LicenseCodesParams)
                     Dim sv As New v1.KeysLicense.Autoprovisioning()
-                    Dim Customer_Number As String = String.Format("TRIAL_{0:yyMMddHHmm}{1}", Now, Common.GetRandomString(4, HelpersObnorelPublic.Enums.RamdomType.AlphaNumeric))
+                    Dim Customer_Number As String = String.Format("TRIAL_{0:yyMMddHHmm}{1}", Now, Common.GetRandomString(4, HelpersObnorelPublic.Enums.RandomType.AlphaNumeric))
                     Dim licKey As String = kl.GenerateLicenseKey(True, Now, True)
                     Dim validUntil As Date = Now.AddDays(Math.Max(xio.Licensing.TrialDays, 7))
                     Dim vals As New ArrayList

@@ -140,9 +140,9 @@ Partial Public Class Queries
         Public Shared Function DeletePhoneIDs(phoneIDsDeletes As List(Of AutoprovLibs.v2.Structures.DB.sync_phoneids_deletes), ByRef cntErrors As Integer, ByRef cntDeletes As Integer) As Boolean
             Dim ids As New ArrayList(phoneIDsDeletes.Select(Of String)(Function(x) EscapeSqlValue(x.PhoneIdGUID)).ToArray)
             If ids.Count > 0 Then
-                Dim sql__ As New Text.StringBuilder
-                sql__.AppendFormat("GUID IN ({0})", HelpersObnorelPublic.Common.ArrayToString(ids, ",", "'", "'"))
-                HelpersObnorelPublic.SQL2.DELETE_FROM_TABLE(dbTables.LicenseCodesPhoneIDs, sql__)
+                Dim where As New Text.StringBuilder
+                where.AppendFormat("GUID IN ({0})", HelpersObnorelPublic.Common.ArrayToString(ids, ",", "'", "'"))
+                HelpersObnorelPublic.SQL2.DELETE_FROM_TABLE(dbTables.LicenseCodesPhoneIDs, where)
             End If
             cntDeletes = ids.Count
             Return True
@@ -151,15 +151,15 @@ Partial Public Class Queries
             If phoneIDsUpdates.Count = 0 Then
                 Return True
             End If
-            Dim sql__ As New Text.StringBuilder
+            Dim sql As New Text.StringBuilder
             phoneIDsUpdates.ForEach(Sub(item)
-                                        sql__.AppendFormat("UPDATE {0} SET", dbTables.LicenseCodesPhoneIDs)
-                                        sql__.AppendFormat(" GUID='{0}',", EscapeSqlValue(item.NewPhoneIdGUID))
-                                        sql__.AppendFormat(" RoboTimeStamp='{0}'", HelpersObnorelPublic.Common.MySqlDate(item.RoboTimeStamp.AddMinutes(-5), True))
-                                        sql__.AppendFormat(" WHERE GUID='{0}'", EscapeSqlValue(item.OldPhoneIdGUID))
-                                        sql__.AppendLine(";")
+                                        sql.AppendFormat("UPDATE {0} SET", dbTables.LicenseCodesPhoneIDs)
+                                        sql.AppendFormat(" GUID='{0}',", EscapeSqlValue(item.NewPhoneIdGUID))
+                                        sql.AppendFormat(" RoboTimeStamp='{0}'", HelpersObnorelPublic.Common.MySqlDate(item.RoboTimeStamp.AddMinutes(-5), True))
+                                        sql.AppendFormat(" WHERE GUID='{0}'", EscapeSqlValue(item.OldPhoneIdGUID))
+                                        sql.AppendLine(";")
                                     End Sub)
-            HelpersObnorelPublic.SQL2.ExecuteCommand(sql__)
+            HelpersObnorelPublic.SQL2.ExecuteCommand(sql)
             Return True
         End Function
         Public Shared Function SaveLicenseCodesLogs___OBSOLETE(logs As List(Of AutoprovLibs.v2.Structures.DB.ninja_keys_license_codes_logs), ByRef cntErrors As Integer, ByRef cntInserts As Integer, ByRef cntUpdates As Integer) As Boolean
@@ -173,7 +173,7 @@ Partial Public Class Queries
                 fields.Add(New HelpersObnorelPublic.SQL2.FieldValue("ReasonString", logItem.ReasonString))
                 fields.Add(New HelpersObnorelPublic.SQL2.FieldValue("CreatedDate", logItem.CreatedDate))
                 fields.Add(New HelpersObnorelPublic.SQL2.FieldValue("RoboTimeStamp", logItem.RoboTimeStamp))
-                If HelpersObnorelPublic.SQL2.SaveRow(dbTables.LicenseCodesLogs, fields, "GUID", logItem.GUID, False) = True Then
+                If HelpersObnorelPublic.SQL2.SaveRow(dbTables.LicenseCodesLogs, fields, "GUID", logItem.GUID, False) Then
                     cntUpdates += 1
                 Else
                     cntErrors += 1
@@ -182,22 +182,21 @@ Partial Public Class Queries
             Return True
         End Function
         <Obsolete>
-        Public Shared Function RemoveDulpicatePhonesIds() As Boolean
-            Dim sql_ As New Text.StringBuilder
-            sql_.AppendFormat("DELETE {0}", dbTables.LicenseCodesPhoneIDs)
-            sql_.AppendFormat("    FROM {0}", dbTables.LicenseCodesPhoneIDs)
-            sql_.Append("          INNER JOIN (")
-            sql_.Append("              SELECT MAX(RoboTimeStamp) As RoboTimeStamp, LicenseKey, PhoneId")
-            sql_.AppendFormat("        FROM {0}", dbTables.LicenseCodesPhoneIDs)
-            sql_.Append("              GROUP BY LicenseKey, PhoneId")
-            sql_.Append("              HAVING COUNT(*) > 1 ")
-            sql_.AppendFormat("    ) temp_table ON (temp_table.LicenseKey = {0}.LicenseKey AND temp_table.PhoneId = {0}.PhoneId)", dbTables.LicenseCodesPhoneIDs)
-            sql_.AppendFormat("  WHERE {0}.RoboTimeStamp < temp_table.RoboTimeStamp", dbTables.LicenseCodesPhoneIDs)
+        Public Shared Function RemoveDuplicatePhoneIds() As Boolean
+            Dim sql As New Text.StringBuilder
+            sql.AppendFormat("DELETE {0}", dbTables.LicenseCodesPhoneIDs)
+            sql.AppendFormat("    FROM {0}", dbTables.LicenseCodesPhoneIDs)
+            sql.Append("          INNER JOIN (")
+            sql.Append("              SELECT MAX(RoboTimeStamp) As RoboTimeStamp, LicenseKey, PhoneId")
+            sql.AppendFormat("        FROM {0}", dbTables.LicenseCodesPhoneIDs)
+            sql.Append("              GROUP BY LicenseKey, PhoneId")
+            sql.Append("              HAVING COUNT(*) > 1 ")
+            sql.AppendFormat("    ) temp_table ON (temp_table.LicenseKey = {0}.LicenseKey AND temp_table.PhoneId = {0}.PhoneId)", dbTables.LicenseCodesPhoneIDs)
+            sql.AppendFormat("  WHERE {0}.RoboTimeStamp < temp_table.RoboTimeStamp", dbTables.LicenseCodesPhoneIDs)
             Return False
         End Function
     End Class
     Partial Public Class Licensing
-        Private DOITDOIT As Object
         Private Shared dbTableCodes As String = DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_codes)
         Private Shared dbTablePhoneIds As String = DB.GetTableName(AutoprovConsts.dbTables.ninja_keys_license_codes_phoneids)
         Public Shared Function UpdatePhoneID(phoneIdGUID As String, licenseKey As String, oldPhoneID As String, newPhoneID As String) As Boolean

@@ -114,7 +114,7 @@ Partial Public Class Queries
             q.AppendFormat("SELECT SCH.GUID, PAR.params FROM {0} AS SCH, {1} AS PAR", Queries.dbTables.Schemes, Queries.dbTables.Params)
             q.Append(" WHERE SCH.GUID=PAR.SchemeGUID")
             q.Append(" AND SCH.IsBrand=1")
-            q.AppendFormat(" AND PAR.paramsType={0}", 9)
+            q.AppendFormat(" AND PAR.paramsType={0}", CInt(AutoprovConsts.ParamsTypes.EditorCustomParams))
             ' MySQL reads a backslash in a string literal as an escape, and LIKE does so again. So
             ' each backslash is written as four: "\\\\WebApp\\\\ParamSalt" becomes
             ' "\\WebApp\\ParamSalt" after the literal is parsed, which LIKE then matches as
@@ -124,12 +124,11 @@ Partial Public Class Queries
             Dim dt As DataTable = SQL2.GetDataTable(q)
 
             For Each dr As DataRow In dt.Rows
-                Dim drow As DataRow = dr
-                Dim tmp_params As String = CStr(drow("params"))
+                Dim tmp_params As String = CStr(dr("params"))
                 ' The salt is looked up in the cleaned params rather than the raw column value.
-                Dim tmp_paramsGUID As String = Params.GetCleanParams(tmp_params, False)
-                drow("params") = tmp_params
-                Dim tmp_brand_param_salt As String = Params.GetParamValue(tmp_paramsGUID, String.Format("\WebApp\ParamSalt", 0), Params.paramsListDelimiter.ParamsSeparator)
+                Dim cleanParams As String = Params.GetCleanParams(tmp_params, False)
+                dr("params") = tmp_params
+                Dim tmp_brand_param_salt As String = Params.GetParamValue(cleanParams, "\WebApp\ParamSalt", Params.paramsListDelimiter.ParamsSeparator)
 
                 ' In Visual Basic a Nothing string compares equal to "", so a brand with a missing
                 ' or empty salt is skipped.
