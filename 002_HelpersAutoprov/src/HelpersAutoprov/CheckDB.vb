@@ -1,5 +1,3 @@
-Imports ObnorelPublic.Basic.PopulateFunctions
-Imports ObnorelPublic.Basic.CheckFunctions
 Imports AutoprovConsts.dbTables
 
 Imports HelpersObnorelPublic.Common

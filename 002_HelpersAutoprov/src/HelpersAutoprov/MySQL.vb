@@ -1,8 +1,5 @@
 Imports HelpersObnorelPublic.SQL2
 Imports HelpersObnorelPublic.SQL2.MySQL.CheckDB
-Imports TerziusPublic.Misc
-Imports TerziusPublic.SQL2
-Imports TerziusPublic.TypeConverter
 
 
 Namespace HelpersAutoprov

@@ -1,6 +1,5 @@
 Imports AutoprovLibs.v2.Structures.DB
 Imports AutoprovLibs.v2.Structures
-Imports ObnorelPublic.CommonProcedures.HTTP
 
 Namespace HelpersAutoprov
 Public Class Profiles

@@ -2,7 +2,6 @@ Imports System.Data.SqlClient
 Imports System.Text
 Imports Connection = HelpersObnorelPublic.SQL2
 Imports HelpersObnorelPublic
-Imports ObnorelPublic.MultiLanguage
 
 
 Namespace HelpersAutoprov

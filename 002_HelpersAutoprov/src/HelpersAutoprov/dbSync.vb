@@ -1,4 +1,3 @@
-Imports ObnorelPublic.CommonProcedures
 Imports AutoprovLibs.v2.Structures.DB
 
 Namespace HelpersAutoprov

@@ -1,5 +1,3 @@
-Imports ObnorelPublic.BL.License
-Imports ObnorelPublic.BL.Phone
 Imports System.Drawing
 Imports System.ComponentModel
 

@@ -1,14 +1,9 @@
 Imports AutoprovLibs.Sandbox.WelbevioProvisioing.QueryString
 Imports AutoprovLibs.Sandbox.WelbevioProvisioing.Structures
 
-Imports AutoprovLibs.v2017.Cloud.Licensing
 Imports AutoprovLibs.v2.Structures
-Imports AutoprovLibs.v2.Licensing.Structures
 Imports AutoprovLibs.v2017
 Imports AutoprovLibs.v2
-Imports AutoprovLibs.Shared.Licensing.RadiusProxy
-Imports AutoprovLibs.Shared.Licensing.Structures.Exceptions
-Imports AutoprovLibs.HelpersObnorelPublic
 
 
 Imports System.Xml
