@@ -4,7 +4,6 @@
 Imports AutoprovConsts
 Imports AutoprovLibs.v2.Structures
 Imports AutoprovLibs.v2.Structures.DB
-Imports AutoprovLibs.v2.Structures.ResponseStatus.Codes
 Imports AutoprovLibs.v1
 Imports HelpersAutoprov
 Imports HelpersAutoprov.Enums
