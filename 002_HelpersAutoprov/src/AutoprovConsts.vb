@@ -498,7 +498,7 @@ Public Class AutoprovConsts
 
         Public Class SkipList
 
-            Public Const ja As String = "\SkipList"
+            Public Const Path As String = "\SkipList"
 
             ''' <summary>
             ''' Entries take the form path=keyword, followed by the "::" terminator. This one reads
@@ -1057,7 +1057,7 @@ Public Class AutoprovConsts
     End Enum
 
     ''' <summary>
-    ''' Member names match the table names. The values are implicit positions from 0 to 42, so
+    ''' Member names match the table names. The values are implicit positions from 0 to 56, so
     ''' inserting a member shifts every later value.
     ''' </summary>
     Public Enum dbTables

@@ -47,7 +47,7 @@ Namespace AutoprovLibs.v2
 
         End Function
 
-        Public Shared Function GetConfig(forceReadFromFile As Boolean, Optional itterationCounter As Integer = 0) As Structures.Config
+        Public Shared Function GetConfig(forceReadFromFile As Boolean, Optional iterationCounter As Integer = 0) As Structures.Config
 
             ' Needs an ASP.NET request context; HttpContext.Current is Nothing outside one.
             Dim objCurrent As System.Web.HttpContext = System.Web.HttpContext.Current
@@ -69,14 +69,14 @@ Namespace AutoprovLibs.v2
 
                     ' Up to 10 nested retries with 200 ms pauses, about 2 seconds in total, each
                     ' one logged.
-                    If itterationCounter < 10 Then
+                    If iterationCounter < 10 Then
                         Dim ex0 As New System.Exception(String.Format("ForceReadFromFile: {0}", forceReadFromFile.ToString))
-                        Dim ex1 As New System.Exception(String.Format("Itteration counter: {0}", itterationCounter), ex0)
+                        Dim ex1 As New System.Exception(String.Format("Itteration counter: {0}", iterationCounter), ex0)
                         Dim ex2 As New System.Exception(String.Format("file ""{0}"" does not exist", configFilePath), ex1)
                         Log.Global(ex2, "GetConfig() > Not New IO.FileInfo(configFilePath).Exists")
 
                         Threading.Thread.Sleep(200)
-                        res = GetConfig(forceReadFromFile, itterationCounter + 1)
+                        res = GetConfig(forceReadFromFile, iterationCounter + 1)
                     End If
 
                     ' Set even after a retry found the file, so the backup step is skipped on this
@@ -161,7 +161,7 @@ Namespace AutoprovLibs.v2
                                                                     .TimeStamp = Consts.Config.Sync.PhoneLicenses.TimeStamp, _
                                                                     .Description = Consts.Config.Sync.PhoneLicenses.Description, _
                                                                     .IsBgTask = False, _
-                                                                    .BgTaskTimerInMinutes = 2, _
+                                                                    .BgTaskTimerInMinutes = Consts.Config.Sync.PhoneLicenses.BgTaskTimerInMinutes, _
                                                                     .SaveXmlResults = False, _
                                                                     .XmlResultsFolder = Consts.Config.Sync.PhoneLicenses.XmlResultsFolder})
 
@@ -172,11 +172,11 @@ Namespace AutoprovLibs.v2
                 .AppCheckDB = True, _
                 .dbConnections = New List(Of Structures.Config.dbConnection), _
                 .AutoBackup = False, _
-                .AutoBackupTimer = 0, _
-                .PollCounterTimer = 120, _
+                .AutoBackupTimer = Consts.Config.AutoBackupTimer, _
+                .PollCounterTimer = Consts.Config.PollCounterTimer, _
                 .DbBackupEnabled = True, _
-                .DbBackupTimer = 24 * 60, _
-                .DbBackupMaxCount = 10, _
+                .DbBackupTimer = Consts.Config.DbBackupTimer, _
+                .DbBackupMaxCount = Consts.Config.DbBackupMaxCount, _
                 .LogLicenseValidation = False, _
                 .LogSoftwareSign = False, _
                 .LogSoftwarePatchInfo = False, _

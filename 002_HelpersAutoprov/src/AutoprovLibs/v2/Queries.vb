@@ -59,31 +59,29 @@ Public Class Queries
             End If
             Dim sqlWhere As String = Common.ArrayToString(where, " AND ")
             Dim dr As DataRow = SQL2.SELECT_ROW_FROM_TABLE(dbt.Schemes, sqlWhere, True)
-            Dim ski As Structures.DB.Scheme = Data.DataRowToGeneric(Of Structures.DB.Scheme)(dr)
+            Dim result As Structures.DB.Scheme = Data.DataRowToGeneric(Of Structures.DB.Scheme)(dr)
             ' The lcid and message type arguments do not affect non-error params, so empty and
             ' NotSet are passed.
-            Dim paramsString As String = Queries.Params.GetParams(ski.GUID, "", AutoprovConsts.ParamsTypes.EditorCustomParams, AutoprovConsts.MessageTypes.NotSet)
+            Dim paramsString As String = Queries.Params.GetParams(result.GUID, "", AutoprovConsts.ParamsTypes.EditorCustomParams, AutoprovConsts.MessageTypes.NotSet)
             Dim customParams As New libParams(paramsString)
-            ski.AlternativeSetupTemplate = libParams.GetParamValue(customParams.AprParams, "\CompilerValue\AlternativeSetup")
+            result.AlternativeSetupTemplate = libParams.GetParamValue(customParams.AprParams, "\CompilerValue\AlternativeSetup")
             ' This is true only for a non-empty template. Nothing compares equal to "" in VB.
-            ski.HasAlternativeSetupTemplate = ski.AlternativeSetupTemplate > ""
-            Return ski
+            result.HasAlternativeSetupTemplate = result.AlternativeSetupTemplate > ""
+            Return result
         End Function
     End Class
 
     Public class Accounts
         Public Shared Function GetAccount(accountGUID As String) As Structures.DB.Accounts
-            Dim ar As DataRow = SQL2.SELECT_ROW_FROM_TABLE(dbt.Accounts, accountGUID, "GUID", "")
-            Dim sga As Structures.DB.Accounts = Data.DataRowToGeneric(Of Structures.DB.Accounts)(ar)
-            Return sga
+            Dim dr As DataRow = SQL2.SELECT_ROW_FROM_TABLE(dbt.Accounts, accountGUID, "GUID", "")
+            Return Data.DataRowToGeneric(Of Structures.DB.Accounts)(dr)
         End Function
 
         Public Shared Function GetAccountCredentials(accountGUID As String) As List(Of Structures.DB.AccountCredentials)
             ' Rows with CredentialsIndex 0 or lower are excluded.
             Dim sqlWhere As String = String.Format("accountGUID='{0}' AND CredentialsIndex>0", SqlText(accountGUID))
             Dim dta As DataTable = SQL2.SELECT_FROM_TABLE(dbt.AccountCredentials, sqlWhere, "")
-            Dim tot As List(Of Structures.DB.AccountCredentials) = Data.DataTableToList(Of Structures.DB.AccountCredentials)(dta)
-            Return tot
+            Return Data.DataTableToList(Of Structures.DB.AccountCredentials)(dta)
         End Function
 
         Public Shared Function GetAccountExtended(ByVal schemeGUID As String, ByVal accountGUID As String) As Structures.DB.AccountExtended
@@ -127,7 +125,7 @@ Public Class Queries
             lg.Add(New SQL2.FieldValue("AccountGUID", accountGUID))
             ' Each reload gets a new random six-character action ID, so consecutive reloads can be
             ' told apart.
-            lg.Add(New SQL2.FieldValue("PollActionID", Common.GetRandomString((6))))
+            lg.Add(New SQL2.FieldValue("PollActionID", Common.GetRandomString(6)))
             ' The reload stays valid for three poll intervals. Example: pollTimer 60 gives a limit
             ' 180 seconds from now.
             lg.Add(New SQL2.FieldValue("PollDateLimit", DateAndTime.Now.AddSeconds(pollTimer * 3)))
@@ -168,9 +166,8 @@ Public Class Queries
             ' newer scheme-wide reload therefore wins over an older account reload.
             sblast.Append(" ORDER BY CreatedDate DESC")
             sblast.Append(" LIMIT 1")
-            Dim rz As DataRow = SQL2.GetDataRow(sblast.ToString)
-            Dim azat As Structures.DB.poll_reload = Data.DataRowToGeneric(Of Structures.DB.poll_reload)(rz)
-            Return azat
+            Dim dr As DataRow = SQL2.GetDataRow(sblast.ToString)
+            Return Data.DataRowToGeneric(Of Structures.DB.poll_reload)(dr)
         End Function
     End Class
 
@@ -194,9 +191,8 @@ Public Class Queries
             sblast.AppendFormat(") As PollMessages")
             ' A message row whose editor entry does not exist yields no row.
             sblast.AppendFormat(" WHERE MessageEditor.GUID = PollMessages.MessageEditorGUID")
-            Dim rz As DataRow = SQL2.GetDataRow(sblast.ToString)
-            Dim azat As Structures.DB.poll_message_extended = Data.DataRowToGeneric(Of Structures.DB.poll_message_extended)(rz)
-            Return azat
+            Dim dr As DataRow = SQL2.GetDataRow(sblast.ToString)
+            Return Data.DataRowToGeneric(Of Structures.DB.poll_message_extended)(dr)
         End Function
     End Class
 
@@ -246,11 +242,10 @@ Public Class Queries
         Public Shared Function GetRequestCustomers() As List(Of Structures.DB.ninja_keys_request_customers)
             ' An empty filter loads every request customer.
             Dim dta As DataTable = SQL2.SELECT_FROM_TABLE(dbt.NinjaKeysRequestCustomers, "", "")
-            Dim tot As List(Of Structures.DB.ninja_keys_request_customers) = Data.DataTableToList(Of Structures.DB.ninja_keys_request_customers)(dta)
-            Return tot
+            Return Data.DataTableToList(Of Structures.DB.ninja_keys_request_customers)(dta)
         End Function
 
-        Public Shared Function GetLicnseCode(ByVal licenseKey As String) As AutoprovSharedLibs.Structures.LicenseCode
+        Public Shared Function GetLicenseCode(ByVal licenseKey As String) As AutoprovSharedLibs.Structures.LicenseCode
             'Get the LicenseCode.
             licenseKey = AutoprovLibs.v1.JugglerLicenser.GetClearCode(licenseKey)
             Dim dr As DataRow = SQL2.SELECT_ROW_FROM_TABLE(dbt.LicenseCodes, licenseKey, "LicenseKey", "")
@@ -301,23 +296,23 @@ Public Class Queries
         Public Shared Function SaveLicenseCodePhoneIDs(ByVal phoneIDs As List(Of AutoprovSharedLibs.Structures.LicenseCodesPhoneID)) As Boolean
             ' An empty list returns False without touching the database.
             If (phoneIDs.Count = 0) Then Return False
-            Dim fdg As New List(Of List(Of SQL2.FieldValue))
+            Dim rows As New List(Of List(Of SQL2.FieldValue))
             For Each p In phoneIDs
-                Dim agf As New List(Of SQL2.FieldValue)
-                agf.Add(New SQL2.FieldValue("LicenseKey", p.LicenseKey))
-                agf.Add(New SQL2.FieldValue("PhoneId", p.PhoneID))
-                agf.Add(New SQL2.FieldValue("MD5", p.MD5))
-                agf.Add(New SQL2.FieldValue("PhoneStatus", p.PhoneStatus))
-                agf.Add(New SQL2.FieldValue("SoftwareVersion", p.SoftwareVersion))
-                agf.Add(New SQL2.FieldValue("LocalIP", p.LocalIP))
-                agf.Add(New SQL2.FieldValue("WinUser", p.WinUser))
-                agf.Add(New SQL2.FieldValue("LastVersionUpdate", p.LastVersionUpdate))
-                agf.Add(New SQL2.FieldValue("CreatedDate", p.CreatedDate))
-                agf.Add(New SQL2.FieldValue("RoboTimeStamp", p.RoboTimeStamp))
-                fdg.Add(agf)
+                Dim row As New List(Of SQL2.FieldValue)
+                row.Add(New SQL2.FieldValue("LicenseKey", p.LicenseKey))
+                row.Add(New SQL2.FieldValue("PhoneId", p.PhoneID))
+                row.Add(New SQL2.FieldValue("MD5", p.MD5))
+                row.Add(New SQL2.FieldValue("PhoneStatus", p.PhoneStatus))
+                row.Add(New SQL2.FieldValue("SoftwareVersion", p.SoftwareVersion))
+                row.Add(New SQL2.FieldValue("LocalIP", p.LocalIP))
+                row.Add(New SQL2.FieldValue("WinUser", p.WinUser))
+                row.Add(New SQL2.FieldValue("LastVersionUpdate", p.LastVersionUpdate))
+                row.Add(New SQL2.FieldValue("CreatedDate", p.CreatedDate))
+                row.Add(New SQL2.FieldValue("RoboTimeStamp", p.RoboTimeStamp))
+                rows.Add(row)
             Next
             Dim numUpdatedRows As Integer = 0
-            SQL2.UpdateMultiRows(dbt.LicenseCodesPhoneIDs, fdg, "GUID", GetType(String), numUpdatedRows)
+            SQL2.UpdateMultiRows(dbt.LicenseCodesPhoneIDs, rows, "GUID", GetType(String), numUpdatedRows)
             ' Success means at least one row was updated. Rows that were not updated do not change
             ' the result.
             Return numUpdatedRows > 0
@@ -355,26 +350,26 @@ Public Class Queries
                 sqlWhere = String.Format("SchemeGUIDs LIKE '%{0}%'", SqlText(schemeGUID))
             End If
 
-            Dim byDataTable As DataTable = SQL2.SELECT_FROM_TABLE(db_ninja_keys_license_API_IP_restrictions, sqlWhere, "")
-            Dim tot As IList(Of Structures.DB.ninja_keys_license_API_IP_restrictions) = Data.DataTableToList(Of Structures.DB.ninja_keys_license_API_IP_restrictions)(byDataTable)
+            Dim dt As DataTable = SQL2.SELECT_FROM_TABLE(db_ninja_keys_license_API_IP_restrictions, sqlWhere, "")
+            Dim tot As IList(Of Structures.DB.ninja_keys_license_API_IP_restrictions) = Data.DataTableToList(Of Structures.DB.ninja_keys_license_API_IP_restrictions)(dt)
 
             Dim schdt As DataTable = SQL2.SELECT_FROM_TABLE(db_ninja_schemes, "GUID, Description")
             Dim schemes As List(Of Structures.DB.ninja_keys_license_API_IP_restrictions.Scheme) = Data.DataTableToList(Of Structures.DB.ninja_keys_license_API_IP_restrictions.Scheme)(schdt)
-            For Each ip As Structures.DB.ninja_keys_license_API_IP_restrictions In tot
+            For Each restriction As Structures.DB.ninja_keys_license_API_IP_restrictions In tot
                 ' The value is split on ";" with no per-entry trimming. An empty column leaves IPs
                 ' untouched.
-                ip.IPAddresses = Trim(ip.IPAddresses)
-                If (ip.IPAddresses > "") Then
-                    ip.IPs.AddRange(Split(ip.IPAddresses, ";"))
+                restriction.IPAddresses = Trim(restriction.IPAddresses)
+                If (restriction.IPAddresses > "") Then
+                    restriction.IPs.AddRange(Split(restriction.IPAddresses, ";"))
                 End If
-                ip.SchemeGUIDs = Trim(ip.SchemeGUIDs)
-                If (ip.SchemeGUIDs > "") Then
-                    For Each schemeGUID In Split(ip.SchemeGUIDs, ";")
+                restriction.SchemeGUIDs = Trim(restriction.SchemeGUIDs)
+                If (restriction.SchemeGUIDs > "") Then
+                    For Each schemeGUID In Split(restriction.SchemeGUIDs, ";")
                         ' GUIDs with no matching scheme are dropped from Schemes but remain in the
                         ' SchemeGUIDs string.
                         Dim sch As Structures.DB.ninja_keys_license_API_IP_restrictions.Scheme = schemes.Find(Function(x) x.GUID = schemeGUID)
                         If (sch IsNot Nothing) Then
-                            ip.Schemes.Add(New Structures.DB.ninja_keys_license_API_IP_restrictions.Scheme With {.GUID = sch.GUID, .Description = sch.Description})
+                            restriction.Schemes.Add(New Structures.DB.ninja_keys_license_API_IP_restrictions.Scheme With {.GUID = sch.GUID, .Description = sch.Description})
                         End If
                     Next
                 End If
@@ -421,8 +416,8 @@ Public Class Queries
             End If
             If (SchemeGUIDs > "") Then
                 Dim flist As New ArrayList
-                For Each ip In Split(SchemeGUIDs, ";")
-                    If ip > "" And Not flist.Contains(ip) Then flist.Add(ip)
+                For Each schemeGUID In Split(SchemeGUIDs, ";")
+                    If schemeGUID > "" And Not flist.Contains(schemeGUID) Then flist.Add(schemeGUID)
                 Next
                 SchemeGUIDs = Common.ArrayToString(flist, ";")
             End If

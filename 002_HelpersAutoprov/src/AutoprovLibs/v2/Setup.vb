@@ -326,11 +326,10 @@ Namespace AutoprovLibs.v2
             ' characters without dashes, or Substring throws.
             Dim schemeGUIDFormated As String = String.Format("{{{{{0}-{1}-{2}-{3}-{4}}}", schemeGUID.Substring(0, 8), schemeGUID.Substring(8, 4), schemeGUID.Substring(12, 4), schemeGUID.Substring(16, 4), schemeGUID.Substring(20, 12))
 
-            ' Despite the variable name, this reads BrandFileName. Find always succeeds because
-            ' every key is added above; removing a key from that list would make .Value throw here
-            ' and below.
-            Dim appIdBrand As String = compilerParams.Find(Function(x) x.ParamLong = "\CompilerValue\BrandFileName").Value
-            If Not isBrand And appIdBrand > "" Then
+            ' Find always succeeds because every key is added above; removing a key from that list
+            ' would make .Value throw here and below.
+            Dim brandFileNameValue As String = compilerParams.Find(Function(x) x.ParamLong = "\CompilerValue\BrandFileName").Value
+            If Not isBrand And brandFileNameValue > "" Then
                 Dim compilerParamAppidBrand As CompilerParam = compilerParams.Find(Function(x) Equals(x.ParamLong, "\CompilerValue\AppIDBrand"))
                 If Not compilerParamAppidBrand Is Nothing Then compilerParamAppidBrand.Value = schemeGUIDFormated
                 Dim compilerParamMutexBrand As CompilerParam = compilerParams.Find(Function(x) Equals(x.ParamLong, "\CompilerValue\BrandMutex"))
@@ -395,8 +394,8 @@ Namespace AutoprovLibs.v2
                 ' inside an ASP.NET request.
                 Dim icoPath As String = IO.Path.Combine(HttpContext.Current.Request.PhysicalApplicationPath, "App_Data\", ICOFileName)
                 icoFilePath = icoPath
-                Dim ex2 As String = ""
-                Dim bytesIco As Byte() = HelpersObnorelPublic.InOut.FileToByteArray(ex2, icoPath)
+                Dim errMsg As String = ""
+                Dim bytesIco As Byte() = HelpersObnorelPublic.InOut.FileToByteArray(errMsg, icoPath)
                 If Not bytesIco Is Nothing AndAlso bytesIco.Length > 0 Then
                     Dim icoPathInZip As String = String.Format("..\melvarex\{0}", ICOFileName)
                     zip.AppendData(icoPathInZip, bytesIco)
@@ -405,8 +404,8 @@ Namespace AutoprovLibs.v2
             Else
 
                 icoFilePath = IO.Path.Combine(tempFolderPath, icoFile.FileName)
-                Dim ex2 As String = ""
-                HelpersObnorelPublic.InOut.BytesToFile(ex2, icoFile.FileBytes, icoFilePath)
+                Dim errMsg As String = ""
+                HelpersObnorelPublic.InOut.BytesToFile(errMsg, icoFile.FileBytes, icoFilePath)
 
             End If
 
@@ -470,7 +469,7 @@ Namespace AutoprovLibs.v2
             ' AppIDBrand and BrandMutex have ForNonBrand False, so the loop above skipped them for
             ' non-brand builds. This is the only place they are passed for those builds. Example:
             ' /AppIDBrand="{{01234567-...}" /BrandMutex="0123...".
-            If Not isBrand And appIdBrand > "" Then
+            If Not isBrand And brandFileNameValue > "" Then
                 Dim appIdBrandParamName As String = "\CompilerValue\AppIDBrand"
                 Dim brandMutexParamName As String = "\CompilerValue\BrandMutex"
                 If appIdBrandParamName > "" AndAlso appIdBrandParamName.IndexOf("\") > -1 Then appIdBrandParamName = appIdBrandParamName.Substring(appIdBrandParamName.LastIndexOf("\") + 1)
@@ -492,9 +491,9 @@ Namespace AutoprovLibs.v2
                     outFileName = filenameBrandedSfx
                     Dim tempFolderPath_Orig As String = IO.Path.Combine(softwareFolderPath, "Temp\", HelpersObnorelPublic.Common.NewGUID(16))
                     Dim newSfxSavePath As String = IO.Path.Combine(tempFolderPath_Orig, filenameBrandedSfx)
-                    Dim needToCreateTempFolder As New IO.DirectoryInfo(tempFolderPath_Orig)
+                    Dim outputFolder As New IO.DirectoryInfo(tempFolderPath_Orig)
                     Try
-                        needToCreateTempFolder.Create()
+                        outputFolder.Create()
                         If Not zip.WriteExe(newSfxSavePath) Then Throw New Exception("Cannot write: " & newSfxSavePath)
                         zip.Dispose()
                         ' The version resource is patched before signing, because editing a signed
@@ -532,10 +531,10 @@ Namespace AutoprovLibs.v2
                 ' recorded in ex, but the build goes on.
                 Case OutputType.Nothing
                     Dim tempFolderPath_Group As String = IO.Path.Combine(softwareFolderPath, schemeGUID)
-                    Dim needToCreateTempFolder As New IO.DirectoryInfo(tempFolderPath_Group)
-                    If Not needToCreateTempFolder.Exists Then
+                    Dim outputFolder As New IO.DirectoryInfo(tempFolderPath_Group)
+                    If Not outputFolder.Exists Then
                         Try
-                            needToCreateTempFolder.Create()
+                            outputFolder.Create()
                         Catch ex2 As Exception
                             ex = New Exception("Cannot create: " & tempFolderPath_Group, ex2)
                         End Try
@@ -544,14 +543,14 @@ Namespace AutoprovLibs.v2
                     filenameBrandedSfx = String.Format("{0}___{1}___{2}.exe", softwareTemplateFileInfo.ProductVersion, softwareTemplateFileInfo.BuildNumber, archiveName)
 
                     If packageType = SoftwarePackageType.EXE Then
-                        Dim newSfxSavePath As String = IO.Path.Combine(needToCreateTempFolder.FullName, filenameBrandedSfx)
+                        Dim newSfxSavePath As String = IO.Path.Combine(outputFolder.FullName, filenameBrandedSfx)
                         Dim tempfile As New IO.FileInfo(newSfxSavePath)
                         ' An earlier build with the same name is kept by renaming it with its last
                         ' write time, as Name_yyyyMMddHHmmss.exe.
                         If tempfile.Exists Then
-                            Dim creationTime As DateTime = tempfile.LastWriteTime
+                            Dim lastWriteTime As DateTime = tempfile.LastWriteTime
                             Dim filename As String = newSfxSavePath.Substring(0, newSfxSavePath.LastIndexOf("."))
-                            filename = String.Format("{0}_{1:yyyyMMddHHmmss}{2}", filename, creationTime, tempfile.Extension)
+                            filename = String.Format("{0}_{1:yyyyMMddHHmmss}{2}", filename, lastWriteTime, tempfile.Extension)
                             tempfile.MoveTo(filename)
                         End If
 
@@ -562,7 +561,7 @@ Namespace AutoprovLibs.v2
 
                     ElseIf packageType = SoftwarePackageType.MSI Then
                         ' Only the newest MSI is kept per scheme, unlike exes, which are renamed.
-                        For Each existingOlderMSIs As String In IO.Directory.GetFiles(needToCreateTempFolder.FullName, "*.msi", IO.SearchOption.TopDirectoryOnly)
+                        For Each existingOlderMSIs As String In IO.Directory.GetFiles(outputFolder.FullName, "*.msi", IO.SearchOption.TopDirectoryOnly)
                             HelpersObnorelPublic.InOut.DeleteFile(existingOlderMSIs)
                         Next
 
@@ -576,7 +575,7 @@ Namespace AutoprovLibs.v2
                         If ex Is Nothing AndAlso doSignSoftware Then SignSoftware(newSfxSavePath)
 
                         filenameMsi = String.Format("{0}___{1}___{2}.msi", softwareTemplateFileInfo.ProductVersion, softwareTemplateFileInfo.BuildNumber, archiveName)
-                        Dim msiSavePath As String = IO.Path.Combine(needToCreateTempFolder.FullName, filenameMsi)
+                        Dim msiSavePath As String = IO.Path.Combine(outputFolder.FullName, filenameMsi)
                         ' The return value is not used; ex decides the result.
                         If ex Is Nothing Then BuildMSI(ex, msiSavePath, newSfxSavePath, appIdBrandValue_WithoutCurlyBraces, productVersion, params, doSignSoftware)
 
@@ -637,7 +636,7 @@ Namespace AutoprovLibs.v2
                 p.StartInfo = psi
 
 
-                Dim processStarted As Boolean = p.Start()
+                p.Start()
 
                 'Wait for the process to exit
                 p.WaitForExit()
@@ -667,20 +666,19 @@ Namespace AutoprovLibs.v2
                 pfxExists = True
             Else
                 'security reasons. File will be copied, signed, and deleted right away.
-                Dim bfiles As Byte() = Resources.GetFile("codesigning.pfx", True, NinjaTools.BufferCryptType.bctBlowFish)
+                Dim pfxBytes As Byte() = Resources.GetFile("codesigning.pfx", True, NinjaTools.BufferCryptType.bctBlowFish)
                 Dim tempCertPath As String = IO.Path.Combine("C:/NinjaAutoprovAppData/", HelpersObnorelPublic.Common.NewGUID(16))
                 Dim errMsg As String = ""
-                HelpersObnorelPublic.InOut.BytesToFile(errMsg, bfiles, tempCertPath)
+                HelpersObnorelPublic.InOut.BytesToFile(errMsg, pfxBytes, tempCertPath)
                 pathCert = tempCertPath
             End If
 
             Dim pfx As String = String.Format("/f {0}", QuoteArgument(pathCert))
             Dim pw As String = String.Format("/p {0}", "CODE_SIGNING_PASSWORD")
             Dim tr As String = String.Format("/tr {0}", "http://timestamp.comodoca.com")
-            Dim pathToSign As String = pathFileToSign
 
             Dim filenameSignTool As String = IO.Path.Combine("C:/NinjaAutoprovAppData/", "signtool.exe")
-            Dim processArgs As String = String.Format("sign /v {0} {1} {2} {3}", pfx, pw, tr, QuoteArgument(pathToSign))
+            Dim processArgs As String = String.Format("sign /v {0} {1} {2} {3}", pfx, pw, tr, QuoteArgument(pathFileToSign))
             Dim err As Exception = Nothing
             ExecuteCMD(err, filenameSignTool, processArgs)
 

@@ -425,7 +425,7 @@ Public Class Structures
 
         End Class
 
-        Class AccountCrredentialsExtended
+        Class AccountCredentialsExtended
             Inherits AccountCredentials
 
             Property GroupGUID As String

@@ -82,7 +82,7 @@ Public Class libParams
     Public Shared Function ReadBaseParams(maxProxies As Integer) As Structures.BaseParams
 
         ' Only params of these input types are collected into AprParams.
-        Dim ExluderTypes() As Structures.BaseParams.Enums.xwcg_param_type = _
+        Dim collectedTypes() As Structures.BaseParams.Enums.xwcg_param_type = _
             New Structures.BaseParams.Enums.xwcg_param_type() {Structures.BaseParams.Enums.xwcg_param_type.TextBox, Structures.BaseParams.Enums.xwcg_param_type.Password, Structures.BaseParams.Enums.xwcg_param_type.CheckBox, Structures.BaseParams.Enums.xwcg_param_type.DropDownList, Structures.BaseParams.Enums.xwcg_param_type.TextBoxFile, Structures.BaseParams.Enums.xwcg_param_type.TextArea}
 
         Dim filePath As String = Path.Combine("C:/NinjaAutoprovAppData/", "base_params.xml")
@@ -91,11 +91,11 @@ Public Class libParams
         Dim xmlError As Exception = Nothing
         Dim xwcg As Structures.BaseParams = HelpersObnorelPublic.Data.XMLtoGeneric(Of Structures.BaseParams)(xmlString, "xwcg", xmlError)
         If xwcg Is Nothing Then Throw New System.Exception("Cannot read " & filePath, If(readError, xmlError))
-        For Each radionBox As Structures.BaseParams.xwcg_baseparams_radiobox In xwcg.Params.RadioBoxes
-            Dim tempType As String = CStr(radionBox.tempType)
+        For Each radioBox As Structures.BaseParams.xwcg_baseparams_radiobox In xwcg.Params.RadioBoxes
+            Dim tempType As String = CStr(radioBox.tempType)
             ' The XML attribute holds the raw number, and Type is filled from it. If parsing
             ' fails, Type keeps its default.
-            [Enum].TryParse(tempType, radionBox.Type)
+            [Enum].TryParse(tempType, radioBox.Type)
         Next
         For Each group As Structures.BaseParams.xwcg_group In xwcg.Params.Groups
             For Each param As Structures.BaseParams.xwcg_group.xwcg_param In group.Params
@@ -145,9 +145,9 @@ Public Class libParams
         End If
 
         For Each group As Structures.BaseParams.xwcg_group In xwcg.Params.Groups.FindAll(Function(x) x.Enabled)
-            ' Only enabled params with a name and a type listed in ExluderTypes are collected.
+            ' Only enabled params with a name and a type listed in collectedTypes are collected.
             ' NotSet and the separator and row types are left out.
-            For Each _param As Structures.BaseParams.xwcg_group.xwcg_param In group.Params.FindAll(Function(x) x.Enabled And x.ParamName > "" And System.Array.IndexOf(Of Structures.BaseParams.Enums.xwcg_param_type)(ExluderTypes, x.Type) > -1)
+            For Each _param As Structures.BaseParams.xwcg_group.xwcg_param In group.Params.FindAll(Function(x) x.Enabled And x.ParamName > "" And System.Array.IndexOf(Of Structures.BaseParams.Enums.xwcg_param_type)(collectedTypes, x.Type) > -1)
                 Dim paramName As String = _param.ParamName
                 If group.IsAccountManagment Then
                     ' Example: "\Accounts\Account\User" in the group with index 2 becomes
@@ -237,14 +237,14 @@ Public Class libParams
     End Sub
 
 
-    Public Sub SetParamValue(paramName As String, value As String, overwiteIfExists As Boolean, appendIfNotExists As Boolean)
+    Public Sub SetParamValue(paramName As String, value As String, overwriteIfExists As Boolean, appendIfNotExists As Boolean)
         Dim p As AprParam = AprParams.Find(Function(x) StringsEqual(x.Name, paramName))
         If p Is Nothing Then
             If appendIfNotExists Then
                 AprParams.Add(New AprParam With {.Name = paramName, .Value = value})
             End If
         Else
-            If overwiteIfExists Then
+            If overwriteIfExists Then
                 p.Value = value
             End If
         End If
@@ -255,14 +255,14 @@ Public Class libParams
     ''' Value is kept in step with ValueType as the upper-case enum name, matching what the AprSkip
     ''' constructors produce.
     ''' </summary>
-    Public Sub SetSkipValue(paramName As String, skipValueType As HelpersAutoprov.Enums.SkipListValue, overwiteIfExists As Boolean, appendIfNotExists As Boolean)
+    Public Sub SetSkipValue(paramName As String, skipValueType As HelpersAutoprov.Enums.SkipListValue, overwriteIfExists As Boolean, appendIfNotExists As Boolean)
         Dim s As AprSkip = AprSkipList.Find(Function(x) StringsEqual(x.Name, paramName))
         If s Is Nothing Then
             If appendIfNotExists Then
                 AprSkipList.Add(New AprSkip(paramName, skipValueType))
             End If
         Else
-            If overwiteIfExists Then
+            If overwriteIfExists Then
                 s.ValueType = skipValueType
                 s.Value = [Enum].GetName(GetType(HelpersAutoprov.Enums.SkipListValue), skipValueType).ToUpper()
             End If
@@ -397,7 +397,7 @@ Public Class libParams
                     AprParams.Add(New AprParam With {.Name = pExt.Name, .Value = pExt.Value})
                 End If
             Else
-                If pExt.OverwiteExistingValue Then
+                If pExt.OverwriteExistingValue Then
                     p.Value = pExt.Value
                 End If
             End If
@@ -529,8 +529,7 @@ Public Class libParams
                 ''' are built while collecting AprParams rather than stored on the params.
                 ''' </summary>
                 Public Function Clone() As Object Implements ICloneable.Clone
-                    Dim newObj As xwcg_group = CType(Me.MemberwiseClone(), xwcg_group)
-                    Return newObj
+                    Return Me.MemberwiseClone()
                 End Function
 
                 Public Property ID As String
@@ -619,13 +618,13 @@ Public Class libParams
 
         Public Property Name As String
         Public Property Value As String
-        Public Property OverwiteExistingValue As Boolean
+        Public Property OverwriteExistingValue As Boolean
         Public Property AppendParamIfNotExists As Boolean
 
-        Public Sub New(_name As String, _value As String, _overwiteExistingValue As Boolean, _appendParamIfNotExists As Boolean)
+        Public Sub New(_name As String, _value As String, _overwriteExistingValue As Boolean, _appendParamIfNotExists As Boolean)
             Name = _name
             Value = _value
-            OverwiteExistingValue = _overwiteExistingValue
+            OverwriteExistingValue = _overwriteExistingValue
             AppendParamIfNotExists = _appendParamIfNotExists
         End Sub
 
@@ -674,9 +673,6 @@ Public Class libParams
         End Sub
 
     End Class
-
-#Region "XWCG"
-#End Region
 
 
 End Class

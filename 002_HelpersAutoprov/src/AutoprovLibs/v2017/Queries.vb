@@ -216,7 +216,6 @@ Namespace AutoprovLibs.v2017
                 Dim tbn As String = DB.GetTableName(AutoprovConsts.dbTables.ninja_logs)
                 OK = SQL2.SaveRow(tbn, vals, "GUID", GUID, True)
             Catch ex As Exception
-                Dim msgWholeException As String = ex.Message
             End Try
             Return OK
         End Function
@@ -287,8 +286,7 @@ Namespace AutoprovLibs.v2017
         Public Shared Function addPollRequest(ByVal LICID As String, ByVal LCID As Integer, ByVal SchemeGUID As String, ByVal AccountGUID As String, ByVal EnableLogPolls As Boolean) As Boolean
             Dim OK As Boolean = False
             Dim tPR As String = DB.GetTableName(AutoprovConsts.dbTables.ninja_poll_requests)
-            Dim PollDate As String = ""
-            PollDate = String.Format("'{0}'", Common.MySqlDate(Now, True))
+            Dim PollDate As String = String.Format("'{0}'", Common.MySqlDate(Now, True))
             Try
                 Dim SQL As StringBuilder
                 Try
@@ -343,8 +341,7 @@ Namespace AutoprovLibs.v2017
                 vals.Add(New SQL2.FieldValue("LICID", licid))
                 vals.Add(New SQL2.FieldValue("CreatedDate", Now))
 
-                Dim ok As Boolean = SQL2.SaveRow(tbPAO, vals, "GUID", "", True)
-                Return ok
+                Return SQL2.SaveRow(tbPAO, vals, "GUID", "", True)
             End If
 
             Return False
@@ -511,12 +508,12 @@ Namespace AutoprovLibs.v2017
             Dim dbTableName As String = "ak_credentials"
 
             Try
-                Dim DT As DataRow = SQL2.SELECT_ROW_FROM_TABLE(dbTableName, strTicket, "strTicket", "")
-                If DT IsNot Nothing Then ' there is a row in the table
+                Dim dr As DataRow = SQL2.SELECT_ROW_FROM_TABLE(dbTableName, strTicket, "strTicket", "")
+                If dr IsNot Nothing Then ' there is a row in the table
                     bOK = True
-                    strSIPUser = DT("strSIPUser")
-                    strSIPPassword = DT("strSIPPassword")
-                    strSIPDisplayName = DT("strSIPDisplayName")
+                    strSIPUser = dr("strSIPUser")
+                    strSIPPassword = dr("strSIPPassword")
+                    strSIPDisplayName = dr("strSIPDisplayName")
                 End If
             Catch ex As Exception
                 bOK = False

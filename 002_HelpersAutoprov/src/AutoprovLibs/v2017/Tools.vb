@@ -240,7 +240,7 @@ Partial Public Class Cloud
                     If Not String.IsNullOrEmpty(cv) Then
                         pList.Add(New WelbevioStructures.ResponseXML.Param With {
                         .Name = pc.Name,
-                        .Value = CStr(pc.GetValue(lc))
+                        .Value = cv
                         })
                     End If
                 Next
@@ -258,7 +258,7 @@ Partial Public Class Cloud
                     If Not String.IsNullOrEmpty(cv) Then
                         pList.Add(New WelbevioStructures.ResponseXML.Param With {
                         .Name = pc.Name,
-                        .Value = CStr(pc.GetValue(polling))
+                        .Value = cv
                         })
                     End If
                 Next
@@ -293,14 +293,13 @@ Partial Public Class Cloud
             Dim rValue As New WelbevioStructures.ResponseXML.RootProvisioning With {
             .Provisioning = New WelbevioStructures.ResponseXML.RootProvisioning.c_Provisioning With {
             .Exceptions = lExceptions,
-            .SipSccounts = lSipAccounts,
+            .SipAccounts = lSipAccounts,
             .EncryptedProvisioningData = strEncData
             }
             }
 
 
             Dim xOutput As System.Xml.XmlDocument = Data.GenericToXML(rValue, "root")
-            Dim sOutput As String = XML.Converts.XmlDocToString(xOutput)
 
             Dim res As Object = Nothing
 

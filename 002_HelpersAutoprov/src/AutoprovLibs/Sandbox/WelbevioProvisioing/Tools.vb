@@ -99,11 +99,11 @@ Public Class Tools
                                    With prms
                                        ' An empty list gives no WebLicURL params. A Nothing list
                                        ' makes For Each throw.
-                                       For Each tmp As HandlerRequest.c_Licensing.URL In incomingData.Licensing.WebLicURLs
+                                       For Each licUrl As HandlerRequest.c_Licensing.URL In incomingData.Licensing.WebLicURLs
                                            .Add(New Structures.ResponseXML.Param With {
                                                     .Name = "WebLicURL",
-                                                    .SetValue = IIf(tmp.SetValue, 1, 0),
-                                                    .Value = tmp.URL
+                                                    .SetValue = IIf(licUrl.SetValue, 1, 0),
+                                                    .Value = licUrl.URL
                                             })
                                        Next
                                    End With
@@ -113,11 +113,11 @@ Public Class Tools
                     .Params = (Function()
                                    Dim prms = New List(Of Structures.ResponseXML.Param)
                                    With prms
-                                       For Each tmp As HandlerRequest.c_Licensing.URL In incomingData.Licensing.LicURLs
+                                       For Each licUrl As HandlerRequest.c_Licensing.URL In incomingData.Licensing.LicURLs
                                            .Add(New Structures.ResponseXML.Param With {
                                                     .Name = "LicURL",
-                                                    .SetValue = IIf(tmp.SetValue, 1, 0),
-                                                    .Value = tmp.URL
+                                                    .SetValue = IIf(licUrl.SetValue, 1, 0),
+                                                    .Value = licUrl.URL
                                             })
                                        Next
                                    End With
@@ -189,15 +189,13 @@ Public Class Tools
 
         Dim _rootProv = New Structures.ResponseXML.RootProvisioning With {
             .Provisioning = New Structures.ResponseXML.RootProvisioning.c_Provisioning With {
-                .SipSccounts = s_SipAccounts,
+                .SipAccounts = s_SipAccounts,
                 .EncryptedProvisioningData = encryptedB64
             }
         }
 
         ' The outer document also uses "root" as its element name.
-        Dim xDoc2 = HelpersObnorelPublic.Data.GenericToXML(Of Structures.ResponseXML.RootProvisioning)(_rootProv, "root")
-
-        Return xDoc2
+        Return HelpersObnorelPublic.Data.GenericToXML(Of Structures.ResponseXML.RootProvisioning)(_rootProv, "root")
     End Function
 
 End Class

@@ -45,7 +45,7 @@ Namespace AutoprovLibs.Sandbox.WelbevioProvisioing
 
                     <XmlArray("SIPAccounts")>
                     <XmlArrayItem("SIPAccount")>
-                    Public Property SipSccounts As List(Of c_SipAccount)
+                    Public Property SipAccounts As List(Of c_SipAccount)
 
                     <XmlElement("EncryptedProvisioningData")>
                     Public Property EncryptedProvisioningData As String
@@ -223,10 +223,10 @@ Namespace AutoprovLibs.Sandbox.WelbevioProvisioing
         Public Sub New()
             Exceptions = New List(Of qsException)()
 
-            Dim http = Web.HttpContext.Current.Request
+            Dim request = Web.HttpContext.Current.Request
 
-            Dim qs_scheme_guid = http.Params("schemeguid")
-            Dim qs_download_params = http.Params("str")
+            Dim qs_scheme_guid = request.Params("schemeguid")
+            Dim qs_download_params = request.Params("str")
 
             ' On this and the other early returns, Params and possibly ProfileName stay Nothing.
             If String.IsNullOrEmpty(qs_scheme_guid) Then
