@@ -60,7 +60,7 @@ Namespace AutoprovSharedLibs
                 CheckProfiles
                 DevTemp
 
-                ' Application data reload interactions (HelpersAutoprov.Application.ReloadAutoprovAppicationData).
+                ' Application data reload interactions (HelpersAutoprov.Application.ReloadAutoprovApplicationData).
                 License
                 Profiles
                 PollData

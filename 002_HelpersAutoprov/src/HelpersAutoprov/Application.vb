@@ -246,7 +246,7 @@ Public Class Application
         ''' earlier one. A later SetApplicationGlobalVariable call then sees it as newer than its
         ''' last load. Returns the save result, or False for a service type that has no interaction.
         ''' </summary>
-        Public Shared Function ReloadAutoprovAppicationData(ByVal ServiceType As AutoprovSharedLibs.Enums.Services.ServiceType) As Boolean
+        Public Shared Function ReloadAutoprovApplicationData(ByVal ServiceType As AutoprovSharedLibs.Enums.Services.ServiceType) As Boolean
             Dim appConfig As AutoprovLibs.v2.Structures.Config = AutoprovLibs.v2.Config.GetConfig(False, 0)
             Dim configInteraction As AutoprovLibs.v2.Structures.Config.Interaction = Nothing
             Dim doSaveConfig As Boolean = False

@@ -348,7 +348,7 @@ Namespace HelpersAutoprov
             Return sb.ToString
         End Function
 
-        Public Shared Function ReloadAutoprovAppicationData___OBSOLETE(ByVal autoprovURL As String, ByVal ServiceType As AutoprovSharedLibs.Enums.Services.ServiceType) As Boolean
+        Public Shared Function ReloadAutoprovApplicationData___OBSOLETE(ByVal autoprovURL As String, ByVal ServiceType As AutoprovSharedLibs.Enums.Services.ServiceType) As Boolean
             Dim url As String = BuildServiceURL(autoprovURL, ServiceType, "", "", "")
             Dim result As Boolean = False
 
