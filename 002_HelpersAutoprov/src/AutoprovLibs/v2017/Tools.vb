@@ -236,7 +236,7 @@ Partial Public Class Cloud
                 }
                 Dim pList As New List(Of WelbevioStructures.ResponseXML.Param)
                 For Each pc As Reflection.PropertyInfo In GetType(HandlerRequest.c_License).GetProperties.ToList
-                    Dim cv As String = CStr((pc.GetValue(lc)))
+                    Dim cv As String = CStr(pc.GetValue(lc))
                     If Not String.IsNullOrEmpty(cv) Then
                         pList.Add(New WelbevioStructures.ResponseXML.Param With {
                         .Name = pc.Name,
@@ -254,7 +254,7 @@ Partial Public Class Cloud
             If polling IsNot Nothing Then
                 Dim pList As New List(Of WelbevioStructures.ResponseXML.Param)
                 For Each pc As Reflection.PropertyInfo In GetType(Response_Polling.Polling).GetProperties.ToList
-                    Dim cv As String = CStr((pc.GetValue(polling)))
+                    Dim cv As String = CStr(pc.GetValue(polling))
                     If Not String.IsNullOrEmpty(cv) Then
                         pList.Add(New WelbevioStructures.ResponseXML.Param With {
                         .Name = pc.Name,
